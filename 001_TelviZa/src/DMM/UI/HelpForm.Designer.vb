@@ -1,0 +1,7 @@
+Namespace DMM.UI
+Partial Class HelpForm
+
+    Private wbHelp As New WebBrowser()
+
+End Class
+End Namespace

@@ -1,0 +1,57 @@
+Imports TelviZa.Core.CC2540
+Imports TelviZa.Core.CC2540.HCICmds.GAPCmds
+
+Namespace TelviZa.Connection
+  Friend NotInheritable Class BLE
+    Inherits Serial
+
+    Friend Sub New(ByVal Form As Form)
+      MyBase.New(Form)
+      halCC2540 = New halCC2540()
+    End Sub
+
+    Friend Sub New(ByVal Form As Form, ByVal dbgLevel As UShort)
+      MyBase.New(Form)
+      halCC2540 = New halCC2540(dbgLevel)
+    End Sub
+
+    Friend WithEvents halCC2540 As halCC2540
+
+    Friend GAP_DeviceInit As New GAP_DeviceInit
+
+#Region "Overrides"
+    Friend Overrides Sub Dispose()
+      ' The BLE link is ended before the base class disposes its own resources.
+      halCC2540.TerminateBLEconn()
+      MyBase.Dispose()
+    End Sub
+
+    Friend Overrides Sub HandleDataReceived()
+      Dim Data As Byte() = ReadExisting()
+      ' An empty read queues nothing.
+      If Data.Length = 0 Then
+        Return
+      End If
+      halCC2540.CmdBLE.EnQueueData(Data)
+    End Sub
+#End Region
+
+    Private Sub halCC2540_Connected(ByVal sender As Object, ByVal e As EventArgs) Handles halCC2540.Connected
+      RaiseConnected()
+    End Sub
+    Private Sub halCC2540_Disconnected(ByVal sender As Object, ByVal e As EventArgs) Handles halCC2540.Disconnected
+      RaiseDisconnected()
+    End Sub
+    Private Sub HandleRxDataEvent(ByVal sender As Object, ByVal e As Global.TelviZa.Core.CC2540.halCC2540.eventRxDataEventArgs) Handles halCC2540.eventRxData
+      Dim Buffer() As Byte = Nothing
+      ' A Nothing result from PreProcessData means no reading is built or reported for this data.
+      Buffer = App.Device.PreProcessData(e.Data)
+      If Buffer Is Nothing Then Exit Sub
+      ' The buffer is the only constructor argument, and the result must be a Devices.Device or
+      ' CType throws.
+      Dim PacketDevice As Devices.Device = CType(FrameConstructor.Invoke(New Object() {Buffer}), Devices.Device)
+      OnDataRecieved(PacketDevice)
+    End Sub
+
+  End Class
+End Namespace
