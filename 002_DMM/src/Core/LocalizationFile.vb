@@ -58,7 +58,7 @@ Namespace Core
             End Get
         End Property
 
-        Default Friend ReadOnly Property LanguageFinished(ByVal Language As String) As Single
+        Friend ReadOnly Property LanguageFinished(ByVal Language As String) As Single
             Get
                 Dim Count As Integer
                 Dim CountDone As Integer
@@ -89,19 +89,19 @@ Namespace Core
             End Set
         End Property
 
-        Friend Overloads ReadOnly Property Item(ByVal Key As String) As String
+        Default Friend Overloads ReadOnly Property Item(ByVal Key As String) As String
             Get
                 Return Item(Key, _Language, False)
             End Get
         End Property
 
-        Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String) As String
+        Default Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String) As String
             Get
                 Return Item(Key, Language, False)
             End Get
         End Property
 
-        Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String, ByVal NoFallback As Boolean) As String
+        Default Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String, ByVal NoFallback As Boolean) As String
             Get
                 If NoFallback Then
                     Return Content.Item(Language & "." & Key)

@@ -42,7 +42,7 @@ Namespace DMM.Core
 			End Get
 		End Property
 
-		Default Friend ReadOnly Property LanguageFinished(ByVal Language As String) As Single
+		Friend ReadOnly Property LanguageFinished(ByVal Language As String) As Single
 			Get
 				Dim Count As Integer
 				Dim FoundCount As Integer
@@ -65,19 +65,19 @@ Namespace DMM.Core
 			End Set
 		End Property
 
-		Friend Overloads ReadOnly Property Item(ByVal Key As String) As String
+		Default Friend Overloads ReadOnly Property Item(ByVal Key As String) As String
 			Get
 				Return Me.Item(Key, _Language, False)
 			End Get
 		End Property
 
-		Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String) As String
+		Default Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String) As String
 			Get
 				Return Me.Item(Key, Language, False)
 			End Get
 		End Property
 
-		Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String, ByVal NoFallback As Boolean) As String
+		Default Friend Overloads ReadOnly Property Item(ByVal Key As String, ByVal Language As String, ByVal NoFallback As Boolean) As String
 			Get
 				If NoFallback Then Return DirectCast(Content(Language & "." & Key), String)
 				Dim Result As String = DirectCast(Content(Language & "." & Key), String)
