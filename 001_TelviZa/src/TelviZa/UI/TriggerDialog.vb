@@ -1,6 +1,6 @@
-Imports DMM.Core
+Imports TelviZa.Core
 
-Namespace DMM.UI
+Namespace TelviZa.UI
 <System.Runtime.InteropServices.ComVisible(False)> _
 Partial Friend NotInheritable Class TriggerDialog
     Inherits DialogBase

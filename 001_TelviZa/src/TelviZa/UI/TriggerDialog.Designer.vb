@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 Partial Class TriggerDialog
 
     Private lblValue As New Label

@@ -3,7 +3,7 @@ Imports System.Drawing
 Imports System.Reflection
 Imports System.IO
 
-Namespace DMM.UI
+Namespace TelviZa.UI
 	''' <summary>
 	''' Lets the user pick a meter model from every frame type found in this assembly.
 	''' </summary>
@@ -54,14 +54,14 @@ Friend NotInheritable Class DeviceDialog
         ' Only types whose direct base is DataFrame are listed. Each needs a public constructor
         ' taking Byte(). An empty array is passed only to read Type, Chipset and Connection.
         For Each T As Type In Assembly.GetExecutingAssembly.GetTypes
-            If T.BaseType IsNot GetType(DataFrames.DataFrame) Then Continue For
+            If T.BaseType IsNot GetType(Devices.Device) Then Continue For
 
             Dim DataC As ConstructorInfo = T.GetConstructor(BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance, _
                                                             Nothing, CallingConventions.Any, New Type() {GetType(Byte())}, Nothing)
-            Dim Data As DataFrames.DataFrame = DataC.Invoke(New Object() {New Byte() {}})
+            Dim Data As Devices.Device = DataC.Invoke(New Object() {New Byte() {}})
 
             Select Case Data.Type
-                Case DataFrames.DeviceType.Unknown
+                Case Devices.DeviceType.Unknown
                     ' Unknown devices get no group.
                     lvSelector.Items.Add(T.Name.Replace("_"c, " "c))
 
@@ -127,7 +127,7 @@ Friend NotInheritable Class DeviceDialog
         btnInstallDriver.Enabled = False
 
         ' Device builds a new instance, and ApplyInfo runs before Driver and Model are read.
-        Dim D As DataFrames.DataFrame = Device
+        Dim D As Devices.Device = Device
         D.ApplyInfo()
 
         If D.Driver IsNot Nothing Then
@@ -186,7 +186,7 @@ Friend NotInheritable Class DeviceDialog
 
 
     Private Sub btnInstallDriver_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnInstallDriver.Click
-        Dim D As DataFrames.DataFrame = Device
+        Dim D As Devices.Device = Device
         D.ApplyInfo()
 
         Dim Driver As String = Path.Combine(Environment.CurrentDirectory, D.Driver)
@@ -216,12 +216,12 @@ Friend NotInheritable Class DeviceDialog
     ''' Joins the localized names of the set flags. With two flags, "A, B, " is trimmed to "A, B".
     ''' When no known flag is set, the enum text is used.
     ''' </summary>
-    Private Function GetLocalizedConnection(ByVal Connection As DataFrames.ConnectionType) As String
+    Private Function GetLocalizedConnection(ByVal Connection As Devices.ConnectionType) As String
         Dim S As String = String.Empty
 
-        If Connection And DataFrames.ConnectionType.UsbHid Then S += L.Item("ConnectionType.UsbHid") + ", "
-        If Connection And DataFrames.ConnectionType.Serial Then S += L.Item("ConnectionType.Serial") + ", "
-        If Connection And DataFrames.ConnectionType.UdpNetwork Then S += L.Item("ConnectionType.UdpNetwork") + ", "
+        If Connection And Devices.ConnectionType.UsbHid Then S += L.Item("ConnectionType.UsbHid") + ", "
+        If Connection And Devices.ConnectionType.Serial Then S += L.Item("ConnectionType.Serial") + ", "
+        If Connection And Devices.ConnectionType.UdpNetwork Then S += L.Item("ConnectionType.UdpNetwork") + ", "
 
         If String.IsNullOrEmpty(S) Then S = Connection.ToString + ", "
 
@@ -232,15 +232,15 @@ Friend NotInheritable Class DeviceDialog
     ''' The getter needs exactly one selected item and creates a new frame each call. The setter
     ''' selects the item whose text equals Model. With no match, nothing stays selected.
     ''' </summary>
-    Friend Property Device() As DataFrames.DataFrame
+    Friend Property Device() As Devices.Device
         Get
-            Return CType(Assembly.GetExecutingAssembly.GetType("DMM.DataFrames." + lvSelector.SelectedItems(0).Text.Replace(" "c, "_"c)) _
+            Return CType(Assembly.GetExecutingAssembly.GetType(App.NS & ".Devices." + lvSelector.SelectedItems(0).Text.Replace(" "c, "_"c)) _
                .GetConstructor(BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance, Nothing, _
                           CallingConventions.Any, New Type() {GetType(Byte())}, Nothing) _
                .Invoke(New Object() {New Byte() {}}), _
-             DataFrames.DataFrame)
+             Devices.Device)
         End Get
-        Set(ByVal value As DataFrames.DataFrame)
+        Set(ByVal value As Devices.Device)
             lvSelector.SelectedIndices.Clear()
 
             For Index As Integer = 0 To lvSelector.Items.Count - 1

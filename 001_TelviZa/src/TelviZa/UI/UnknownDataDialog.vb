@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 <System.Runtime.InteropServices.ComVisible(False)> _
 Partial Friend NotInheritable Class UnknownDataDialog
     Inherits DialogBase

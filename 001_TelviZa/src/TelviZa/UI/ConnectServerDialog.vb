@@ -2,9 +2,9 @@ Imports System.Windows.Forms
 Imports System.Collections.Generic
 Imports System.IO
 Imports System.Net
-Imports DMM.Network
+Imports TelviZa.Network
 
-Namespace DMM.UI
+Namespace TelviZa.UI
 	<System.Runtime.InteropServices.ComVisible(False)> _
 Friend NotInheritable Class ConnectServerDialog
     Inherits DialogBase

@@ -3,7 +3,7 @@ Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.Runtime.InteropServices
 
-Namespace DMM.Connection
+Namespace TelviZa.Connection
 	<ComVisible(False)>
 	Friend NotInheritable Class UdpNet
 		Inherits Connection
@@ -73,11 +73,11 @@ Namespace DMM.Connection
 				If RawData IsNot Nothing Then
 					' Frames reject unrecognised bytes with UnknownDataException, which Invoke
 					' wraps in TargetInvocationException.
-					Dim Frame = CType(FrameConstructor.Invoke(New Object() {RawData}), DataFrames.DataFrame)
+					Dim Frame = CType(FrameConstructor.Invoke(New Object() {RawData}), Devices.Device)
 					OnDataRecieved(Frame)
 				End If
 			Catch ex As TargetInvocationException
-				If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is DataFrames.UnknownDataException Then
+				If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is Devices.UnknownDataException Then
 					' The dialog opens once per connection, when more than five unknown frames are
 					' counted and the last one is under five seconds old. Earlier frames only add
 					' their hex to ErrData.

@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 Partial Class HelpForm
 
     Private wbHelp As New WebBrowser()

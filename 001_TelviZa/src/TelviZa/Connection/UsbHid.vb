@@ -1,8 +1,8 @@
 Imports System.Reflection
 Imports System.Runtime.InteropServices
-Imports DMM.USB
+Imports TelviZa.Core.USBHID
 
-Namespace DMM.Connection
+Namespace TelviZa.Connection
 	<ComVisible(False)>
 	Friend NotInheritable Class UsbHid
 		Inherits Connection
@@ -79,10 +79,10 @@ Namespace DMM.Connection
 				RawData = App.Device.PreProcessData(e.Data)
 				' Nothing from PreProcessData means the report is dropped.
 				If RawData Is Nothing Then Exit Sub
-				Dim Frame = CType(FrameConstructor.Invoke(New Object() {RawData}), DataFrames.DataFrame)
+				Dim Frame = CType(FrameConstructor.Invoke(New Object() {RawData}), Devices.Device)
 				OnDataRecieved(Frame)
 			Catch ex As TargetInvocationException
-				If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is DataFrames.UnknownDataException Then
+				If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is Devices.UnknownDataException Then
 					' This uses the same throttle as the UDP connection: one dialog per
 					' connection, after more than five unknown reports with the latest under five
 					' seconds old.

@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 Partial Class UnknownDataDialog
 
     Private lblDetails As New Label

@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 Partial Class TimeRegionDialog
 
     Private lblStartTime As New Label

@@ -1,6 +1,6 @@
 Imports System.Windows.Forms
 
-Namespace DMM.UI
+Namespace TelviZa.UI
 	''' <summary>
 	''' Shown as a WinForms dialog; the Trigger property holds the result.
 	''' </summary>

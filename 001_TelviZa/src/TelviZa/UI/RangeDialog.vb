@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 
     ''' <summary>
     ''' Generic dialog to input a Range for lines.

@@ -1,6 +1,6 @@
 Imports System.IO
 
-Namespace DMM.UI
+Namespace TelviZa.UI
 <System.Runtime.InteropServices.ComVisible(False)> _
 Partial Friend NotInheritable Class AboutForm
     Inherits Form

@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 Partial Class AboutForm
 
     Private WithEvents pbHeader As New PictureBox

@@ -1,4 +1,4 @@
-Namespace DMM.UI
+Namespace TelviZa.UI
 
     ''' <summary>
     ''' Slect Interface and port to start Server on. Shows own IPs
