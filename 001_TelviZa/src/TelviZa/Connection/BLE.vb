@@ -20,6 +20,13 @@ Namespace TelviZa.Connection
     Friend GAP_DeviceInit As New GAP_DeviceInit
 
 #Region "Overrides"
+    Protected Overrides Sub DoConnect(ByVal ConnectionString As String)
+      MyBase.DoConnect(ConnectionString)
+      ' The port is open: the dongle is initialised, and its replies lead on to the scan, the link
+      ' and the meter's notifications.
+      halCC2540.Start(AddressOf Write, GAP_DeviceInit)
+    End Sub
+
     Friend Overrides Sub Dispose()
       ' The BLE link is ended before the base class disposes its own resources.
       halCC2540.TerminateBLEconn()

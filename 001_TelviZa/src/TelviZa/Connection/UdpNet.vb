@@ -97,6 +97,9 @@ Namespace TelviZa.Connection
 				End If
 			Catch ex As ObjectDisposedException
 				Exit Sub
+			Catch ex As SocketException When ex.SocketErrorCode = SocketError.Interrupted
+				' Mono ends the pending receive of a closed client this way.
+				Exit Sub
 			Catch
 				Throw
 			End Try

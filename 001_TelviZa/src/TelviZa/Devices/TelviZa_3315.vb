@@ -395,9 +395,8 @@ Public NotInheritable Class TelviZa_3315
                     Me.DoubledFrame = Not Me.DoubledFrame
 
                     ' The toggle starts False, so the first complete frame is discarded, the
-                    ' second returned, and so on alternately. Discarding removes PacketSize - 1
-                    ' bytes; when the LF is at index PacketSize - 1 it stays at the head, and the
-                    ' next call drops it as a partial frame.
+                    ' second returned, and so on alternately. Discarding removes the frame with
+                    ' its LF and ends the scan, since the buffer has shrunk under the loop.
                     If Not Me.DoubledFrame Then
                         'we found our packet
                         tmpData = New Byte((Me.PacketSize - 1)) {}
@@ -409,7 +408,8 @@ Public NotInheritable Class TelviZa_3315
                         Return tmpData
                     Else
                         'do not use that packet, but remove frame from buffer
-                        Buffer.RemoveRange(0, Me.PacketSize - 1)
+                        Buffer.RemoveRange(0, I + 1)
+                        Return Nothing
                     End If
                 End If
             End If

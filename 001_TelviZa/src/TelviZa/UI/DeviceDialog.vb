@@ -51,10 +51,10 @@ Friend NotInheritable Class DeviceDialog
         btnManual.BackColor = SystemColors.ButtonFace
         btnManual.UseVisualStyleBackColor = True
 
-        ' Only types whose direct base is DataFrame are listed. Each needs a public constructor
-        ' taking Byte(). An empty array is passed only to read Type, Chipset and Connection.
+        ' Every type derived from Device is listed. Each needs a public constructor taking
+        ' Byte(). An empty array is passed only to read Type, Chipset and Connection.
         For Each T As Type In Assembly.GetExecutingAssembly.GetTypes
-            If T.BaseType IsNot GetType(Devices.Device) Then Continue For
+            If Not T.IsSubclassOf(GetType(Devices.Device)) Then Continue For
 
             Dim DataC As ConstructorInfo = T.GetConstructor(BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance, _
                                                             Nothing, CallingConventions.Any, New Type() {GetType(Byte())}, Nothing)

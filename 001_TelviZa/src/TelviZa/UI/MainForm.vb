@@ -316,8 +316,8 @@ Partial Friend NotInheritable Class MainForm
             End Using
           End If
           If String.IsNullOrEmpty(DeviceType) Then DeviceType = "TelviZa 2025"
-          DeviceType = DeviceType.Replace(" "c, "_"c)
         End If
+        DeviceType = DeviceType.Replace(" "c, "_"c)
         If Not String.IsNullOrEmpty(DeviceType) Then
           ' The device class is found by name in the App.NS & ".Devices." namespace, with spaces
           ' already replaced by underscores. Example: "TelviZa 2025" becomes "TelviZa_2025". The
@@ -512,7 +512,7 @@ Partial Friend NotInheritable Class MainForm
     ' log jumps to its end.
     If e.StartIndex < 0 OrElse e.EndIndex < 0 Then
       lvLog.SelectedIndices.Clear()
-      lvLog.EnsureVisible(lvLog.Items.Count - 1)
+      If lvLog.Items.Count > 0 Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
     Else
       lvLog.BeginUpdate()
       lvLog.SelectedIndices.Clear()
@@ -627,8 +627,8 @@ Partial Friend NotInheritable Class MainForm
         ' The start trigger compares the previous and the current value. LastFrame is updated on
         ' every rejected frame so that consecutive frames are compared. Once it fires it is
         ' cleared, and logging then continues without it.
-        If Not App.LastFrame Is Nothing AndAlso Not StartTrigger Is Nothing Then
-          If StartTrigger.Check(App.LastFrame.Primary.UnitValue, e.Data.Primary.UnitValue) Then
+        If Not StartTrigger Is Nothing Then
+          If Not App.LastFrame Is Nothing AndAlso StartTrigger.Check(App.LastFrame.Primary.UnitValue, e.Data.Primary.UnitValue) Then
             StartTrigger = Nothing
           Else
             App.LastFrame = e.Data
@@ -815,8 +815,8 @@ Partial Friend NotInheritable Class MainForm
               Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
 
           End Select
+          UnsavedData = False
         End If
-        UnsavedData = False
       Catch ex As Exception
         MsgBox(String.Format(App.L("MainForm.Error.SaveFile"), ex.Message), MsgBoxStyle.Critical)
       End Try
@@ -866,8 +866,8 @@ Partial Friend NotInheritable Class MainForm
     Dim Tmp As MenuItem
 
     ' Old items are unhooked and disposed before rebuilding, so repeated popups do not stack
-    ' handlers.
-    For Each Current As MenuItem In MenuFileLanguage.MenuItems
+    ' handlers. Dispose takes an item out of MenuItems, so the loop runs over a copy.
+    For Each Current As MenuItem In MenuFileLanguage.MenuItems.Cast(Of MenuItem).ToArray
       If Current Is Nothing Then Continue For
       RemoveHandler Current.Click, AddressOf MenuFileLanguageItem_Click
       Current.Dispose()
@@ -1222,7 +1222,7 @@ Partial Friend NotInheritable Class MainForm
   End Sub
 
   Private Sub LogContextAutoScroll_Click(sender As Object, e As EventArgs) Handles LogContextAutoScroll.Click
-    lvLog.EnsureVisible(lvLog.Items.Count - 1)
+    If lvLog.Items.Count > 0 Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
   End Sub
 
   Private Sub LogContextClearSelection_Click(sender As Object, e As EventArgs) Handles LogContextClearSelection.Click
@@ -1276,7 +1276,7 @@ Partial Friend NotInheritable Class MainForm
 
   Private Sub CheckServerWithTrigger()
     ' Warns when a server runs while any trigger or filter limits what gets logged.
-    If Not App.Server Is Nothing AndAlso (ManualTrigger OrElse StartTrigger IsNot Nothing OrElse MinValue <> MaxValue OrElse IntervalTrigger <> TimeSpan.Zero OrElse StartTime <> Nothing) Then
+    If Not App.Server Is Nothing AndAlso (ManualTrigger OrElse StartTrigger IsNot Nothing OrElse MinValue <> MaxValue OrElse IntervalTrigger <> TimeSpan.Zero OrElse StartTime <> Nothing OrElse EndTime <> Nothing) Then
       Helper.ShowExclaimation(App.L("MainForm.Warning.ServerWithTrigger"))
     End If
   End Sub
@@ -1531,9 +1531,10 @@ Partial Friend NotInheritable Class MainForm
     ' of the row, value, range plus unit, then the same for the secondary value. Infinite values
     ' are shown as ∞.
     lvLog.Items.Add(New ListViewItem(New String() {"", lvLog.Items.Count.ToString(App.SCul), Date.Now.ToString(App.SCul), If(Double.IsInfinity(Frame.Primary.Value), "∞", Frame.Primary.Value.ToString(App.SCul)), Frame.Primary.Range & Frame.Primary.Unit, If(Double.IsInfinity(Frame.Secondary.Value), "∞", Frame.Secondary.Value.ToString(App.SCul)), Frame.Secondary.Range & Frame.Secondary.Unit}))
-    If DoScroll Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
 
     lvLog.EndUpdate()
+    ' After EndUpdate: Mono's ListView ignores EnsureVisible while an update is open.
+    If DoScroll Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
 
     ' Switches to the two-value column layout once, when the first secondary value appears.
     If Not HadSecondary AndAlso App.Data.ContainsSecondary Then
@@ -1637,7 +1638,7 @@ Partial Friend NotInheritable Class MainForm
         LastProgressUpdate = CurProgress
       End If
     Next
-    lvLog.EnsureVisible(lvLog.Items.Count - 1)
+    If lvLog.Items.Count > 0 Then lvLog.EnsureVisible(lvLog.Items.Count - 1)
     lvLog.EndUpdate()
 
     ' Rebuilding ends by showing the connection state, then fits the columns.
@@ -1706,18 +1707,18 @@ Partial Friend NotInheritable Class MainForm
 
     If MenuFileDisableStandby.Checked Then
       If Not App.Connection Is Nothing AndAlso App.Connection.IsConnected Then
-        BlockStandby = False
-      Else
         BlockStandby = True
+      Else
+        BlockStandby = False
       End If
     Else
       BlockStandby = False
     End If
 
     If BlockStandby Then
-      Core.NativeMethods.SetThreadExecutionState(Core.NativeTypes.Execution_State.System_Required)
+      Core.NativeMethods.SetThreadExecutionState(Core.NativeTypes.Execution_State.Continuous Or Core.NativeTypes.Execution_State.System_Required)
     Else
-      Core.NativeMethods.SetThreadExecutionState(Core.NativeTypes.Execution_State.None)
+      Core.NativeMethods.SetThreadExecutionState(Core.NativeTypes.Execution_State.Continuous)
     End If
   End Sub
 
@@ -1767,7 +1768,7 @@ Partial Friend NotInheritable Class MainForm
   ''' OnNewUpdate.
   ''' </summary>
   Private Sub PerformUpdateSearch()
-    If Core.Online.UpdateCheck("https://updates.example/DMMTool.php") Then OnNewUpdate()
+    If Core.Online.UpdateCheck(App.UpdateUrl) Then OnNewUpdate()
   End Sub
 
   Private Sub OnNewUpdate()

@@ -11,6 +11,7 @@ Namespace TelviZa.UI
         Private WithEvents nudMaxValue As New NumericUpDown
         Private lblMinValue As New Label
         Private WithEvents nudMinValue As New NumericUpDown
+        Private chkInvert As New CheckBox
         Private lblCurrentText As New Label
         Private lblCurrent As New Label
 
@@ -18,7 +19,7 @@ Namespace TelviZa.UI
             Image = Helper.GetImage("Range_128.png")
             Text = App.L.Item("TriggerDialogs.RangeTitle")
             Help = App.L.Item("TriggerDialogs.RangeMessage")
-            Controls.AddRange(New Control() {lblMaxValue, nudMaxValue, lblMinValue, nudMinValue, lblCurrentText, lblCurrent})
+            Controls.AddRange(New Control() {lblMaxValue, nudMaxValue, lblMinValue, nudMinValue, chkInvert, lblCurrentText, lblCurrent})
 
             With lblMaxValue
                 .AutoSize = True
@@ -46,15 +47,20 @@ Namespace TelviZa.UI
                 .Minimum = Decimal.MinValue
                 .Maximum = Decimal.MaxValue
             End With
+            With chkInvert
+                .AutoSize = True
+                .Text = App.L.Item("TriggerDialogs.RangeInvert")
+                .Location = New Point(nudMaxValue.Left, nudMinValue.Bottom + Helper.IPadY)
+            End With
             With lblCurrentText
                 .AutoSize = True
                 .Text = App.L.Item("TriggerDialogs.Current")
-                .Location = New Point(Helper.OPadX, nudMinValue.Bottom + Helper.IPadY)
+                .Location = New Point(Helper.OPadX, chkInvert.Bottom + Helper.IPadY)
             End With
             With lblCurrent
                 .AutoSize = True
                 .Text = App.L.Item("TriggerDialogs.Unknown")
-                .Location = New Point(nudMaxValue.Left, nudMinValue.Bottom + Helper.IPadY)
+                .Location = New Point(nudMaxValue.Left, chkInvert.Bottom + Helper.IPadY)
             End With
 
             ApplyLayout()
@@ -106,6 +112,18 @@ Namespace TelviZa.UI
             End Get
             Set(ByVal value As Double)
                 nudMaxValue.Value = CDec(value)
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' True logs only the values outside the range instead of those inside it.
+        ''' </summary>
+        Friend Property Invert() As Boolean
+            Get
+                Return chkInvert.Checked
+            End Get
+            Set(ByVal value As Boolean)
+                chkInvert.Checked = value
             End Set
         End Property
 

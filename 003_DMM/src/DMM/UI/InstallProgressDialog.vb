@@ -105,8 +105,9 @@ Friend Class InstallProgressDialog
             ' Treiber / Handbücher kopieren
             For Each ItemKey In _SelectedItems
 
-                ' "DMMTool" stands for the program itself, which was already copied above.
-                If ItemKey = "DMMTool" Then Continue For
+                ' "Software" (the chooser's program node) stands for the program itself, which was
+                ' already copied above.
+                If ItemKey = "Software" Then Continue For
 
                 ' Items are spread from 20 upward in steps of 5 by list position, e.g. index 3
                 ' gives 35. From index 17 on the value is clamped to 100. IndexOf finds the first

@@ -50,8 +50,37 @@ Namespace TelviZa.Core
     End Function
 #End Region
 
+#Region "Declaration of GetScrollRange"
+    <DllImport("user32.dll", EntryPoint:="GetScrollRange")> _
+    Friend Shared Function GetScrollRange(ByVal hWnd As IntPtr, ByVal nBar As NativeTypes.ScrollBar, ByRef lpMinPos As Integer, ByRef lpMaxPos As Integer) As Boolean
+    End Function
+#End Region
+
+#Region "Declaration of GetScrollPos"
+    <DllImport("user32.dll", EntryPoint:="GetScrollPos")> _
+    Friend Shared Function GetScrollPos(ByVal hWnd As IntPtr, ByVal nBar As NativeTypes.ScrollBar) As Integer
+    End Function
+#End Region
+
+    Private Const WM_SETREDRAW As Integer = &HB
+
     Private Sub New()
       MyBase.New()
+    End Sub
+
+    ''' <summary>
+    ''' Stops the control from redrawing until EndUpdate.
+    ''' </summary>
+    Friend Shared Sub BeginUpdate(ByVal Control As Control)
+      SendMessage(Control.Handle, WM_SETREDRAW, 0, 0)
+    End Sub
+
+    ''' <summary>
+    ''' Lets the control redraw again and repaints it.
+    ''' </summary>
+    Friend Shared Sub EndUpdate(ByVal Control As Control)
+      SendMessage(Control.Handle, WM_SETREDRAW, 1, 0)
+      Control.Invalidate(True)
     End Sub
 
     Friend Shared Sub RightAlignMenuItem(ByVal Form As Form, ByVal TopLevelMenuItem As MenuItem)

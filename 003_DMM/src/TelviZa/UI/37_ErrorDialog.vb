@@ -19,6 +19,11 @@ Friend NotInheritable Class ErrorDialog
 
     Private ReadOnly ex As Exception
 
+    ''' <summary>
+    ''' Where the report is posted; a run or test on this machine points it at a local server.
+    ''' </summary>
+    Friend Shared ReportUrl As New Uri("https://reports.example/mailer/bug.php")
+
     Friend Sub New(ByVal ex As Exception)
         Me.ex = ex
 
@@ -99,7 +104,7 @@ Friend NotInheritable Class ErrorDialog
         Settings.LastMail = txtEmail.Text
 
         Try
-            Dim Response As String = Online.SendForm(info, New Uri("https://reports.example/mailer/bug.php"))
+            Dim Response As String = Online.SendForm(info, ReportUrl)
             ' Any reply not starting with "200 OK" is routed into the failure branch.
             If Not Response.StartsWith("200 OK", StringComparison.OrdinalIgnoreCase) Then Throw New Exception(Response)
             MsgBox(L("ErrorDialog.Success"), MsgBoxStyle.Information)

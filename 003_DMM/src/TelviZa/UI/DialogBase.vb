@@ -44,7 +44,6 @@ Friend MustInherit Class DialogBase
         pnlContent.BackColor = Color.White
 
         btnOk.Text = L("TriggerDialogs.Ok")
-        btnOk.DialogResult = Windows.Forms.DialogResult.OK
         btnOk.UseVisualStyleBackColor = True
 
         btnCancel.DialogResult = Windows.Forms.DialogResult.Cancel

@@ -54,6 +54,7 @@ Namespace TelviZa.UI
 			pbProgress.Minimum = 0
 			pbProgress.Maximum = 100
 			Worker.WorkerReportsProgress = True
+			IsBusy = True
 			' Starts as soon as the dialog appears. Progress reaches the UI thread through
 			' ProgressChanged.
 			Worker.RunWorkerAsync()
@@ -125,7 +126,6 @@ Namespace TelviZa.UI
 				Catch
 					'Error? Who cares!?
 				End Try
-				DialogResult = Windows.Forms.DialogResult.OK
 			Catch Ex As Exception
 				'Proceed after error; will be handled in WorkerCompleted
 				e.Result = Ex
@@ -147,9 +147,9 @@ Namespace TelviZa.UI
 			End Try
 		End Sub
 		Private Sub Worker_RunWorkerCompleted(sender As Object, e As ComponentModel.RunWorkerCompletedEventArgs) Handles Worker.RunWorkerCompleted
-			' An exception caught in DoWork is raised again here on the UI thread.
-			If e.Result IsNot Nothing Then Throw DirectCast(e.Result, Exception)
+			' An exception caught in DoWork leads to the abort step, which removes what was copied.
 			IsBusy = False
+			DialogResult = If(e.Result IsNot Nothing, Windows.Forms.DialogResult.Abort, Windows.Forms.DialogResult.OK)
 			Close()
 		End Sub
 

@@ -203,6 +203,7 @@ Namespace TelviZa.UI
                 If _TaskbarList Is Nothing Then
                     SyncLock GetType(ProgressBarEx)
                         _TaskbarList = CType(New CTaskbarList, ITaskbarList3)
+                        _TaskbarList.HrInit()
                     End SyncLock
                 End If
                 Return _TaskbarList
@@ -215,7 +216,7 @@ Namespace TelviZa.UI
         ''' <param name="state"></param>
         Friend Sub SetProgressState(ByVal state As TBPFLAG)
             ' unter Win7 in der Taskleiste als Zustand anzeigen
-            If Environment.OSVersion.Version.Major < 6 OrElse Environment.OSVersion.Version.Minor < 1 Then Return
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT OrElse Environment.OSVersion.Version.Major < 6 OrElse Environment.OSVersion.Version.Minor < 1 Then Return
             ' The taskbar entry belongs to the containing form's window, so nothing happens until
             ' the bar is placed on a form.
             Dim m_frm As System.Windows.Forms.Form = Me.FindForm
@@ -234,7 +235,7 @@ Namespace TelviZa.UI
         ''' <param name="maximum"></param>
         Friend Sub SetProgressValue(ByVal current As ULong, ByVal maximum As ULong)
             ' unter Win7 in der Taskleiste als Zustand anzeigen
-            If Environment.OSVersion.Version.Major < 6 OrElse Environment.OSVersion.Version.Minor < 1 Then Return
+            If Environment.OSVersion.Platform <> PlatformID.Win32NT OrElse Environment.OSVersion.Version.Major < 6 OrElse Environment.OSVersion.Version.Minor < 1 Then Return
             ' Marquee shows no position, and sending one would replace the indeterminate display
             ' on the taskbar.
             If _State = vState.Marquee Then Return

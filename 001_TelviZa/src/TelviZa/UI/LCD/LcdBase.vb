@@ -19,6 +19,12 @@ Namespace TelviZa.UI.LCD
 		Friend Shared ReadOnly ForeBrush As SolidBrush = New SolidBrush(Color.FromArgb(1, 1, 1))
 		Friend Shared ReadOnly GrayBrush As SolidBrush = New SolidBrush(Color.FromArgb(128, 128, 128, 128))
 		''' <summary>
+		''' The panel colours of ForeBrush and BackBrush, for panels that make their own brushes in a
+		''' shared constructor. Shared, so they shadow the control's instance colours.
+		''' </summary>
+		Friend Shared Shadows ReadOnly ForeColor As Color = ForeBrush.Color
+		Friend Shared Shadows ReadOnly BackColor As Color = BackBrush.Color
+		''' <summary>
 		''' 26 x 16 at 96 DPI, scaled by the horizontal DPI on both axes.
 		''' </summary>
 		Private Shared ReadOnly SymbolSize As Size = New Size(CInt(CSng(26 * Helper.DpiX / 96)), CInt(CSng(16 * Helper.DpiX / 96)))
@@ -104,6 +110,37 @@ Namespace TelviZa.UI.LCD
 				g.DrawString(Text.Replace(".", ""), Font, ForeBrush, Position.X, Position.Y)
 			End If
 		End Sub
+
+		Friend Enum LcdSymbol
+			Battery
+			Continuity
+			Diode
+		End Enum
+
+		''' <summary>
+		''' The label font of a panel. Size is given in quarters of a point, so 24 gives 6 pt labels,
+		''' the size of SmallLcdFont.
+		''' </summary>
+		Friend Shared Function GetFont(ByVal Size As Integer) As Font
+			Return New Font(Helper.DefaultFont.FontFamily, Size / 4.0F, FontStyle.Regular, GraphicsUnit.Point)
+		End Function
+
+		''' <summary>
+		''' A position given in 96 DPI units, scaled like the symbols in DrawSymbol.
+		''' </summary>
+		Friend Shared Function GetAbsPoint(ByVal X As Integer, ByVal Y As Integer) As Point
+			Return New Point(CInt(X * Helper.MulX), CInt(Y * Helper.MulY))
+		End Function
+
+		''' <summary>
+		''' A position on a label line. Scale is the line's height in percent of its number, so the
+		''' glyphs of one line can be nudged against each other (138 for symbols, 150 for capitals).
+		''' Under Mono, libgdiplus places text at pixels while it draws symbols and the bar graph in
+		''' points, the unit OnPaint leaves; the panels give those at three quarters of the place.
+		''' </summary>
+		Friend Shared Function GetRelPoint(ByVal LineY As Integer, ByVal X As Integer, ByVal Scale As Integer) As Point
+			Return GetAbsPoint(X, CInt(LineY * Scale / 100))
+		End Function
 
 		Friend Shared Sub DrawSymbol(ByVal Symbol As LcdSymbol, ByVal Position As Point, ByVal g As Graphics)
 			' Position is given in 96 DPI units. At 144 DPI, 48 becomes 72.

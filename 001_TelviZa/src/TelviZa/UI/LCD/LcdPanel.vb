@@ -51,6 +51,52 @@ Namespace TelviZa.UI.LCD
 
 #End Region
 
+#Region " Init Pos "
+
+        ''' <summary>
+        ''' Runs once per type before first use. The annunciators run along the top, the digits sit
+        ''' on the left and the units stand in a block right of them, line by line.
+        ''' </summary>
+        Shared Sub New()
+            TextFont = GetFont(24)
+
+            PosAPO = GetRelPoint(PosYLine1, 6, 138)
+            PosRS232 = GetRelPoint(PosYLine1, 32, 138)
+            PoshFE = GetRelPoint(PosYLine1, 76, 138)
+            PosHold = GetRelPoint(PosYLine1, 120, 138)
+            PosRel = GetRelPoint(PosYLine1, 136, 138)
+            PosMax = GetRelPoint(PosYLine1, 162, 138)
+            PosMin = GetRelPoint(PosYLine1, 192, 138)
+
+            PosAuto = GetRelPoint(PosYLine2, 6, 138)
+            PosBatt = GetRelPoint(PosYLine2, 150, 100)
+
+            PosDC = GetRelPoint(PosYLine3, 130, 150)
+            PosDiode = GetRelPoint(PosYLine3, 118, 96)
+            PosCont = GetRelPoint(PosYLine3, 144, 96)
+
+            PosPercent = GetRelPoint(PosYLine4, 130, 150)
+            PosDegreeC = GetRelPoint(PosYLine4, 148, 150)
+            PosDegreeF = GetRelPoint(PosYLine4, 168, 150)
+
+            Posk = GetRelPoint(PosYLine5, 148, 150)
+            PosMega = GetRelPoint(PosYLine5, 160, 150)
+            PosOhmega = GetRelPoint(PosYLine5, 174, 150)
+            PosHz = GetRelPoint(PosYLine5, 190, 150)
+
+            PosAC = GetRelPoint(PosYLine6, 130, 150)
+            Posn = GetRelPoint(PosYLine6, 148, 150)
+            Posµ = GetRelPoint(PosYLine6, 160, 150)
+            Posm = GetRelPoint(PosYLine6, 172, 150)
+            PosF = GetRelPoint(PosYLine6, 188, 150)
+            PosA = GetRelPoint(PosYLine6, 200, 150)
+            PosV = GetRelPoint(PosYLine6, 212, 150)
+
+            PosBigLcd = GetAbsPoint(4, 74)
+        End Sub
+
+#End Region
+
 #Region " OnPaint "
 
         ''' <summary>
@@ -199,6 +245,57 @@ Namespace TelviZa.UI.LCD
         Private Shared ReadOnly PosHz As Point
         Private Shared ReadOnly PosLcd As Point
         Private Shared ReadOnly PosBar As Point
+
+#End Region
+
+#Region " Init Pos "
+
+        ''' <summary>
+        ''' Runs once per type before first use. Like the 3415 panel, with the F prefixes and the A/V
+        ''' prefixes on lines of their own and the bar graph along the bottom.
+        ''' </summary>
+        Shared Sub New()
+            TextFont = GetFont(24)
+            SmallFont = GetFont(18)
+
+            PosAuto = GetRelPoint(PosYLine1, 4, 138)
+            PosDiode = GetRelPoint(PosYLine1, 26, 98)
+            PosCont = GetRelPoint(PosYLine1, 46, 98)
+            PosHold = GetRelPoint(PosYLine1, 88, 138)
+            PosMax = GetRelPoint(PosYLine1, 116, 138)
+            PosMin = GetRelPoint(PosYLine1, 138, 138)
+            PosRel = GetRelPoint(PosYLine1, 158, 138)
+            PosPMax = GetRelPoint(PosYLine1, 178, 138)
+            PosPMin = GetRelPoint(PosYLine1, 206, 138)
+
+            PosBatt = GetRelPoint(PosYLine2, 3, 98)
+            PosUSB = GetRelPoint(PosYLine2, 196, 140)
+
+            PosDC = GetRelPoint(PosYLine3, 136, 140)
+            PosnF = GetRelPoint(PosYLine3, 166, 140)
+            PosµF = GetRelPoint(PosYLine3, 176, 140)
+            PosmF = GetRelPoint(PosYLine3, 186, 140)
+            PosF = GetRelPoint(PosYLine3, 200, 140)
+
+            PosDegreeC = GetRelPoint(PosYLine4, 166, 140)
+            PosDegreeF = GetRelPoint(PosYLine4, 186, 140)
+            PosPercent = GetRelPoint(PosYLine4, 206, 140)
+
+            PosAC = GetRelPoint(PosYLine5, 136, 140)
+            PosµAV = GetRelPoint(PosYLine5, 166, 140)
+            PosmAV = GetRelPoint(PosYLine5, 176, 140)
+            PosV = GetRelPoint(PosYLine5, 188, 140)
+            PosA = GetRelPoint(PosYLine5, 200, 140)
+
+            PosAPO = GetRelPoint(PosYLine6, 4, 140)
+            Posk = GetRelPoint(PosYLine6, 166, 140)
+            PosMega = GetRelPoint(PosYLine6, 176, 140)
+            PosOhmega = GetRelPoint(PosYLine6, 188, 140)
+            PosHz = GetRelPoint(PosYLine6, 202, 140)
+
+            PosLcd = GetAbsPoint(10, 60)
+            PosBar = GetAbsPoint(4, 88)
+        End Sub
 
 #End Region
 

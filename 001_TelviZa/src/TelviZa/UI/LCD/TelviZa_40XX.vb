@@ -41,8 +41,18 @@ Namespace TelviZa.UI.LCD
         Private Shared ReadOnly Pos385 As New Point(18 + 3 * 14, PosYLine5)
         Private Shared ReadOnly PosK2 As New Point(18 + 4 * 14 - 1, PosYLine5)
         Private Shared ReadOnly PosHz2 As New Point(18 + 5 * 14, PosYLine5)
-        Private Shared ReadOnly PosLcd As New Point(59, 38)
-        Private Shared ReadOnly PosLcd2 As New Point(256, 64)
+        ''' <summary>
+        ''' As on the TelviZa 4000 panel, the reading stands above the indicators and the secondary
+        ''' reading below them.
+        ''' </summary>
+        Private Shared ReadOnly PosLcd As New Point(44, 2)
+        Private Shared ReadOnly PosLcd2 As New Point(89, 96)
+        ''' <summary>
+        ''' Runs once before the first instance is used. The labels fit the 14-pixel grid.
+        ''' </summary>
+        Shared Sub New()
+            TextFont = GetFont(20)
+        End Sub
         Protected Overrides Sub OnPaint(ByVal e As PaintEventArgs)
             MyBase.OnPaint(e)
             Try
@@ -216,8 +226,17 @@ Namespace TelviZa.UI.LCD
         Private Shared ReadOnly PosOhmega As New Point(14 * 6, PosYLine6)
         Private Shared ReadOnly PosHz As New Point(14 * 7, PosYLine6)
 
-        Private Shared ReadOnly PosLcd As New Point(67, 38)
-        Private Shared ReadOnly PosBar As New Point(60, 57)
+        ''' <summary>
+        ''' The reading stands above the indicators and the bar graph below them.
+        ''' </summary>
+        Private Shared ReadOnly PosLcd As New Point(56, 0)
+        Private Shared ReadOnly PosBar As New Point(10, 76)
+        ''' <summary>
+        ''' Runs once before the first instance is used. The labels fit the 14-pixel grid.
+        ''' </summary>
+        Shared Sub New()
+            TextFont = GetFont(18)
+        End Sub
         ''' <summary>
         ''' Unlike the 4075, this method has no exception handler, so a failure here propagates out
         ''' of OnPaint.

@@ -42,6 +42,47 @@ Friend NotInheritable Class TelviZa_4390
 		PosAC As Point,
 		PosBar As Point
 
+	''' <summary>
+	''' Runs once per type before first use. The modes run along the two top lines, the digits and
+	''' the units below them and the bar graph along the bottom.
+	''' </summary>
+	Shared Sub New()
+		TextFont = GetFont(24)
+
+		PosAuto = GetRelPoint(PosYLine1, 6, 138)
+		PosRel = GetRelPoint(PosYLine1, 38, 138)
+		PosMin = GetRelPoint(PosYLine1, 150, 138)
+		PosMax = GetRelPoint(PosYLine1, 174, 138)
+		PoshFE = GetRelPoint(PosYLine1, 200, 138)
+
+		PosTRMS = GetRelPoint(PosYLine2, 6, 138)
+		PosDC = GetRelPoint(PosYLine2, 40, 138)
+		PosAC = GetRelPoint(PosYLine2, 58, 138)
+		PosHold = GetRelPoint(PosYLine2, 80, 138)
+		PosDiode = GetRelPoint(PosYLine2, 87, 92)
+		PosCont = GetRelPoint(PosYLine2, 109, 92)
+		PosBatt = GetRelPoint(PosYLine2, 131, 92)
+		PosUSB = GetRelPoint(PosYLine2, 208, 138)
+
+		PosBigLcd = GetAbsPoint(2, 40)
+
+		Posn = GetAbsPoint(150, 48)
+		Posµ = GetAbsPoint(160, 48)
+		Posm = GetAbsPoint(170, 48)
+		PosMega = GetAbsPoint(182, 48)
+		Posk = GetAbsPoint(194, 48)
+		PosV = GetAbsPoint(150, 62)
+		PosA = GetAbsPoint(162, 62)
+		PosF = GetAbsPoint(174, 62)
+		PosOhmega = GetAbsPoint(186, 62)
+		PosHz = GetAbsPoint(200, 62)
+		PosDegreeC = GetAbsPoint(150, 76)
+		PosDegreeF = GetAbsPoint(168, 76)
+		PosPercent = GetAbsPoint(186, 76)
+
+		PosBar = GetAbsPoint(3, 84)
+	End Sub
+
 	Public Sub New()
 	End Sub
 
