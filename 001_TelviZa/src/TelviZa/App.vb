@@ -27,7 +27,7 @@ Namespace TelviZa
     Friend ReadOnly NS As String = GetType(App).Namespace
 
     ''' <summary>
-    ''' Dotted IPv4 address, e.g. 192.168.1.25.
+    ''' Dotted IPv4 address, e.g. 127.0.0.1.
     ''' </summary>
     Friend ReadOnly IpTest As New Regex("^(25[0-5]|2[0-4][0-9]|1[0-9][0-9]|[1-9]?[0-9])(\.(25[0-5]|2[0-4][0-9]|1[0-9][0-9]|[1-9]?[0-9])){3}$")
     ''' <summary>
