@@ -14,10 +14,7 @@ Namespace TelviZa.Core
 #Region "SetThreadExecutionState"
     <Flags()> _
     Friend Enum Execution_State As UInteger
-      None = 0
       System_Required = &H1UI
-      Display_Required = &H2UI
-      Away_Mode_Required = &H40UI
       Continuous = &H80000000UI
     End Enum
 #End Region
@@ -41,17 +38,6 @@ Namespace TelviZa.Core
 
     Friend Enum Product As Integer
       Undefined = &H0
-      Ultimate = &H1
-      Home_Basic = &H2
-      Home_Premium = &H3
-      Enterprise = &H4
-      Business = &H6
-      Standard_Server = &H7
-      Datacenter_Server = &H8
-      Enterprise_Server = &HA
-      Starter = &HB
-      Professional = &H30
-      Unlicensed = &HABCDABCD
     End Enum
 #End Region
 
@@ -74,10 +60,8 @@ Namespace TelviZa.Core
 
     <Flags()> _
     Friend Enum MIIM As Integer
-      STATE = &H1
       ID = &H2
       SUBMENU = &H4
-      CHECKMARKS = &H8
       TYPE = &H10
       DATA = &H20
     End Enum
@@ -96,7 +80,6 @@ Namespace TelviZa.Core
 
 #Region "Scroll bars"
     Friend Enum ScrollBar As Integer
-      Horizontal = 0
       Vertikal = 1
     End Enum
 #End Region
@@ -164,8 +147,6 @@ Namespace TelviZa.Core
       <PreserveSig()> Function IsDirty() As Integer
       Sub Load(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String, ByVal dwMode As Integer)
       Sub Save(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String, <MarshalAs(UnmanagedType.Bool)> ByVal fRemember As Boolean)
-      Sub SaveCompleted(<MarshalAs(UnmanagedType.LPWStr)> ByVal pszFileName As String)
-      Sub GetCurFile(<MarshalAs(UnmanagedType.LPWStr)> ByRef ppszFileName As String)
     End Interface
 #End Region
 
