@@ -47,8 +47,6 @@ Public Class AbortUninstallTests
         Settings.LastUser = "Tester"
         Settings.LastMail = "tester@localhost"
         Settings.DefaultDevice = "Meter"
-        Settings.LatestVersion = "9.9.9.9"
-        Settings.LastUpdateCheck = Date.Now
         Dim Batch As String = Path.Combine(Path.GetTempPath, "TelviZaUninstall.bat")
         File.Delete(Batch)
         Try
@@ -67,8 +65,6 @@ Public Class AbortUninstallTests
             Assert.Equal("", Settings.LastUser)
             Assert.Equal("", Settings.LastMail)
             Assert.Equal("", Settings.DefaultDevice)
-            Assert.Equal("", Settings.LatestVersion)
-            Assert.Equal(Date.MinValue, Settings.LastUpdateCheck)
             Assert.Equal(Id, Settings.InstallGUID)
             AssertRemoved(Location)
 

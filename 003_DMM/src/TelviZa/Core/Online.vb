@@ -23,12 +23,7 @@ Namespace TelviZa.Core
       Info.Add("Version   ", FileVersionInfo.GetVersionInfo(Asm.Location).FileVersion)
       Info.Add("InstallID ", Settings.InstallGUID.ToString("B"))
       Info.Add("OS        ", Environment.OSVersion.VersionString)
-      Info.Add("64Bit OS  ", Environment.Is64BitOperatingSystem.ToString())
       Info.Add("Runtime   ", OS.Runtime.ToString() & " " & Environment.Version.ToString())
-      Info.Add("Culture   ", Globalization.CultureInfo.CurrentCulture.Name)
-      Info.Add("UICulture ", Globalization.CultureInfo.CurrentUICulture.Name)
-      Info.Add("CPUs      ", Environment.ProcessorCount.ToString())
-      Info.Add("Date      ", Date.UtcNow.ToString("u", Globalization.CultureInfo.InvariantCulture))
       Return Info
     End Function
 
@@ -48,7 +43,6 @@ Namespace TelviZa.Core
       Request.Method = "POST"
       Request.ContentType = "application/x-www-form-urlencoded; charset=utf-8"
       Request.ContentLength = Data.Length
-      Request.Timeout = 30000
       Using Stream As IO.Stream = Request.GetRequestStream()
         Stream.Write(Data, 0, Data.Length)
       End Using
@@ -61,7 +55,7 @@ Namespace TelviZa.Core
 
     ''' <summary>
     ''' Asks the update server at Url for the newest version (reply "200 OK" and the version on
-    ''' the next line), remembers it in Settings and tells whether it is newer than this program.
+    ''' the next line) and tells whether it is newer than this program.
     ''' Any failure counts as "no update".
     ''' </summary>
     Friend Shared Function UpdateCheck(ByVal Url As String) As Boolean
@@ -69,8 +63,6 @@ Namespace TelviZa.Core
         Dim Reply As String = SendForm(GetSystemInfoCollection(), New Uri(Url))
         If Not Reply.StartsWith("200 OK", StringComparison.OrdinalIgnoreCase) Then Return False
         Dim Latest As New Version(Reply.Substring(6).Trim())
-        Settings.LatestVersion = Latest.ToString()
-        Settings.LastUpdateCheck = Date.Now
         Dim Own As New Version(FileVersionInfo.GetVersionInfo(Reflection.Assembly.GetExecutingAssembly().Location).FileVersion)
         Return Latest > Own
       Catch

@@ -34,11 +34,7 @@ Namespace TelviZa.Core
     End Function
 
     Private Shared Function GetInteger(ByVal Name As String, ByVal DefaultValue As Integer) As Integer
-      Dim Value As Object = GetValue(Name, DefaultValue)
-      If TypeOf Value Is Integer Then Return CInt(Value)
-      Dim Result As Integer
-      If Integer.TryParse(CStr(Value), Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, Result) Then Return Result
-      Return DefaultValue
+      Return CInt(GetValue(Name, DefaultValue))
     End Function
 #End Region
 
@@ -164,32 +160,6 @@ Namespace TelviZa.Core
       End Get
       Set(ByVal value As Keys)
         SetValue("TriggerKey", CInt(value), RegistryValueKind.DWord)
-      End Set
-    End Property
-
-    ''' <summary>
-    ''' Newest version the update server named at the last check; "" before the first one.
-    ''' </summary>
-    Friend Shared Property LatestVersion As String
-      Get
-        Return GetString("LatestVersion", "")
-      End Get
-      Set(ByVal value As String)
-        SetValue("LatestVersion", If(value, ""), RegistryValueKind.String)
-      End Set
-    End Property
-
-    ''' <summary>
-    ''' Time of the last successful update check; Date.MinValue before the first one.
-    ''' </summary>
-    Friend Shared Property LastUpdateCheck As Date
-      Get
-        Dim Result As Date
-        If Date.TryParse(GetString("LastUpdateCheck", ""), Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.RoundtripKind, Result) Then Return Result
-        Return Date.MinValue
-      End Get
-      Set(ByVal value As Date)
-        SetValue("LastUpdateCheck", value.ToString("o", Globalization.CultureInfo.InvariantCulture), RegistryValueKind.String)
       End Set
     End Property
 #End Region
