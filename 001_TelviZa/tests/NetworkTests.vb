@@ -80,6 +80,7 @@ Public Class NetworkTests
             AddHandler Client.FrameRecieved, Sub(s, e) Events.Add(e.Data)
             AddHandler Client.Disconnected, Sub(s, e) Events.Add("disconnected")
             AddHandler Client.DataLost, Sub(s, e) Events.Add(e.Missing)
+            Client.Start()
 
             Dim Item As Object = Nothing
             Assert.True(Events.TryTake(Item, Wait))
@@ -123,6 +124,7 @@ Public Class NetworkTests
         Try
             AddHandler Client.DataLost, Sub(s, e) Lost.Add(e.Missing)
             AddHandler Client.FrameRecieved, Sub(s, e) Frames.Add(e.Data)
+            Client.Start()
             Using Remote As TcpClient = Listener.AcceptTcpClient()
                 Dim S As NetworkStream = Remote.GetStream
                 DataPacket.FromStore(4, New List(Of DataStore.DataEntry)).WriteTo(S)

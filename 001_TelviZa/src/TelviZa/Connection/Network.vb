@@ -22,6 +22,7 @@ Namespace TelviZa.Connection
       ' RemoveHandler in DoDisconnect. Otherwise this connection stays referenced and keeps
       ' forwarding progress.
       AddHandler Global.TelviZa.Network.DataPacket.OnProgressChanged, AddressOf DataPacket_OnProgressChanged
+      Client.Start()
     End Sub
     Protected Overrides Sub DoDisconnect()
       RemoveHandler Global.TelviZa.Network.DataPacket.OnProgressChanged, AddressOf DataPacket_OnProgressChanged

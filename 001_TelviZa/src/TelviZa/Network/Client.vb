@@ -17,6 +17,7 @@ Namespace TelviZa.Network
     Friend Event DataLost(ByVal sender As Object, ByVal e As DataLostEventArgs)
 
     Private ReadOnly Tcp As TcpClient
+    Private ReadOnly Reader As New Thread(AddressOf ReadLoop)
     Private Closing As Boolean
 
     ''' <summary>
@@ -24,8 +25,13 @@ Namespace TelviZa.Network
     ''' </summary>
     Friend Sub New(ByVal Server As String, ByVal Port As Integer)
       Tcp = New TcpClient(Server, Port)
-      Dim Reader As New Thread(AddressOf ReadLoop)
       Reader.IsBackground = True
+    End Sub
+
+    ''' <summary>
+    ''' Starts reading once the handlers are attached, so the store that follows at once is not lost.
+    ''' </summary>
+    Friend Sub Start()
       Reader.Start()
     End Sub
 
