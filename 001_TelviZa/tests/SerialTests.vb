@@ -178,6 +178,8 @@ Public Class SerialTests
             Assert.IsType(Of TelviZa_4390)(Frame)
             Assert.True(Frame.Primary.IsSet)
             Assert.InRange(Frame.Primary.UnitValue, 1.0, 2.0)
+            ' The LCDs show RawValue's digits, padded to five, with the point DecimalPos digits in.
+            Assert.Equal(Frame.Primary.Value, Frame.Primary.RawValue / 10 ^ (5 - Frame.Primary.DecimalPos), 3)
         Finally
             Link.Dispose()
             App.Connection = Nothing

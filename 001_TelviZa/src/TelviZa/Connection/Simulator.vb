@@ -47,8 +47,10 @@ Namespace TelviZa.Connection
 			Frame.DC = True
 			Frame.Primary.Value = Value
 			Frame.Primary.UnitValue = Value
-			Frame.Primary.RawValue = CLng(Value * 1000)
-			Frame.Primary.DecimalPos = 3
+			' The LCDs put the point DecimalPos digits from the left of RawValue, padded to four or
+			' five digits: five digits with one before the point read right on both.
+			Frame.Primary.RawValue = CLng(Value * 10000)
+			Frame.Primary.DecimalPos = 1
 			Frame.Primary.Unit = "V"
 			Frame.Primary.Range = String.Empty
 			Frame.Primary.IsSet = True
