@@ -92,7 +92,7 @@ Namespace TelviZa.Connection
 		''' <summary>
 		''' The port a server offers this connection's data on, shown by the start server dialog.
 		''' </summary>
-		Friend Property Port() As Integer = 3775
+		Friend ReadOnly Property Port() As Integer = 3775
 #End Region
 
 #Region "For the links"
