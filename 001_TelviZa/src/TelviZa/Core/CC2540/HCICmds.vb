@@ -141,10 +141,8 @@ Namespace TelviZa.Core.CC2540
     GAP_DeviceDiscoveryDone = &H601
     GAP_LinkEstablished = &H605
     GAP_LinkTerminated = &H606
-    GAP_DeviceInformation = &H60D
     GAP_HCI_ExtentionCommandStatus = &H67F
     ATT_ReadByTypeRsp = &H509
-    ATT_WriteRsp = &H513
     ATT_HandleValueNotification = &H51B
   End Enum
 End Namespace
