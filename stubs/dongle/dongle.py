@@ -23,7 +23,6 @@ import time
 import tty
 
 METER_ADDR = bytes([0x11, 0x22, 0x33, 0x44, 0x55, 0x66])
-METER_NAME = b"BLE meter"
 CONN_HANDLE = 0x0000
 NOTIFY_VALUE_HANDLE = 0x000C   # the meter's notifying characteristic; its CCCD is the next handle
 
@@ -65,8 +64,6 @@ class Dongle:
             if self.no_meter:                      # the scan ends without finding anything
                 self.event(0x0601, 0, bytes([0]))
                 return
-            adv = bytes([len(METER_NAME) + 1, 0x09]) + METER_NAME
-            self.event(0x060D, 0, bytes([0x00, 0x00]) + METER_ADDR + bytes([0xC4, len(adv)]) + adv)
             self.event(0x0601, 0, bytes([1, 0x00, 0x00]) + METER_ADDR)
         elif opcode == 0xFE09:                     # GAP_EstablishLinkRequest
             self.command_status(opcode)
@@ -86,7 +83,6 @@ class Dongle:
             self.command_status(opcode)
             handle = struct.unpack("<H", params[2:4])[0]
             value = params[4:]
-            self.event(0x0513, 0, struct.pack("<HB", CONN_HANDLE, 0))
             if handle == NOTIFY_VALUE_HANDLE + 1 and value[:1] == b"\x01" and self.linked and not self.notifying:
                 self.notifying = True
                 threading.Thread(target=self.notify_loop, daemon=True).start()
@@ -150,10 +146,8 @@ def main():
     packets = [bytes.fromhex(p) for p in args.packet]
     fd = os.open(args.port, os.O_RDWR | os.O_NOCTTY)
     if os.isatty(fd):
-        tty.setraw(fd)
-        attrs = termios.tcgetattr(fd)
-        attrs[3] &= ~termios.ECHO
-        termios.tcsetattr(fd, termios.TCSANOW, attrs)
+        # At once, not after a flush: what the program sent before the stand-in started stays.
+        tty.setraw(fd, termios.TCSANOW)
     Dongle(fd, packets, args.interval, args.verbose, args.no_meter).run()
 
 
