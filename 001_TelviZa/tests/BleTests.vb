@@ -39,7 +39,6 @@ Public Class BleTests
             AddHandler Stand.ErrorDataReceived, Sub(S, E) If E.Data IsNot Nothing Then Log.Add(E.Data)
             Stand.Start()
             Stand.BeginErrorReadLine()
-            Threading.Thread.Sleep(300)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose

@@ -19,8 +19,8 @@ Serial (the program opens /dev/ttyUSB9, which Mono's port list shows; the stand-
 UDP (the program's connection string is UDP://HOST:PORT, e.g. /NETCONNECT UDP://127.0.0.2:1200; the
 program binds the same port on every address and Mono shares it; replies go to the sender):
   python3 stubs/meter/meter.py --udp 127.0.0.2:1200 --on-read --line "+1.345 V DC 00"
---text sends a packet given as text as it is (no CR LF added); --bad sends 10 bytes nothing
-decodes (for the unknown-data path); -v logs commands and packets to stderr; --log-dir DIR writes
+A packet nothing decodes (for the unknown-data path) is given with --hex like any other.
+-v logs commands and packets to stderr; --log-dir DIR writes
 the 4075 logger's file (LOG<time>.TXT, for File > Open, device log) into DIR at MEM:STOP/MMEM:STOP; --conf
 "Resistance OHM=+9.200 OHM" sends that line instead while the function is Resistance (CONF:RES).
 """
@@ -164,9 +164,9 @@ class Meter:
                 self.command(line.decode("latin-1").strip())
         return pending
 
-    def pace(self, stop):
+    def pace(self):
         """Sends one packet per interval while READ: (or no --on-read) allows it."""
-        while not stop.is_set():
+        while True:
             with self.lock:
                 go = self.to_send != 0
                 if self.to_send > 0:
@@ -180,16 +180,23 @@ class Meter:
                     self.send(packet)
                 except OSError as ex:
                     self.log("send failed: %s" % ex)
-            stop.wait(self.interval)
+            time.sleep(self.interval)
 
 
 def packets_from(args):
     packets = [bytes.fromhex(h.replace(" ", "")) for h in args.hex or []]
     packets += [(t + "\r\n").encode("latin-1") for t in args.line or []]
-    packets += [t.encode("latin-1").decode("unicode_escape").encode("latin-1") for t in args.text or []]
-    if args.bad:
-        packets.append(bytes([0x55] * 10))
     return packets
+
+
+def start(args, send):
+    """The meter with its packets and its --conf and --log-dir settings, sending at its pace."""
+    meter = Meter(send, packets_from(args), args.interval, args.on_read, args.verbose)
+    meter.log_dir = args.log_dir
+    for item in args.conf:
+        meter.by_config.setdefault(item.split("=", 1)[0], []).append((item.split("=", 1)[1] + "\r\n").encode("latin-1"))
+    threading.Thread(target=meter.pace, daemon=True).start()
+    return meter
 
 
 def main():
@@ -199,8 +206,6 @@ def main():
     where.add_argument("--udp", help="HOST:PORT to listen on")
     parser.add_argument("--hex", action="append", help="a packet as hex bytes")
     parser.add_argument("--line", action="append", help="a packet as a text line (CR LF added)")
-    parser.add_argument("--text", action="append", help="a packet as text with \\r \\n escapes")
-    parser.add_argument("--bad", action="store_true", help="add a packet nothing decodes")
     parser.add_argument("--interval", type=float, default=0.5, help="seconds between packets")
     parser.add_argument("--on-read", action="store_true", help="send only as READ: asks")
     parser.add_argument("--conf", action="append", default=[],
@@ -208,20 +213,12 @@ def main():
     parser.add_argument("--log-dir", help="folder (the meter's SD card) for the logger's file, written at STOP")
     parser.add_argument("-v", "--verbose", action="store_true")
     args = parser.parse_args()
-    packets = packets_from(args)
-    stop = threading.Event()
 
     if args.serial:
         fd = os.open(args.serial, os.O_RDWR | os.O_NOCTTY)
-        tty.setraw(fd)
-        attrs = termios.tcgetattr(fd)
-        attrs[3] &= ~termios.ECHO
-        termios.tcsetattr(fd, termios.TCSANOW, attrs)
-        meter = Meter(lambda b: os.write(fd, b), packets, args.interval, args.on_read, args.verbose)
-        meter.log_dir = args.log_dir
-        for item in args.conf:
-            meter.by_config.setdefault(item.split("=", 1)[0], []).append((item.split("=", 1)[1] + "\r\n").encode("latin-1"))
-        threading.Thread(target=meter.pace, args=(stop,), daemon=True).start()
+        # At once, not after a flush: what the program sent before the stand-in started stays.
+        tty.setraw(fd, termios.TCSANOW)
+        meter = start(args, lambda b: os.write(fd, b))
         pending = b""
         while True:
             try:
@@ -245,11 +242,7 @@ def main():
             if peer[0] is not None:
                 sock.sendto(b, peer[0])
 
-        meter = Meter(send, packets, args.interval, args.on_read, args.verbose)
-        meter.log_dir = args.log_dir
-        for item in args.conf:
-            meter.by_config.setdefault(item.split("=", 1)[0], []).append((item.split("=", 1)[1] + "\r\n").encode("latin-1"))
-        threading.Thread(target=meter.pace, args=(stop,), daemon=True).start()
+        meter = start(args, send)
         while True:
             data, peer[0] = sock.recvfrom(4096)
             meter.received(data, b"")
