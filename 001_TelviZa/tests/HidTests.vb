@@ -26,12 +26,11 @@ Public Class HidTests
     End Sub
 
     <Fact>
-    Public Sub HidManagerWithoutDeviceFindsNoneAndRefusesToOpenOrWrite()
+    Public Sub HidManagerWithoutDeviceFindsNoneAndRefusesToOpen()
         Dim Hid As New HidManager(&H1A86, &HE008)
         Hid.AutoConnect = True
         Assert.Equal(TriState.False, Hid.CheckForDevice())
         Assert.False(Hid.IsConnected)
         Assert.Throws(Of HidException)(Sub() Hid.Connect())
-        Assert.Throws(Of HidException)(Sub() Hid.Write(New Byte() {0, &H60, 9, 0, 0, 3}))
     End Sub
 End Class

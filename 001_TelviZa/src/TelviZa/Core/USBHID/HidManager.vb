@@ -84,7 +84,6 @@ Namespace TelviZa.Core.USBHID
     ''' takes the data as a feature report.
     ''' </summary>
     Friend Sub Write(ByVal Data As Byte())
-      If Not IsConnected Then Throw New HidException("The HID device is not connected.")
       Try
         If Device.GetMaxOutputReportLength > 0 Then
           Stream.Write(Pad(Data, Device.GetMaxOutputReportLength))
@@ -104,12 +103,7 @@ Namespace TelviZa.Core.USBHID
     End Function
 
     Private Function FindDevice() As HidDevice
-      Try
-        Return DeviceList.Local.GetHidDevices(VendorID, ProductID).FirstOrDefault
-      Catch ex As DllNotFoundException
-        ' No HID layer on this system: no device.
-        Return Nothing
-      End Try
+      Return DeviceList.Local.GetHidDevices(VendorID, ProductID).FirstOrDefault
     End Function
 
     Private Shared Function ExclusiveConfig() As OpenConfiguration
