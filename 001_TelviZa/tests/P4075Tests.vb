@@ -33,7 +33,10 @@ Public Class P4075Tests
             Dim Port As Integer = New Random().Next(20000, 40000)
             Stand = Process.Start(New ProcessStartInfo("python3", """" & Path.Combine(StubsFolder, "meter", "meter.py") & """ --udp 127.0.0.2:" & Port &
                 " --on-read --interval 0.2 --line ""+1.345 V DC 00"" --conf ""Resistance OHM=+9.200 OHM"" --log-dir " & LogDir) With {.UseShellExecute = False})
-            Threading.Thread.Sleep(500)
+            Dim Until As Date = Date.Now.Add(Wait)
+            Do Until Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties.GetActiveUdpListeners.Any(Function(E) E.Port = Port) OrElse Date.Now > Until
+                Threading.Thread.Sleep(50)
+            Loop
             Device = New TelviZa_4075(New Byte() {})
             App.Device = Device
             Link = New UdpNet(Nothing)
