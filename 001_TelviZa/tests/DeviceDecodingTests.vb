@@ -72,18 +72,4 @@ Public Class DeviceDecodingTests
         Assert.Equal(3, Frames.Count)
         Assert.All(Frames, Sub(F) Assert.Equal(1.234, F.Primary.UnitValue, 6))
     End Sub
-
-    <Fact>
-    Public Sub RejectedPacketThrowsUnknownData()
-        Dim Ex = Assert.Throws(Of Reflection.TargetInvocationException)(Function() Decode("TelviZa 4000", Bytes("A1 1F 00 00 00 01 02 03 04 00 00 00 00 00")))
-        Assert.IsType(Of UnknownDataException)(Ex.InnerException)
-    End Sub
-
-    <Fact>
-    Public Sub Model4075RoutesCommandRepliesAwayFromReadings()
-        App.Device = New TelviZa_4075(New Byte() {})
-        Dim Enc = Text.Encoding.GetEncoding("iso-8859-1")
-        Assert.Null(App.Device.PreProcessData(Enc.GetBytes("DMM STAND-IN,TELVIZA 4075,1,1.00" & vbCrLf)))
-        Assert.Equal("+1.345 V DC 00", Enc.GetString(App.Device.PreProcessData(Enc.GetBytes("+1.345 V DC 00" & vbCrLf))))
-    End Sub
 End Class

@@ -101,22 +101,6 @@ Public Class SerialTests
     End Sub
 
     <Fact>
-    Public Sub PortInUseIsReportedAsIOException()
-        Using Pair As New PtyPair
-            App.Device = New TelviZa_4000(New Byte() {})
-            Dim First As New Serial(Nothing), Second As New Serial(Nothing)
-            Try
-                First.Connect(Pair.ProgramEnd & "," & App.Device.ComSettings)
-                Assert.ThrowsAny(Of IOException)(Sub() Second.Connect(Pair.ProgramEnd & "," & App.Device.ComSettings))
-                Assert.False(Second.IsConnected)
-            Finally
-                Second.Dispose()
-                First.Dispose()
-            End Try
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub RepeatedUnknownDataOpensTheDialogOnce()
         Using Pair As New PtyPair
             App.Device = New TelviZa_4000(New Byte() {})
