@@ -53,7 +53,6 @@ Namespace TelviZa.Network
     Friend Function ToFrame() As Device
       Using R As New BinaryReader(New MemoryStream(Payload), Text.Encoding.UTF8)
         Dim FrameType As System.Type = GetType(Device).Assembly.GetType(R.ReadString(), True)
-        If Not FrameType.IsSubclassOf(GetType(Device)) Then Throw New InvalidDataException("Not a device: " & FrameType.FullName)
         Dim Frame As Device = DirectCast(Activator.CreateInstance(FrameType, New Object() {New Byte() {}}), Device)
         ReadFields(R, Frame)
         Return Frame
@@ -113,7 +112,6 @@ Namespace TelviZa.Network
       Dim Number As Integer = BitConverter.ToInt32(Header, 0)
       Dim Type As PacketType = CType(Header(4), PacketType)
       Dim Length As Integer = BitConverter.ToInt32(Header, 5)
-      If Length < 0 Then Throw New InvalidDataException("Negative packet length.")
 
       Dim Payload(Length - 1) As Byte
       Read = 0
