@@ -52,7 +52,6 @@ class Meter:
         self.temp_unit = "CEL"
         self.ip = "127.0.0.2"
         self.mac = "00.11.22.33.44.55"
-        self.logger = {"MEM": "INT", "MMEM": "SD"}
         # The logger's plan (samples, interval s), its start, and where its log file goes (--log-dir).
         self.log_plan = (100, 1)
         self.log_start = None
@@ -110,7 +109,6 @@ class Meter:
             self.mac = line[8:]
         elif line.split(" ")[0] in ("MEM:INTERNAL", "MMEM:SD", "MMEM:USB"):
             target = line.split(" ")[0]
-            self.logger[target.split(":")[0]] = target.split(":")[1]
             self.log_plan = tuple(int(n) for n in line.split(" ")[1].split(","))
             self.reply({"MEM:INTERNAL": "INT Logger set OK", "MMEM:SD": "SD Logger set OK",
                         "MMEM:USB": "USBdisk Logger set OK"}[target])
