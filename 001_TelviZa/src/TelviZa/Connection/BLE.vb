@@ -50,14 +50,8 @@ Namespace TelviZa.Connection
       RaiseDisconnected()
     End Sub
     Private Sub HandleRxDataEvent(ByVal sender As Object, ByVal e As Global.TelviZa.Core.CC2540.halCC2540.eventRxDataEventArgs) Handles halCC2540.eventRxData
-      Dim Buffer() As Byte = Nothing
-      ' A Nothing result from PreProcessData means no reading is built or reported for this data.
-      Buffer = App.Device.PreProcessData(e.Data)
-      If Buffer Is Nothing Then Exit Sub
-      ' The buffer is the only constructor argument, and the result must be a Devices.Device or
-      ' CType throws.
-      Dim PacketDevice As Devices.Device = CType(FrameConstructor.Invoke(New Object() {Buffer}), Devices.Device)
-      OnDataRecieved(PacketDevice)
+      ' Decoded as the serial link decodes, which also reports data the device rejects.
+      Decode(e.Data)
     End Sub
 
   End Class

@@ -158,14 +158,18 @@ Namespace TelviZa.Connection
 			Return Data
 		End Function
 
+		Friend Overridable Sub HandleDataReceived()
+			Decode(ReadExisting())
+		End Sub
+
 		''' <summary>
 		''' Runs on the reader thread: the device collects the bytes into a packet, and a complete
 		''' packet becomes a frame of the device's type.
 		''' </summary>
-		Friend Overridable Sub HandleDataReceived()
+		Protected Sub Decode(ByVal Data As Byte())
 			Dim RawData As Byte() = Nothing
 			Try
-				RawData = App.Device.PreProcessData(ReadExisting())
+				RawData = App.Device.PreProcessData(Data)
 				' Nothing from PreProcessData means no packet is complete yet.
 				If RawData Is Nothing Then Exit Sub
 				Dim Frame = CType(FrameConstructor.Invoke(New Object() {RawData}), Devices.Device)
