@@ -71,7 +71,8 @@ Public Class BleTests
             ' Dispose asks the dongle to end the link (GAP_TerminateLinkRequest).
             Dim Terminated As Boolean
             Dim Line As String = Nothing
-            Do While Not Terminated AndAlso Stand.Log.TryTake(Line, Wait)
+            Dim Until As Date = Date.Now.Add(Wait)
+            Do While Not Terminated AndAlso Date.Now < Until AndAlso Stand.Log.TryTake(Line, Wait)
                 Terminated = Line.StartsWith("<- FE0A", StringComparison.Ordinal)
             Loop
             Assert.True(Terminated, "no GAP_TerminateLinkRequest")
