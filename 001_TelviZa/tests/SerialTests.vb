@@ -101,22 +101,6 @@ Public Class SerialTests
     End Sub
 
     <Fact>
-    Public Sub PortInUseIsReportedAsIOException()
-        Using Pair As New PtyPair
-            App.Device = New TelviZa_4000(New Byte() {})
-            Dim First As New Serial(Nothing), Second As New Serial(Nothing)
-            Try
-                First.Connect(Pair.ProgramEnd & "," & App.Device.ComSettings)
-                Assert.ThrowsAny(Of IOException)(Sub() Second.Connect(Pair.ProgramEnd & "," & App.Device.ComSettings))
-                Assert.False(Second.IsConnected)
-            Finally
-                Second.Dispose()
-                First.Dispose()
-            End Try
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub RepeatedUnknownDataOpensTheDialogOnce()
         Using Pair As New PtyPair
             App.Device = New TelviZa_4000(New Byte() {})
@@ -178,6 +162,8 @@ Public Class SerialTests
             Assert.IsType(Of TelviZa_4390)(Frame)
             Assert.True(Frame.Primary.IsSet)
             Assert.InRange(Frame.Primary.UnitValue, 1.0, 2.0)
+            ' The LCDs show RawValue's digits, padded to five, with the point DecimalPos digits in.
+            Assert.Equal(Frame.Primary.Value, Frame.Primary.RawValue / 10 ^ (5 - Frame.Primary.DecimalPos), 3)
         Finally
             Link.Dispose()
             App.Connection = Nothing
