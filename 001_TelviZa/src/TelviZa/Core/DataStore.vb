@@ -205,8 +205,8 @@ Namespace TelviZa.Core
     End Function
 
     ''' <summary>
-    ''' A value in base units with the prefix that fits its size, rounded to 10^Digits of that
-    ''' prefix (-3: three decimals). Example: 0.0125 V gives "12.500 mV". NaN gives "-.---".
+    ''' A value in base units with the prefix that fits its size and -Digits decimals (every
+    ''' caller gives -3: three decimals). Example: 0.0125 V gives "12.500 mV". NaN gives "-.---".
     ''' </summary>
     Friend Shared Function UnitValueToString(ByVal UnitValue As Double, ByVal Unit As String, ByVal Digits As Integer) As String
       If Double.IsNaN(UnitValue) Then Return "-.---"
@@ -216,13 +216,7 @@ Namespace TelviZa.Core
       If UnitValue <> 0 Then Exp = CInt(Math.Floor(Math.Log10(Math.Abs(UnitValue)) / 3)) * 3
       Exp = Math.Max(-9, Math.Min(9, Exp))
       Dim Scaled As Double = UnitValue / Math.Pow(10, Exp)
-      Dim Text As String
-      If Digits < 0 Then
-        Text = Scaled.ToString("F" & (-Digits).ToString(App.ICul), App.SCul)
-      Else
-        Text = (Math.Round(Scaled / Math.Pow(10, Digits)) * Math.Pow(10, Digits)).ToString("F0", App.SCul)
-      End If
-      Return Text & " " & Prefixes(Exp \ 3 + 3) & Unit
+      Return Scaled.ToString("F" & (-Digits).ToString(App.ICul), App.SCul) & " " & Prefixes(Exp \ 3 + 3) & Unit
     End Function
 #End Region
 
