@@ -91,7 +91,6 @@ Namespace TelviZa.UI
         ''' Sending is the validation: the dialog stays open when it fails.
         ''' </summary>
         Protected Overrides Function OnValidate() As Boolean
-            If txtFeedback.Text.Trim.Length = 0 Then Return False
             Try
                 Dim Response As String = Send()
                 ' Any reply not starting with "200 OK" is a failure.
