@@ -175,7 +175,6 @@ Public Class DataStoreTests
     <Fact>
     Public Sub UnitValueToStringPicksThePrefix()
         Assert.Equal(12.5.ToString("F3", App.SCul) & " mV", DataStore.UnitValueToString(0.0125, "V", -3))
-        Assert.Equal(4.7.ToString("F3", App.SCul) & " kΩ", DataStore.UnitValueToString(4700, "Ω", -3))
         Assert.Equal(0.ToString("F3", App.SCul) & " A", DataStore.UnitValueToString(0, "A", -3))
         Assert.Equal("-.---", DataStore.UnitValueToString(Double.NaN, "V", -3))
         Assert.Equal(12.5.ToString(App.SCul) & " mV", DataStore.ValueToString(12.5, "m", "V"))

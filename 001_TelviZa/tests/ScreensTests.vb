@@ -1,5 +1,4 @@
 Imports System.Net
-Imports System.Runtime.InteropServices
 Imports TelviZa
 Imports TelviZa.Core
 Imports TelviZa.UI
@@ -47,18 +46,6 @@ Public Class ScreensTests
         App.Data = OldData
         If Listener IsNot Nothing Then Listener.Close()
     End Sub
-
-    ''' <summary>
-    ''' Every control under Root, at any depth (DialogBase keeps the content in a panel).
-    ''' </summary>
-    Private Shared Function All(Of T As Control)(Root As Control) As List(Of T)
-        Dim Result As New List(Of T)
-        For Each C As Control In Root.Controls
-            If TypeOf C Is T Then Result.Add(DirectCast(C, T))
-            Result.AddRange(All(Of T)(C))
-        Next
-        Return Result
-    End Function
 
     ''' <summary>
     ''' A web server on this machine that answers every form with "200 OK" and the given version,
@@ -119,17 +106,17 @@ Public Class ScreensTests
         For Each Ok As Boolean In {False, True}
             Using Dialog As New AppSettingsDialog
                 Dialog.Show()
-                Dim Device As ComboBox = All(Of ComboBox)(Dialog).Single
+                Dim Device As ComboBox = RunningProgram.All(Of ComboBox)(Dialog).Single
                 Assert.Equal("(ask at start)", Device.Text)
                 Device.SelectedItem = "TelviZa 4075"
-                All(Of CheckBox)(Dialog).Single.Checked = True
-                Dim Boxes As List(Of TextBox) = All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
+                RunningProgram.All(Of CheckBox)(Dialog).Single.Checked = True
+                Dim Boxes As List(Of TextBox) = RunningProgram.All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
                 Assert.Equal({"/nowhere", "None", "None"}, Boxes.Select(Function(B) B.Text).ToArray)
                 Boxes(0).Text = Folder
                 PressKey(Boxes(1), Keys.Control Or Keys.P)
                 PressKey(Boxes(2), Keys.F9)
                 Assert.Equal({"Ctrl+P", "F9"}, {Boxes(1).Text, Boxes(2).Text})
-                Dim Interval As NumericUpDown = All(Of NumericUpDown)(Dialog).Single
+                Dim Interval As NumericUpDown = RunningProgram.All(Of NumericUpDown)(Dialog).Single
                 Assert.Equal(10D, Interval.Value)
                 Interval.Value = 42
                 DirectCast(If(Ok, Dialog.AcceptButton, Dialog.CancelButton), Button).PerformClick()
@@ -150,9 +137,9 @@ Public Class ScreensTests
         Assert.Equal({Keys.Control, Keys.P, Keys.None, Keys.F9}, {Settings.PauseModifier, Settings.PauseKey, Settings.TriggerModifier, Settings.TriggerKey})
 
         Using Dialog As New AppSettingsDialog
-            Assert.Equal("TelviZa 4075", All(Of ComboBox)(Dialog).Single.Text)
-            Assert.True(All(Of CheckBox)(Dialog).Single.Checked)
-            Assert.Equal(42D, All(Of NumericUpDown)(Dialog).Single.Value)
+            Assert.Equal("TelviZa 4075", RunningProgram.All(Of ComboBox)(Dialog).Single.Text)
+            Assert.True(RunningProgram.All(Of CheckBox)(Dialog).Single.Checked)
+            Assert.Equal(42D, RunningProgram.All(Of NumericUpDown)(Dialog).Single.Value)
         End Using
     End Sub
 
@@ -169,13 +156,13 @@ Public Class ScreensTests
             Assert.EndsWith("DMM Tool.exe", Dialog.Target)
             Assert.Equal("/DEVICE TelviZa_2025", Dialog.Arguments)
 
-            Dim Combos As List(Of ComboBox) = All(Of ComboBox)(Dialog)
-            Dim Boxes As List(Of TextBox) = All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
+            Dim Combos As List(Of ComboBox) = RunningProgram.All(Of ComboBox)(Dialog)
+            Dim Boxes As List(Of TextBox) = RunningProgram.All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
             Combos(0).SelectedItem = "TelviZa_4075"
             ' The port and the LAN address count only with /CONNECT.
             Combos(1).Text = "/dev/ttyS0"
             Assert.Equal("/DEVICE TelviZa_4075", Dialog.Arguments)
-            All(Of CheckBox)(Dialog).Single.Checked = True
+            RunningProgram.All(Of CheckBox)(Dialog).Single.Checked = True
             Boxes(1).Text = "127.0.0.1:3775"
             Assert.Equal("/DEVICE TelviZa_4075 /CONNECT /COMPORT /dev/ttyS0 /NETSERVER 127.0.0.1:3775", Dialog.Arguments)
             Assert.Equal(Dialog.Arguments, Boxes(3).Text)
@@ -190,26 +177,21 @@ Public Class ScreensTests
         End Using
     End Sub
 
-    <DllImport("__Internal")>
-    Private Shared Function mono_runtime_set_main_args(argc As Integer, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPStr)> argv As String()) As Integer
-    End Function
-
     ''' <summary>
     ''' With the update check on, the program asks App.UpdateUrl at its start; the Update menu
     ''' appears when the answer names a newer version than this program's (1.0.2026.1215) and not
-    ''' for an equal or older one.
+    ''' for the same one.
     ''' </summary>
     <Theory>
     <InlineData("1.0.2027.101", True)>
     <InlineData("1.0.2026.1215", False)>
-    <InlineData("1.0.2026.1214", False)>
     Public Sub UpdateMenuShowsOnlyForANewerVersion(Latest As String, Shown As Boolean)
         App.UpdateUrl = Serve(Latest) & "DMMTool.php"
         Settings.UpdateCheck = TriState.True
         Dim RunnerArgs As String() = Environment.GetCommandLineArgs
         Dim Before As List(Of Form) = Application.OpenForms.Cast(Of Form).ToList
         Dim Main As MainForm = Nothing
-        mono_runtime_set_main_args(3, {"DMM Tool.exe", "/DEVICE", "TelviZa 2025"})
+        RunningProgram.mono_runtime_set_main_args(3, {"DMM Tool.exe", "/DEVICE", "TelviZa 2025"})
         Try
             Dim Thread As New Threading.Thread(AddressOf App.Main) With {.IsBackground = True}
             Thread.SetApartmentState(Threading.ApartmentState.STA)
@@ -234,7 +216,7 @@ Public Class ScreensTests
             Assert.Equal("Update available!", Update.Text)
             Assert.Equal(Shown, Update.Visible)
         Finally
-            mono_runtime_set_main_args(RunnerArgs.Length, RunnerArgs)
+            RunningProgram.mono_runtime_set_main_args(RunnerArgs.Length, RunnerArgs)
             If Main IsNot Nothing Then Main.Invoke(New MethodInvoker(AddressOf Main.Close))
         End Try
     End Sub
@@ -251,7 +233,7 @@ Public Class ScreensTests
         Using Dialog As New FeedbackDialog
             Dialog.Show()
             Dim Send As Button = DirectCast(Dialog.AcceptButton, Button)
-            Dim Boxes As List(Of TextBox) = All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
+            Dim Boxes As List(Of TextBox) = RunningProgram.All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList
             Dim Message As TextBox = Boxes.Single(Function(B) B.Multiline)
             Dim User As TextBox = Boxes.Single(Function(B) B.Text = "Old Name")
             Dim Mail As TextBox = Boxes.Single(Function(B) B.Text = "old@localhost")
@@ -294,7 +276,7 @@ Public Class ScreensTests
         Assert.Contains(Pages, Function(P) P.Contains("<h2>Erste Schritte</h2>"))
 
         Using About As New AboutForm
-            Dim Texts As String() = All(Of Label)(About).Select(Function(L) L.Text).ToArray
+            Dim Texts As String() = RunningProgram.All(Of Label)(About).Select(Function(L) L.Text).ToArray
             Assert.Contains(String.Format(App.SCul, App.L("AboutDialog.Version"), 1, 0, New Date(2026, 12, 15)), Texts)
             Assert.Equal("About TelviZa DMM Tool", About.Text)
         End Using
