@@ -33,15 +33,6 @@ Public Class DialogBaseTests
         End Function
     End Class
 
-    Private Shared Function All(Of T As Control)(Root As Control) As List(Of T)
-        Dim Result As New List(Of T)
-        For Each C As Control In Root.Controls
-            If TypeOf C Is T Then Result.Add(DirectCast(C, T))
-            Result.AddRange(All(Of T)(C))
-        Next
-        Return Result
-    End Function
-
     Private Shared Function Frame(Value As Double, Range As String, UnitValue As Double) As Devices.Device
         Dim Device As New Devices.TelviZa_2025(New Byte() {})
         Device.Primary = New Devices.ValueData With {.Value = Value, .Range = Range, .Unit = "V", .UnitValue = UnitValue, .IsSet = True}
@@ -70,11 +61,11 @@ Public Class DialogBaseTests
         Using Dialog As New AlertDialog
             Dialog.Show()
             Dim First As String = DataStore.ValueToString(12.5, "m", "V")
-            Assert.True(PumpUntil(Function() All(Of Label)(Dialog).Any(Function(L) L.Text = First)), "no " & First)
+            Assert.True(PumpUntil(Function() RunningProgram.All(Of Label)(Dialog).Any(Function(L) L.Text = First)), "no " & First)
 
             App.LastFrame = Frame(-3, "", -3)
             Dim Second As String = DataStore.ValueToString(-3, "", "V")
-            Assert.True(PumpUntil(Function() All(Of Label)(Dialog).Any(Function(L) L.Text = Second)), "no " & Second)
+            Assert.True(PumpUntil(Function() RunningProgram.All(Of Label)(Dialog).Any(Function(L) L.Text = Second)), "no " & Second)
         End Using
     End Sub
 
@@ -87,7 +78,7 @@ Public Class DialogBaseTests
         Using Dialog As New CheckedDialog
             Dialog.Show()
             Application.DoEvents()
-            Dim Ok As Button = All(Of Button)(Dialog).Single(Function(B) B.Text = App.L("TriggerDialogs.Ok"))
+            Dim Ok As Button = RunningProgram.All(Of Button)(Dialog).Single(Function(B) B.Text = App.L("TriggerDialogs.Ok"))
 
             Ok.PerformClick()
             Application.DoEvents()

@@ -1,5 +1,4 @@
 Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports TelviZa
 Imports TelviZa.UI
 
@@ -12,14 +11,6 @@ Imports TelviZa.UI
 Public Class StartTests
     Implements IDisposable
 
-    ''' <summary>
-    ''' Sets what Environment.GetCommandLineArgs returns (Mono runtime, exported by the mono
-    ''' executable).
-    ''' </summary>
-    <DllImport("__Internal")>
-    Private Shared Function mono_runtime_set_main_args(argc As Integer, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPStr)> argv As String()) As Integer
-    End Function
-
     Private ReadOnly RunnerArgs As String() = Environment.GetCommandLineArgs
     Private ReadOnly OldDevice As Devices.Device = App.Device
     Private ReadOnly OldData As Core.DataStore = App.Data
@@ -30,12 +21,12 @@ Public Class StartTests
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Try
-            For Each F As Form In OpenForms().Except(Before)
+            For Each F As Form In RunningProgram.OpenForms().Except(Before)
                 If F IsNot Main Then F.Invoke(New MethodInvoker(AddressOf F.Close))
             Next
             If Main IsNot Nothing AndAlso Not Main.IsDisposed Then Main.Invoke(New MethodInvoker(AddressOf Main.Close))
         Finally
-            mono_runtime_set_main_args(RunnerArgs.Length, RunnerArgs)
+            RunningProgram.mono_runtime_set_main_args(RunnerArgs.Length, RunnerArgs)
             Core.Settings.DefaultDevice = OldDefault
             App.Device = OldDevice
             App.Data = OldData
@@ -43,23 +34,14 @@ Public Class StartTests
         End Try
     End Sub
 
-    Private Shared Function OpenForms() As List(Of Form)
-        Do
-            Try
-                Return Application.OpenForms.Cast(Of Form).ToList
-            Catch ex As InvalidOperationException
-            End Try
-        Loop
-    End Function
-
     ''' <summary>
     ''' Runs App.Main with the given arguments and returns the first visible form of type T that
     ''' the start brings up (not one that was open before).
     ''' </summary>
     Private Function Start(Of T As Form)(ParamArray Args As String()) As T
-        Before = OpenForms()
+        Before = RunningProgram.OpenForms()
         Dim All As String() = {"DMM Tool.exe"}.Concat(Args).ToArray
-        mono_runtime_set_main_args(All.Length, All)
+        RunningProgram.mono_runtime_set_main_args(All.Length, All)
         Dim Thread As New Threading.Thread(AddressOf App.Main) With {.IsBackground = True}
         Thread.SetApartmentState(Threading.ApartmentState.STA)
         Thread.Start()
@@ -69,7 +51,7 @@ Public Class StartTests
     Private Function WaitFor(Of T As Form)(Before As List(Of Form)) As T
         Dim Until As Date = Date.Now.AddSeconds(30)
         Do
-            Dim Forms As List(Of Form) = OpenForms().Except(Before).ToList
+            Dim Forms As List(Of Form) = RunningProgram.OpenForms().Except(Before).ToList
             If Main Is Nothing Then Main = Forms.OfType(Of MainForm).FirstOrDefault
             Dim Found As T = Forms.OfType(Of T).FirstOrDefault(Function(F) F.Visible AndAlso (GetType(T) Is GetType(MainForm) OrElse Not TypeOf F Is MainForm))
             If Found IsNot Nothing Then
@@ -80,17 +62,6 @@ Public Class StartTests
             If Date.Now > Until Then Throw New TimeoutException(GetType(T).Name & " did not come up")
             Threading.Thread.Sleep(100)
         Loop
-    End Function
-
-    ''' <summary>
-    ''' Every control of type T inside Root, at any depth (DialogBase puts its content on a panel).
-    ''' </summary>
-    Private Shared Function Find(Of T As Control)(Root As Control) As List(Of T)
-        Dim Result As List(Of T) = Root.Controls.OfType(Of T).ToList
-        For Each C As Control In Root.Controls
-            Result.AddRange(Find(Of T)(C))
-        Next
-        Return Result
     End Function
 
     Private Shared Function Lcd(Form As MainForm) As LCD.LcdBase
@@ -147,7 +118,7 @@ Public Class StartTests
         Core.Settings.DefaultDevice = ""
         Dim Dialog As DeviceDialog = Start(Of DeviceDialog)()
         Dialog.Invoke(Sub()
-                          Dim List As ListView = Find(Of ListView)(Dialog).Single
+                          Dim List As ListView = RunningProgram.All(Of ListView)(Dialog).Single
                           Dim Hand As String() = List.Groups("HandDMM").Items.Cast(Of ListViewItem).Select(Function(I) I.Text).OrderBy(Function(S) S).ToArray
                           Dim Table As String() = List.Groups("TableDMM").Items.Cast(Of ListViewItem).Select(Function(I) I.Text).OrderBy(Function(S) S).ToArray
                           Assert.Equal({"TelviZa 2025", "TelviZa 3315", "TelviZa 3415", "TelviZa 3430", "TelviZa 3440 BT3", "TelviZa 3440 BT4", "TelviZa 4390"}, Hand)
@@ -156,8 +127,8 @@ Public Class StartTests
                           Assert.Equal("Bench meters", List.Groups("TableDMM").Header)
 
                           Dialog.Device = New Devices.TelviZa_4075(New Byte() {})
-                          Assert.NotNull(Find(Of PictureBox)(Dialog).Single(Function(P) P.BorderStyle = BorderStyle.FixedSingle).Image)
-                          Dim Buttons As String() = Find(Of Button)(Dialog).Select(Function(B) B.Text).ToArray
+                          Assert.NotNull(RunningProgram.All(Of PictureBox)(Dialog).Single(Function(P) P.BorderStyle = BorderStyle.FixedSingle).Image)
+                          Dim Buttons As String() = RunningProgram.All(Of Button)(Dialog).Select(Function(B) B.Text).ToArray
                           Assert.Contains("No manual for the TelviZa 4075", Buttons)
                           Assert.Contains("Install the driver for the TelviZa 4075", Buttons)
                           DirectCast(Dialog.AcceptButton, Button).PerformClick()
@@ -174,11 +145,11 @@ Public Class StartTests
     Public Sub ConnectionDeviceSwitchesModelAndLcd()
         Main = Start(Of MainForm)("/DEVICE", "TelviZa 2025")
         Assert.IsType(Of LCD.TelviZa_2025)(Lcd(Main))
-        Dim Open As List(Of Form) = OpenForms()
+        Dim Open As List(Of Form) = RunningProgram.OpenForms()
         Main.BeginInvoke(New MethodInvoker(AddressOf Main.Menu.MenuItems(1).MenuItems(0).PerformClick))
         Dim Dialog As DeviceDialog = WaitFor(Of DeviceDialog)(Open)
         Dialog.Invoke(Sub()
-                          Assert.Equal("TelviZa 2025", Find(Of ListView)(Dialog).Single.SelectedItems(0).Text)
+                          Assert.Equal("TelviZa 2025", RunningProgram.All(Of ListView)(Dialog).Single.SelectedItems(0).Text)
                           Dialog.Device = New Devices.TelviZa_3315(New Byte() {})
                           DirectCast(Dialog.AcceptButton, Button).PerformClick()
                       End Sub)

@@ -33,7 +33,7 @@ Public NotInheritable Class RunningProgram
     ''' executable).
     ''' </summary>
     <DllImport("__Internal")>
-    Private Shared Function mono_runtime_set_main_args(argc As Integer, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPStr)> argv As String()) As Integer
+    Friend Shared Function mono_runtime_set_main_args(argc As Integer, <MarshalAs(UnmanagedType.LPArray, ArraySubType:=UnmanagedType.LPStr)> argv As String()) As Integer
     End Function
 
     Private Shared _Form As TelviZa.UI.MainForm
@@ -48,7 +48,7 @@ Public NotInheritable Class RunningProgram
         End Get
     End Property
 
-    Private Shared Function OpenForms() As List(Of Form)
+    Friend Shared Function OpenForms() As List(Of Form)
         Do
             Try
                 Return Application.OpenForms.Cast(Of Form).ToList
@@ -88,6 +88,18 @@ Public NotInheritable Class RunningProgram
             _Form = Nothing
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Every control under Root, at any depth (DialogBase keeps the content in a panel).
+    ''' </summary>
+    Friend Shared Function All(Of T As Control)(Root As Control) As List(Of T)
+        Dim Result As New List(Of T)
+        For Each C As Control In Root.Controls
+            If TypeOf C Is T Then Result.Add(DirectCast(C, T))
+            Result.AddRange(All(Of T)(C))
+        Next
+        Return Result
+    End Function
 
     ''' <summary>Runs Action on the window's thread.</summary>
     Friend Shared Sub Run(Action As Action)
