@@ -100,12 +100,6 @@ Namespace TelviZa
       AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf AppDomain_UnhandledException
     End Sub
 
-    Friend Sub DetachErrHandler()
-      RemoveHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
-      RemoveHandler AppDomain.CurrentDomain.UnhandledException, AddressOf AppDomain_UnhandledException
-      System.Windows.Forms.Application.SetUnhandledExceptionMode(System.Windows.Forms.UnhandledExceptionMode.CatchException)
-    End Sub
-
     Private Sub Application_ThreadException(ByVal sender As Object, ByVal e As System.Threading.ThreadExceptionEventArgs)
       App_UnhandledException(e.Exception)
     End Sub
