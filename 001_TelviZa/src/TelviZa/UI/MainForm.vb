@@ -1078,7 +1078,7 @@ Partial Friend NotInheritable Class MainForm
     MenuAdvancedTrigger.Checked = Not StartTrigger Is Nothing
     MenuAdvancedMinMax.Checked = MinValue <> MaxValue
     MenuAdvancedInterval.Checked = IntervalTrigger <> TimeSpan.Zero
-    MenuAdvancedTimeRegion.Checked = StartTime <> Nothing
+    MenuAdvancedTimeRegion.Checked = StartTime <> Nothing OrElse EndTime <> Nothing
   End Sub
 
   Private Sub MenuAdvancedAlert_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuAdvancedAlert.Click
