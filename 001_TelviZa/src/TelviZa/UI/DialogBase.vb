@@ -1,12 +1,7 @@
-Imports System.Drawing.Drawing2D
-
 Namespace TelviZa.UI
 <System.Runtime.InteropServices.ComVisible(False)>
 Friend MustInherit Class DialogBase
     Inherits Form
-
-    Protected Const DefaultLabelWidth As Integer = 140
-    Protected Const DefaultControlWidth As Integer = 210
 
 #Region " Constructor "
 
@@ -193,24 +188,6 @@ Friend MustInherit Class DialogBase
         End Get
         Set(ByVal value As Boolean)
             btnOk.Enabled = value
-        End Set
-    End Property
-
-    Protected Property CancelText() As String
-        Get
-            Return btnCancel.Text
-        End Get
-        Set(ByVal value As String)
-            btnCancel.Text = value
-        End Set
-    End Property
-
-    Protected Property CancelEnabled() As Boolean
-        Get
-            Return btnCancel.Enabled
-        End Get
-        Set(ByVal value As Boolean)
-            btnCancel.Enabled = value
         End Set
     End Property
 
