@@ -31,12 +31,7 @@ Public Class P4075Tests
         Friend Sub New()
             Directory.CreateDirectory(LogDir)
             Dim Port As Integer = New Random().Next(20000, 40000)
-            Stand = Process.Start(New ProcessStartInfo("python3", """" & Path.Combine(StubsFolder, "meter", "meter.py") & """ --udp 127.0.0.2:" & Port &
-                " --on-read --interval 0.2 --line ""+1.345 V DC 00"" --conf ""Resistance OHM=+9.200 OHM"" --log-dir " & LogDir) With {.UseShellExecute = False})
-            Dim Until As Date = Date.Now.Add(Wait)
-            Do Until Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties.GetActiveUdpListeners.Any(Function(E) E.Port = Port) OrElse Date.Now > Until
-                Threading.Thread.Sleep(50)
-            Loop
+            Stand = StartStandIn(Port, LogDir)
             Device = New TelviZa_4075(New Byte() {})
             App.Device = Device
             Link = New UdpNet(Nothing)
@@ -59,6 +54,64 @@ Public Class P4075Tests
             Directory.Delete(LogDir, True)
         End Sub
     End Class
+
+    ''' <summary>
+    ''' The meter stand-in on UDP at 127.0.0.2:Port, once it listens.
+    ''' </summary>
+    Private Shared Function StartStandIn(Port As Integer, LogDir As String) As Process
+        Dim Stand As Process = Process.Start(New ProcessStartInfo("python3", """" & Path.Combine(StubsFolder, "meter", "meter.py") & """ --udp 127.0.0.2:" & Port &
+            " --on-read --interval 0.2 --line ""+1.345 V DC 00"" --conf ""Resistance OHM=+9.200 OHM"" --log-dir " & LogDir) With {.UseShellExecute = False})
+        Dim Until As Date = Date.Now.Add(Wait)
+        Do Until Net.NetworkInformation.IPGlobalProperties.GetIPGlobalProperties.GetActiveUdpListeners.Any(Function(E) E.Port = Port) OrElse Date.Now > Until
+            Threading.Thread.Sleep(50)
+        Loop
+        Return Stand
+    End Function
+
+    ''' <summary>
+    ''' In the running program: Remote control > Device settings with a new IP address disconnects,
+    ''' the Remote control menu goes with the connection, and the next connection brings it back.
+    ''' </summary>
+    <Fact>
+    Public Sub RemoteControlMenuGoesWithTheConnection()
+        Dim Port As Integer = New Random().Next(20000, 40000)
+        Dim Stand As Process = StartStandIn(Port, Path.GetTempPath)
+        Try
+            Using New RunningProgram
+                Dim Menu As MenuItem = DirectCast(RunningProgram.Field("MenuRemoteControl"), MenuItem)
+                RunningProgram.Run(Sub() App.Device = New TelviZa_4075(New Byte() {}))
+                RunningProgram.CallHandler("ConnectDevice", "UDP://127.0.0.2:" & Port)
+                Assert.True(Menu.Visible)
+
+                Dim Pending As IAsyncResult = RunningProgram.Form.BeginInvoke(New MethodInvoker(AddressOf Menu.MenuItems(0).PerformClick))
+                Dim Until As Date = Date.Now.Add(Wait), Dialog As UI.P4075SettingsDialog = Nothing
+                Do While Dialog Is Nothing OrElse Not Dialog.Visible
+                    If Date.Now > Until Then Throw New TimeoutException("P4075SettingsDialog did not open")
+                    Threading.Thread.Sleep(100)
+                    Dialog = RunningProgram.OpenForms().OfType(Of UI.P4075SettingsDialog).FirstOrDefault
+                Loop
+                Dialog.Invoke(Sub()
+                                  RunningProgram.All(Of TextBox)(Dialog).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3"
+                                  DirectCast(Dialog.AcceptButton, Button).PerformClick()
+                              End Sub)
+                RunningProgram.Form.EndInvoke(Pending)
+                Do While App.Connection IsNot Nothing AndAlso Date.Now < Until
+                    Threading.Thread.Sleep(100)
+                Loop
+                RunningProgram.Run(Sub()
+                                       Assert.False(Menu.Visible)
+                                       Assert.Equal(0, Menu.MenuItems.Count)
+                                   End Sub)
+
+                RunningProgram.CallHandler("ConnectDevice", "UDP://127.0.0.2:" & Port)
+                Assert.True(Menu.Visible)
+                Assert.Equal(3, Menu.MenuItems.Count)
+            End Using
+        Finally
+            Stand.Kill()
+            Stand.WaitForExit()
+        End Try
+    End Sub
 
     <Fact>
     Public Sub MeasureSwitchesTheMetersFunctionAndItsReadingsFollow()

@@ -263,14 +263,75 @@ Public Class FilterTests
         Assert.Equal({7.0R, 2.0R}, RunningProgram.Logged)
     End Sub
 
+    ''' <summary>
+    ''' The button comes up disabled and is enabled by the next reading; each click logs the reading
+    ''' held at that moment.
+    ''' </summary>
     <Fact>
     Public Sub ManualLogsOnlyOnTheTriggerButton()
         RunningProgram.CallHandler("MenuAdvancedManual_Click", Nothing, EventArgs.Empty)
+        Dim Button As Button = DirectCast(RunningProgram.Field("_btnTrigger"), Button)
+        RunningProgram.Run(Sub() Assert.False(Button.Visible AndAlso Button.Enabled))
         RunningProgram.Receive(1)
         RunningProgram.Receive(2)
         Assert.Empty(RunningProgram.Logged)
-        RunningProgram.CallHandler("btnTrigger_Click", Nothing, EventArgs.Empty)
-        Assert.Equal({2.0R}, RunningProgram.Logged)
+        RunningProgram.Run(AddressOf Button.PerformClick)
+        RunningProgram.Receive(3)
+        RunningProgram.Run(AddressOf Button.PerformClick)
+        Assert.Equal({2.0R, 3.0R}, RunningProgram.Logged)
+    End Sub
+
+    ''' <summary>
+    ''' The keys saved in File > Settings act while the log holds the focus: the pause key pauses
+    ''' and resumes the log, the trigger key logs in manual mode, Ctrl+C copies the whole log. The
+    ''' keys are pressed on the X display (xdotool), as a user presses them.
+    ''' </summary>
+    <Fact>
+    Public Sub HotkeysActWhileTheLogHasTheFocus()
+        Dim Saved As Keys() = {Settings.PauseModifier, Settings.PauseKey, Settings.TriggerModifier, Settings.TriggerKey}
+        Settings.PauseModifier = Keys.Control
+        Settings.PauseKey = Keys.P
+        Settings.TriggerModifier = Keys.None
+        Settings.TriggerKey = Keys.F9
+        Dim Window As IntPtr
+        RunningProgram.Run(Sub()
+                               DirectCast(RunningProgram.Field("_lvLog"), ListView).Focus()
+                               Clipboard.Clear()
+                               Window = RunningProgram.Form.Handle
+                           End Sub)
+        Dim Press As Action(Of String, Func(Of Boolean)) =
+            Sub(Key, Done)
+                Process.Start("xdotool", "windowfocus --sync " & Window.ToString & " key " & Key).WaitForExit()
+                Dim Until As Date = Date.Now.AddSeconds(10)
+                Do Until Done() OrElse Date.Now > Until
+                    Threading.Thread.Sleep(100)
+                Loop
+            End Sub
+        Try
+            Press("ctrl+p", Function() RunningProgram.Warning = App.L("MainForm.Warning.Paused.Header"))
+            RunningProgram.Receive(1)
+            Press("ctrl+p", Function() RunningProgram.Warning = "")
+            RunningProgram.Receive(2)
+            Assert.Equal({2.0R}, RunningProgram.Logged)
+
+            RunningProgram.CallHandler("MenuAdvancedManual_Click", Nothing, EventArgs.Empty)
+            RunningProgram.Receive(3)
+            Press("F9", Function() RunningProgram.Logged.Length = 2)
+            Assert.Equal({2.0R, 3.0R}, RunningProgram.Logged)
+
+            Dim Copied As String = ""
+            Press("ctrl+c", Function()
+                                RunningProgram.Run(Sub() Copied = Clipboard.GetText)
+                                Return Copied <> ""
+                            End Function)
+            ' The column header and the two rows.
+            Assert.Equal(3, Copied.Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+        Finally
+            Settings.PauseModifier = Saved(0)
+            Settings.PauseKey = Saved(1)
+            Settings.TriggerModifier = Saved(2)
+            Settings.TriggerKey = Saved(3)
+        End Try
     End Sub
 
     <Fact>

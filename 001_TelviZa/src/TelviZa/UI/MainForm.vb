@@ -83,6 +83,7 @@ Partial Friend NotInheritable Class MainForm
 
     StartPosition = FormStartPosition.CenterScreen
     AcceptButton = btnTrigger
+    KeyPreview = True
 
     SetText()
     MenuFileNew.Shortcut = Shortcut.CtrlN
@@ -580,9 +581,8 @@ Partial Friend NotInheritable Class MainForm
       ' when it is pressed.
       If ManualTrigger Then
         App.LastFrame = e.Data
-      Else
         btnTrigger.Enabled = True
-
+      Else
         ' Either bound being set turns on the time window. An unset Date equals Nothing, so a
         ' bound left unset counts as Nothing.
         If StartTime <> Nothing OrElse EndTime <> Nothing Then
@@ -713,6 +713,8 @@ Partial Friend NotInheritable Class MainForm
     End If
 
     If btnTrigger.Visible Then btnTrigger.Enabled = False
+    MenuRemoteControl.MenuItems.Clear()
+    MenuRemoteControl.Visible = False
 
     Text = "TelviZa DMM Tool - " & App.L("MainForm.NotConnected")
   End Sub
