@@ -178,6 +178,82 @@ Public Class ScreensTests
     End Sub
 
     ''' <summary>
+    ''' Presses OK in the shortcut dialog and answers what comes up: the save dialog with FileName,
+    ''' a message box with OK. Returns the message box's text, or "".
+    ''' </summary>
+    Private Shared Function PressOk(Dialog As ShortcutDialog, FileName As String) As String
+        Dim Shown As String = ""
+        Using Answer As New Timer With {.Interval = 100}
+            AddHandler Answer.Tick, Sub()
+                                        For Each F As Form In Application.OpenForms.Cast(Of Form).Where(Function(O) O.Visible).ToArray
+                                            Select Case F.GetType.Name
+                                                Case "DialogForm"
+                                                    RunningProgram.All(Of ComboBox)(F).First(Function(C) C.Text.EndsWith(".lnk")).Text = FileName
+                                                    RunningProgram.All(Of Button)(F).First(Function(B) B.Text = "Save").PerformClick()
+                                                Case "MessageBoxForm"
+                                                    Shown = StartTests.MessageText(F)
+                                                    F.Close()
+                                            End Select
+                                        Next
+                                    End Sub
+            Answer.Start()
+            DirectCast(Dialog.AcceptButton, Button).PerformClick()
+        End Using
+        Return Shown
+    End Function
+
+    ''' <summary>
+    ''' Connection > Create shortcut, OK, a file name chosen: the shortcut (written as text by the
+    ''' ShellLink stand-in, stubs/win32) starts this program in its folder with the command line the
+    ''' dialog built; a second one with other entries holds its own.
+    ''' </summary>
+    <Fact>
+    Public Sub ShortcutHoldsTheProgramAndItsCommandLine()
+        App.Device = New Devices.TelviZa_2025(New Byte() {})
+        Dim Folder As String = Path.Combine(Path.GetTempPath, "dmm-links-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Try
+            For Each Entries As String() In {({"TelviZa_4075", "/dev/ttyS0", "127.0.0.1:3775"}), ({"TelviZa_3315", "/dev/ttyUSB9", ""})}
+                Dim Link As String = Path.Combine(Folder, Entries(0) & ".lnk")
+                Dim Target As String, Arguments As String
+                Using Dialog As New ShortcutDialog
+                    Dialog.Show()
+                    Dim Combos As List(Of ComboBox) = RunningProgram.All(Of ComboBox)(Dialog)
+                    Combos(0).SelectedItem = Entries(0)
+                    RunningProgram.All(Of CheckBox)(Dialog).Single.Checked = True
+                    Combos(1).Text = Entries(1)
+                    RunningProgram.All(Of TextBox)(Dialog).Where(Function(B) B.GetType Is GetType(TextBox)).ToList(1).Text = Entries(2)
+                    Target = Dialog.Target
+                    Arguments = Dialog.Arguments
+                    Assert.Equal("", PressOk(Dialog, Link))
+                    Assert.False(Dialog.Visible)
+                End Using
+                Assert.Contains(Entries(1), Arguments)
+                Assert.Equal({"Path=" & Target, "Arguments=" & Arguments, "WorkingDirectory=" & Path.GetDirectoryName(Target),
+                              "Description=TelviZa DMM Tool", "IconLocation=" & Target & ",0"}, File.ReadAllLines(Link))
+            Next
+        Finally
+            Directory.Delete(Folder, True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A shortcut in a folder that does not exist: the could-not-be-created message, and the dialog
+    ''' stays open for another name.
+    ''' </summary>
+    <Fact>
+    Public Sub ShortcutThatCannotBeWrittenIsReported()
+        App.Device = New Devices.TelviZa_2025(New Byte() {})
+        Dim Link As String = Path.Combine(Path.GetTempPath, "dmm-missing-" & Guid.NewGuid.ToString("N"), "DMM Tool.lnk")
+        Using Dialog As New ShortcutDialog
+            Dialog.Show()
+            Assert.StartsWith("The shortcut could not be created:", PressOk(Dialog, Link))
+            Assert.True(Dialog.Visible)
+        End Using
+        Assert.False(File.Exists(Link))
+    End Sub
+
+    ''' <summary>
     ''' With the update check on, the program asks App.UpdateUrl at its start; the Update menu
     ''' appears when the answer names a newer version than this program's (1.0.2026.1215) and not
     ''' for the same one.

@@ -71,7 +71,7 @@ Public Class StartTests
     ''' <summary>
     ''' The text of a message box: Mono keeps it in a field of its message box form.
     ''' </summary>
-    Private Shared Function MessageText(Box As Form) As String
+    Friend Shared Function MessageText(Box As Form) As String
         Return String.Join(vbLf, Box.GetType.GetFields(BindingFlags.NonPublic Or BindingFlags.Instance) _
             .Where(Function(F) F.FieldType Is GetType(String)).Select(Function(F) CStr(F.GetValue(Box))))
     End Function
