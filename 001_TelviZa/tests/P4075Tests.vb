@@ -83,18 +83,9 @@ Public Class P4075Tests
                 RunningProgram.CallHandler("ConnectDevice", "UDP://127.0.0.2:" & Port)
                 Assert.True(Menu.Visible)
 
-                Dim Pending As IAsyncResult = RunningProgram.Form.BeginInvoke(New MethodInvoker(AddressOf Menu.MenuItems(0).PerformClick))
-                Dim Until As Date = Date.Now.Add(Wait), Dialog As UI.P4075SettingsDialog = Nothing
-                Do While Dialog Is Nothing OrElse Not Dialog.Visible
-                    If Date.Now > Until Then Throw New TimeoutException("P4075SettingsDialog did not open")
-                    Threading.Thread.Sleep(100)
-                    Dialog = RunningProgram.OpenForms().OfType(Of UI.P4075SettingsDialog).FirstOrDefault
-                Loop
-                Dialog.Invoke(Sub()
-                                  RunningProgram.All(Of TextBox)(Dialog).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3"
-                                  DirectCast(Dialog.AcceptButton, Button).PerformClick()
-                              End Sub)
-                RunningProgram.Form.EndInvoke(Pending)
+                RunningProgram.UseDialog(Of UI.P4075SettingsDialog)(AddressOf Menu.MenuItems(0).PerformClick,
+                                                                   Sub(D) RunningProgram.All(Of TextBox)(D).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3")
+                Dim Until As Date = Date.Now.Add(Wait)
                 Do While App.Connection IsNot Nothing AndAlso Date.Now < Until
                     Threading.Thread.Sleep(100)
                 Loop

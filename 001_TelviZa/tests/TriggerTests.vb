@@ -132,7 +132,11 @@ Public NotInheritable Class RunningProgram
     ''' </summary>
     Friend Shared Sub UseDialog(Of T As Form)(MenuHandler As String, Fill As Action(Of T))
         Dim M As Reflection.MethodInfo = GetType(TelviZa.UI.MainForm).GetMethod(MenuHandler, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Dim Pending As IAsyncResult = Form.BeginInvoke(New Action(Sub() M.Invoke(_Form, New Object() {Nothing, EventArgs.Empty})))
+        UseDialog(Sub() M.Invoke(_Form, New Object() {Nothing, EventArgs.Empty}), Fill)
+    End Sub
+
+    Friend Shared Sub UseDialog(Of T As Form)(Open As MethodInvoker, Fill As Action(Of T))
+        Dim Pending As IAsyncResult = Form.BeginInvoke(Open)
         Dim Until As Date = Date.Now.AddSeconds(20), Dialog As T = Nothing
         Do While Dialog Is Nothing OrElse Not Dialog.Visible
             If Date.Now > Until Then Throw New TimeoutException(GetType(T).Name & " did not open")
