@@ -84,7 +84,8 @@ Public Class P4075Tests
                 Assert.True(Menu.Visible)
 
                 RunningProgram.UseDialog(Of UI.P4075SettingsDialog)(AddressOf Menu.MenuItems(0).PerformClick,
-                                                                   Sub(D) RunningProgram.All(Of TextBox)(D).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3")
+                                                                   Sub(D) RunningProgram.All(Of TextBox)(D).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3",
+                                                                   Function(D) RunningProgram.All(Of ComboBox)(D).Single.SelectedIndex >= 0)
                 Dim Until As Date = Date.Now.Add(Wait)
                 Do While App.Connection IsNot Nothing AndAlso Date.Now < Until
                     Threading.Thread.Sleep(100)

@@ -70,8 +70,13 @@ Public NotInheritable Class RunningProgram
             Threading.Thread.Sleep(100)
             _Form = OpenForms().Except(Before).OfType(Of TelviZa.UI.MainForm).FirstOrDefault
         Loop
-        ' Lets the window finish its Shown handler.
-        Threading.Thread.Sleep(500)
+        ' Waits for the window's Shown handler, which takes the /DEVICE model; a call on the window's
+        ' thread returns once the handler is through.
+        Do Until TypeOf App.Device Is TelviZa.Devices.TelviZa_4000 AndAlso App.Device IsNot OldDevice
+            If Date.Now > Until Then Throw New TimeoutException("The window did not take its device")
+            Threading.Thread.Sleep(100)
+        Loop
+        Run(Sub() Return)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -135,10 +140,12 @@ Public NotInheritable Class RunningProgram
         UseDialog(Sub() M.Invoke(_Form, New Object() {Nothing, EventArgs.Empty}), Fill)
     End Sub
 
-    Friend Shared Sub UseDialog(Of T As Form)(Open As MethodInvoker, Fill As Action(Of T))
+    ''' <param name="Loaded">For a dialog whose Load asks the meter: true once Load is through
+    ''' (Mono may run the Fill between two of its lines).</param>
+    Friend Shared Sub UseDialog(Of T As Form)(Open As MethodInvoker, Fill As Action(Of T), Optional Loaded As Func(Of T, Boolean) = Nothing)
         Dim Pending As IAsyncResult = Form.BeginInvoke(Open)
         Dim Until As Date = Date.Now.AddSeconds(20), Dialog As T = Nothing
-        Do While Dialog Is Nothing OrElse Not Dialog.Visible
+        Do While Dialog Is Nothing OrElse Not Dialog.Visible OrElse (Loaded IsNot Nothing AndAlso Not CBool(Dialog.Invoke(Function() Loaded(Dialog))))
             If Date.Now > Until Then Throw New TimeoutException(GetType(T).Name & " did not open")
             Threading.Thread.Sleep(100)
             Dialog = OpenForms().OfType(Of T).FirstOrDefault
@@ -305,11 +312,15 @@ Public Class FilterTests
                            End Sub)
         Dim Press As Action(Of String, Func(Of Boolean)) =
             Sub(Key, Done)
-                Process.Start("xdotool", "windowfocus --sync " & Window.ToString & " key " & Key).WaitForExit()
+                ' Ctrl stays down until the key has acted, as under a hand: Mono reads the modifiers
+                ' when it handles the key, which under load comes after a quick chord let go of Ctrl.
+                Dim Ctrl As Boolean = Key.StartsWith("ctrl+")
+                Process.Start("xdotool", "windowfocus --sync " & Window.ToString & If(Ctrl, " keydown ctrl", "") & " key " & Key.Replace("ctrl+", "")).WaitForExit()
                 Dim Until As Date = Date.Now.AddSeconds(10)
                 Do Until Done() OrElse Date.Now > Until
                     Threading.Thread.Sleep(100)
                 Loop
+                If Ctrl Then Process.Start("xdotool", "keyup ctrl").WaitForExit()
             End Sub
         Try
             Press("ctrl+p", Function() RunningProgram.Warning = App.L("MainForm.Warning.Paused.Header"))
