@@ -64,17 +64,13 @@ Public NotInheritable Class RunningProgram
         Dim T As New Threading.Thread(AddressOf App.Main) With {.IsBackground = True}
         T.SetApartmentState(Threading.ApartmentState.STA)
         T.Start()
+        ' Waits for the window and its Shown handler, which takes the /DEVICE model; a call on the
+        ' window's thread returns once the handler is through.
         Dim Until As Date = Date.Now.AddSeconds(30)
-        Do While _Form Is Nothing OrElse Not _Form.Visible
+        Do While _Form Is Nothing OrElse Not TypeOf App.Device Is TelviZa.Devices.TelviZa_4000 OrElse App.Device Is OldDevice
             If Date.Now > Until Then Throw New TimeoutException("The main window did not come up")
             Threading.Thread.Sleep(100)
             _Form = OpenForms().Except(Before).OfType(Of TelviZa.UI.MainForm).FirstOrDefault
-        Loop
-        ' Waits for the window's Shown handler, which takes the /DEVICE model; a call on the window's
-        ' thread returns once the handler is through.
-        Do Until TypeOf App.Device Is TelviZa.Devices.TelviZa_4000 AndAlso App.Device IsNot OldDevice
-            If Date.Now > Until Then Throw New TimeoutException("The window did not take its device")
-            Threading.Thread.Sleep(100)
         Loop
         Run(Sub() Return)
     End Sub
