@@ -45,6 +45,22 @@ Public Class ProgressTests
     End Sub
 
     <Fact>
+    Public Sub TheDmmPageRefusesACloseWhileCopying()
+        Dim Location As String = Path.Combine(TempFolder(), "DMM Tool")
+        Try
+            Using Dialog As New DMM.UI.InstallProgressDialog
+                Dialog.SelectedItems = {"Software"}
+                Dialog.InstallLocation = Location
+                AddHandler Dialog.Shown, Sub() Dialog.Close()
+                Assert.Equal(DialogResult.OK, ShowDialog(Dialog, Nothing))
+            End Using
+        Finally
+            Registry.LocalMachine.DeleteSubKeyTree(UninstallRoot & "\" & EntryName, False)
+            Directory.Delete(Path.GetDirectoryName(Location), True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AMissingItemEndsInAbort()
         Dim Location As String = Path.Combine(TempFolder(), "DMM Tool")
         Try

@@ -5,7 +5,7 @@ Public Class WelcomeTests
     Public Sub ListsTheLanguagesOfTheTextsAndRelabelsOnChoice()
         Dim Loc As String
         Using Reader As New StreamReader(GetType(TelviZa.App).Assembly.GetManifestResourceStream("TelviZa.Setup.loc"))
-            Loc = Reader.ReadToEnd & "de.Welcome.Title" & vbTab & "Willkommen bei {0}" & vbLf & "de.Welcome.Language" & vbTab & "Sprache:" & vbLf
+            Loc = Reader.ReadToEnd & "de.Welcome.Title" & vbTab & "Willkommen bei {0}" & vbLf & "de.Welcome.Language" & vbTab & "Sprache:" & vbLf & vbLf
         End Using
         Try
             TelviZa.App.L.Load(New MemoryStream(Text.Encoding.UTF8.GetBytes(Loc)))

@@ -88,10 +88,12 @@ Namespace DMM.Core
 
 		Friend Sub Load(ByVal Stream As Stream)
 			Content.Clear()
+			LanguagesCache = Nothing
 			Using Reader As New StreamReader(Stream, Encoding)
 				While Not Reader.EndOfStream
 					Dim Line As String = Reader.ReadLine
 					Dim SeperatorIX As Integer = Line.IndexOf(KeyIxSeperator)
+					If SeperatorIX < 0 Then Continue While
 					Dim Key As String = Line.Substring(0, SeperatorIX)
 					Dim Value As String = Line.Substring(SeperatorIX + 1)
 					Value = Value.Replace(LineSeperator, Environment.NewLine)

@@ -121,7 +121,7 @@ Namespace DMM.UI
 			'Load image
 			Using Stream As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream("DMM." & Name)
 				If Stream Is Nothing Then Throw New Exception("Dafuq?! Can't locate my own contents 0.o")
-				Return New Bitmap(Stream)
+				Return New Bitmap(Image.FromStream(Stream))
 			End Using
 		End Function
 

@@ -99,7 +99,7 @@ Friend Class InstallFinishedDialog
         Dim t As Type = Type.GetTypeFromCLSID(LinkID)
 
         Shortcut = CType(Activator.CreateInstance(t), NativeTypes.IShellLink)
-        Shortcut.SetDescription("TelviZa DMM Tool")
+        Shortcut.SetDescription(Description)
         Shortcut.SetIconLocation(Executable, 0)
         Shortcut.SetPath(Executable)
         Shortcut.SetWorkingDirectory(IO.Path.GetDirectoryName(Executable))

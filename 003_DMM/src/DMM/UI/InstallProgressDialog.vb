@@ -66,6 +66,7 @@ Friend Class InstallProgressDialog
         pbProgress.Minimum = 0
         pbProgress.Maximum = 100
         Worker.WorkerReportsProgress = True
+        IsBusy = True
         Worker.RunWorkerAsync()
 
     End Sub
@@ -152,8 +153,6 @@ Friend Class InstallProgressDialog
 
             End Try
 
-            DialogResult = DialogResult.OK
-
         Catch ex As Exception
 
             ' The exception is handed back as Result instead of rethrown, so RunWorkerCompleted
@@ -178,15 +177,18 @@ Friend Class InstallProgressDialog
 
     Private Sub Worker_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles Worker.RunWorkerCompleted
 
+        IsBusy = False
+
         If Not e.Result Is Nothing Then
 
             Dim ex = CType(e.Result, Exception)
             MsgBox(ex.Message & vbNewLine & vbNewLine & "Technical details:" & vbNewLine & ex.ToString, MsgBoxStyle.Critical)
             DialogResult = Windows.Forms.DialogResult.Abort
 
+        Else
+            DialogResult = Windows.Forms.DialogResult.OK
         End If
 
-        IsBusy = False
         Me.Close()
 
     End Sub
@@ -209,9 +211,9 @@ Friend Class InstallProgressDialog
     ''' </summary>
     Private Shared Sub CopyDirectory(ByVal Source As String, ByVal Target As String)
 
-        ' Refuses any target whose path contains the source path, so the copy never recurses into
-        ' its own output.
-        If Target.Contains(Source) Then Throw New Exception("Cannot perform CopyDirectory: Ancestry conflict detected")
+        ' Refuses any target inside the source folder, so the copy never recurses into its own
+        ' output.
+        If (Target & IO.Path.DirectorySeparatorChar).StartsWith(Source & IO.Path.DirectorySeparatorChar, StringComparison.Ordinal) Then Throw New Exception("Cannot perform CopyDirectory: Ancestry conflict detected")
 
         For Each Directory In IO.Directory.GetDirectories(Source)
             CopyDirectory(Directory, IO.Path.Combine(Target, IO.Path.GetFileName(Directory)))

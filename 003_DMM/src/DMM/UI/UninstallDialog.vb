@@ -62,10 +62,10 @@ Friend Class UninstallDialog
 
     Friend Shared Sub RemoveUninstallData()
 
-        Dim UninstallRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
-        ' DeleteSubKeyTree throws when the key is missing. The caller swallows that.
-        UninstallRoot.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
-        UninstallRoot.Close()
+        Using UninstallRoot = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+            ' DeleteSubKeyTree throws when the key is missing. The caller swallows that.
+            UninstallRoot.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
+        End Using
 
     End Sub
 

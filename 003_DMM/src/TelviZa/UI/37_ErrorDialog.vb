@@ -237,6 +237,7 @@ Friend NotInheritable Class PrivacyForm
         Try
             ' Deletion is best effort; any error is ignored.
             IO.File.Delete(TempFile)
+            IO.File.Delete(IO.Path.ChangeExtension(TempFile, Nothing))
         Catch
         End Try
     End Sub

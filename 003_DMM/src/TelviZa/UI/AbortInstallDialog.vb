@@ -85,11 +85,10 @@ Namespace TelviZa.UI
         ''' Deinstallationsinformationen aus der Registrierung entfernen
         ''' </summary>
         Private Shared Sub RemoveUninstallData()
-            Dim k As RegistryKey
-            k = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
-            ' The subkey name must match the one written when the uninstall entry was created.
-            k.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
-            k.Close()
+            Using k As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+                ' The subkey name must match the one written when the uninstall entry was created.
+                k.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
+            End Using
         End Sub
 
         ''' <summary>

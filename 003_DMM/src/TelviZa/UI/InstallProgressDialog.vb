@@ -170,7 +170,7 @@ Namespace TelviZa.UI
 #Region "Helper"
 		Private Shared Sub CopyDirectory(Source As String, Target As String)
 			' Stops a copy into the source itself or below it, which would recurse without end.
-			If Target.Contains(Source) Then Throw New App.DeveloperOutOfCoffeeException("Cannot perform CopyDirectory: Ancestry conflict detected")
+			If (Target & IO.Path.DirectorySeparatorChar).StartsWith(Source & IO.Path.DirectorySeparatorChar, StringComparison.Ordinal) Then Throw New App.DeveloperOutOfCoffeeException("Cannot perform CopyDirectory: Ancestry conflict detected")
 
 			For Each SubDir As String In IO.Directory.GetDirectories(Source)
 				CopyDirectory(SubDir, IO.Path.Combine(Target, IO.Path.GetFileName(SubDir)))

@@ -68,7 +68,7 @@ Namespace TelviZa.UI
 			' A missing key means there is nothing to remove.
 			If Reg1 Is Nothing Then Exit Sub
 			Dim Reg2 As Microsoft.Win32.RegistryKey = Reg1.OpenSubKey("DMM Tool", True)
-			If Reg2 Is Nothing Then Exit Sub
+			If Reg2 Is Nothing Then Reg1.Close() : Exit Sub
 
 			Try
 				Reg2.DeleteValue(Prop)
@@ -80,10 +80,10 @@ Namespace TelviZa.UI
 			Reg1.Close()
 		End Sub
 		Friend Shared Sub RemoveUninstallData()
-			Dim Reg1 As Microsoft.Win32.RegistryKey = LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
-			' Same key name that WriteUninstallInfo creates.
-			Reg1.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
-			Reg1.Close()
+			Using Reg1 As Microsoft.Win32.RegistryKey = LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+				' Same key name that WriteUninstallInfo creates.
+				Reg1.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
+			End Using
 		End Sub
 		''' <summary>
 		''' Writes a temp batch that deletes the install folder and then itself. It is started
