@@ -59,7 +59,7 @@ Namespace UI
                     Throw New Exception("Dafuq?! Can't locate my own contents 0.o")
                 End If
 
-                Return New Bitmap(Stream)
+                Return New Bitmap(Image.FromStream(Stream))
             End Using
         End Function
 

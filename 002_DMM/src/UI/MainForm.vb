@@ -60,7 +60,8 @@ Namespace UI
             End If
             Try
                 Process.Start(FileName)
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Critical, App.Name)
             End Try
             Me.Close()
         End Sub
@@ -68,7 +69,8 @@ Namespace UI
         Private Sub btnSetup_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btnSetup.Click
             Try
                 Process.Start(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Setup.exe"))
-            Catch
+            Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Critical, App.Name)
             End Try
             Me.Close()
         End Sub
