@@ -34,6 +34,7 @@ Public Class DeviceDecodingTests
     <InlineData("TelviZa 3430", "B0 31 32 B3 34 B5 3B B0 B0 B0 BA B0 0D 8A", 1.2345)>
     <InlineData("TelviZa 3440 BT3", "A0 80 02 00 B6 F3 9D 3F 00 00 C0 40 36 56 20 20 00 26 12 15 19 50 00 00 00 00 A1", 1.234)>
     <InlineData("TelviZa 4000", "A1 01 00 00 00 01 02 03 04 00 00 00 00 00", 1.234)>
+    <InlineData("TelviZa 4000", "A1 01 00 00 07 01 02 03 04 00 00 00 00 00", 71.234)>
     <InlineData("TelviZa 4075", "2B 31 2E 33 34 35 20 56 20 44 43 20 30 30 0D 0A", 1.345)>
     <InlineData("TelviZa 4090", "30 31 32 33 34 35 3B 30 30 30 3A 30 0D 0A", 1.2345)>
     <InlineData("TelviZa 4390", "A5 A5 06 D5 1B 2F 07 00 04 00", 1.234)>
@@ -58,6 +59,23 @@ Public Class DeviceDecodingTests
         Dim Packet As Byte() = Bytes("A1 01 00 00 00 01 02 03 04 00 00 00 00 00")
         Assert.Null(App.Device.PreProcessData(Packet.Take(5).ToArray))
         Assert.Equal(Packet, App.Device.PreProcessData(Packet.Skip(5).ToArray))
+    End Sub
+
+    ''' <summary>
+    ''' A read that holds more than one packet gives the whole one: the 3315's frame with part of
+    ''' the next, the 3415's packet with the start byte of the next.
+    ''' </summary>
+    <Fact>
+    Public Sub ReadHoldingMoreThanOnePacketGivesTheWholeOne()
+        App.Connection = Nothing
+        App.Device = New TelviZa_3315(New Byte() {})
+        Dim Frame As Byte() = Bytes("31 31 32 33 34 3B 30 30 3A 0D 0A")
+        Assert.Null(App.Device.PreProcessData(Frame.Concat(Frame.Take(5)).ToArray))
+        Assert.Equal(Frame, App.Device.PreProcessData(Frame.Skip(5).Concat(Frame).ToArray))
+
+        App.Device = New TelviZa_3415(New Byte() {})
+        Dim Packet As Byte() = Bytes("16 20 3A 4B 5D 68 7F 84 9E A0 B0 C0 D2 E0 F0")
+        Assert.Equal(Packet, App.Device.PreProcessData(Packet.Concat(Packet.Take(1)).ToArray))
     End Sub
 
     <Fact>

@@ -65,6 +65,25 @@ Public Class LcdTests
     End Sub
 
     ''' <summary>
+    ''' The 4075's panel fits a secondary reading into its five digits: 12.34567 Hz shows as 12.346.
+    ''' </summary>
+    <Fact>
+    Public Sub SecondaryReadingIsRoundedToItsFiveDigits()
+        Dim Pictures As New List(Of Integer())
+        For Each Value As Double In {12.34567, 12.346}
+            Using Panel As LCD.LcdBase = CreateLcd("TelviZa_4075"), Image As New Bitmap(Panel.Width, Panel.Height)
+                Dim Frame As New Devices.TelviZa_4075(New Byte() {})
+                Frame.Primary = New Devices.ValueData With {.Value = 1, .Unit = "V", .IsSet = True}
+                Frame.Secondary = New Devices.ValueData With {.Value = Value, .Unit = "Hz", .IsSet = True}
+                Panel.Data = Frame
+                Panel.DrawToBitmap(Image, New Rectangle(0, 0, Panel.Width, Panel.Height))
+                Pictures.Add(Enumerable.Range(0, Image.Width * Image.Height).Select(Function(I) Image.GetPixel(I Mod Image.Width, I \ Image.Width).ToArgb).ToArray)
+            End Using
+        Next
+        Assert.Equal(Pictures(0), Pictures(1))
+    End Sub
+
+    ''' <summary>
     ''' LCD context menu, Copy image: the clipboard then holds an image. (Mono's clipboard offers it
     ''' to X as a serialized Bitmap, but does not hand it back to the same process.)
     ''' </summary>

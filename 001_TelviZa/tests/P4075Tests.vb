@@ -82,6 +82,8 @@ Public Class P4075Tests
                 RunningProgram.Run(Sub() App.Device = New TelviZa_4075(New Byte() {}))
                 RunningProgram.CallHandler("ConnectDevice", "UDP://127.0.0.2:" & Port)
                 Assert.True(Menu.Visible)
+                ' File > Disable standby is on, so the connection keeps the system awake.
+                Assert.Equal(Core.NativeTypes.Execution_State.Continuous Or Core.NativeTypes.Execution_State.System_Required, Core.NativeMethods.SetThreadExecutionState(0))
 
                 RunningProgram.UseDialog(Of UI.P4075SettingsDialog)(AddressOf Menu.MenuItems(0).PerformClick,
                                                                    Sub(D) RunningProgram.All(Of TextBox)(D).Single(Function(B) B.Text = "127.0.0.2").Text = "127.0.0.3",
@@ -112,6 +114,8 @@ Public Class P4075Tests
             Dim Root As New MenuItem
             Meter.Device.CreateRemoteControlMenu(Root)
             ' Remote control > Measure > Resistance (V, mV, A, mA, µA, then Resistance).
+            Root.MenuItems(2).MenuItems(1).MenuItems(0).PerformClick()
+            Assert.Equal(TelviZa_4075.ConfigType.MVoltDC, Meter.Device.Config)
             Root.MenuItems(2).MenuItems(5).PerformClick()
             Assert.Equal(TelviZa_4075.ConfigType.Resistance, Meter.Device.Config)
             Dim Frame As Device
@@ -121,6 +125,16 @@ Public Class P4075Tests
             Loop Until Frame.Primary.Unit = "Ω" OrElse Date.Now > Until
             Assert.Equal("Ω", Frame.Primary.Unit)
             Assert.Equal(9.2, Frame.Primary.UnitValue, 6)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The logging dialog opens on the internal storage, which caps the interval as the samples.
+    ''' </summary>
+    <Fact>
+    Public Sub LoggingDialogOpensWithTheInternalStoragesCaps()
+        Using D As New UI.P4075LoggingDialog
+            Assert.All(RunningProgram.All(Of NumericUpDown)(D), Sub(N) Assert.Equal(31424D, N.Maximum))
         End Using
     End Sub
 

@@ -99,6 +99,7 @@ Public Class StartTests
     <InlineData("Unknown device: TelviZa_9999", New String() {"/DEVICE", "TelviZa 9999"})>
     <InlineData("Unknown argument: /FOO", New String() {"/FOO", "x", "y"})>
     <InlineData("Index was outside the bounds of the array.", New String() {"/CONNECT", "/DEVICE"})>
+    <InlineData("""abc""", New String() {"/DEVICE", "TelviZa 2025", "/NETSERVER", "localhost:abc"})>
     Public Sub BadCommandLineIsReported(Expected As String, Args As String())
         Dim Box As Form = Start(Of Form)(Args)
         Assert.IsNotType(Of MainForm)(Box)

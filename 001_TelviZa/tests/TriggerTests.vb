@@ -345,6 +345,39 @@ Public Class FilterTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' With an interval set and the log not empty, the start trigger still compares each reading
+    ''' with the one before it.
+    ''' </summary>
+    <Fact>
+    Public Sub TriggerWithIntervalComparesConsecutiveReadings()
+        RunningProgram.Receive(1)
+        RunningProgram.Run(Sub() RunningProgram.SetField("IntervalTrigger", TimeSpan.FromMilliseconds(1)))
+        RunningProgram.UseDialog(Of TelviZa.UI.TriggerDialog)("MenuAdvancedTrigger_Click", Sub(D) D.Trigger = New Trigger With {.UnitValue = 5, .Condition = TriggerCondition.SameOrHigherRising})
+        RunningProgram.Receive(4)
+        RunningProgram.Receive(6)
+        Assert.Equal({1.0R, 6.0R}, RunningProgram.Logged)
+    End Sub
+
+    ''' <summary>
+    ''' File > Save cancelled leaves the log unsaved, so closing still asks.
+    ''' </summary>
+    <Fact>
+    Public Sub CancelledSaveKeepsTheLogUnsaved()
+        RunningProgram.Receive(1)
+        Dim Before As List(Of Form) = RunningProgram.OpenForms()
+        Dim Pending As IAsyncResult = RunningProgram.Form.BeginInvoke(New MethodInvoker(Sub() RunningProgram.CallHandler("MenuFileSave_Click", Nothing, EventArgs.Empty)))
+        Dim Until As Date = Date.Now.AddSeconds(20), Dialog As Form = Nothing
+        Do While Dialog Is Nothing OrElse Not Dialog.Visible
+            If Date.Now > Until Then Throw New TimeoutException("The save dialog did not open")
+            Threading.Thread.Sleep(100)
+            Dialog = RunningProgram.OpenForms().Except(Before).FirstOrDefault
+        Loop
+        Dialog.Invoke(New MethodInvoker(AddressOf Dialog.Close))
+        RunningProgram.Form.EndInvoke(Pending)
+        Assert.True(CBool(RunningProgram.Field("UnsavedData")))
+    End Sub
+
     <Fact>
     Public Sub PauseStopsLoggingUntilResumed()
         RunningProgram.CallHandler("MenuPause_Click", Nothing, EventArgs.Empty)

@@ -315,12 +315,13 @@ Namespace DMM.UI
 						Else
 							Me.ConnectDevice("")
 						End If
-						Me.UpdateWarnRegion(WarnState.NoWarn, 0)
+						If Not App.Connection Is Nothing Then Me.UpdateWarnRegion(WarnState.NoWarn, 0)
 					End If
 
 					If Not String.IsNullOrEmpty(Server) Then
 						' The value must be host:port. Without a colon, sServer(1) raises
-						' IndexOutOfRangeException, which is reported below.
+						' IndexOutOfRangeException, and a port that is no number
+						' InvalidCastException; both are reported below.
 						Dim sServer() As String = Server.Split(CChar(":"))
 
 						App.Server = New Network.Server(sServer(0), CInt(sServer(1)))
@@ -333,6 +334,9 @@ Namespace DMM.UI
 				MsgBox(String.Format(App.ICul, App.L.Item("MainForm.Error.ArgumentError"), ex.Message), MsgBoxStyle.Critical)
 				Exit Sub
 			Catch ex As IndexOutOfRangeException
+				MsgBox(String.Format(App.ICul, App.L.Item("MainForm.Error.ArgumentError"), ex.Message), MsgBoxStyle.Critical)
+				Exit Sub
+			Catch ex As InvalidCastException
 				MsgBox(String.Format(App.ICul, App.L.Item("MainForm.Error.ArgumentError"), ex.Message), MsgBoxStyle.Critical)
 				Exit Sub
 			End Try
@@ -602,10 +606,10 @@ Namespace DMM.UI
 			' and the last entry at 12:00:00, frames before 12:00:10 are dropped and one at
 			' exactly 12:00:10 is logged.
 			If Me.IntervalTrigger <> TimeSpan.Zero AndAlso App.Data.Count > 0 Then
-				App.LastFrame = e.Data
 				Me.UpdateWarnRegion(WarnState.TriggerIntervall, 0)
 				Dim bFrame As DataStore.DataEntry = App.Data.Item(App.Data.Count - 1)
 				If Date.Compare(bFrame.DateTime.Add(Me.IntervalTrigger), Date.Now) > 0 Then
+					App.LastFrame = e.Data
 					Exit Sub
 				End If
 				StartUpdate = True
@@ -1022,10 +1026,10 @@ Namespace DMM.UI
 			Me.MenuAdvancedAlert.Checked = Not Me.AlertTrigger Is Nothing
 			Me.MenuAdvancedManual.Checked = Me.ManualTrigger
 			Me.MenuAdvancedTrigger.Checked = Not Me.StartTrigger Is Nothing
-			' Min = Max means the range is off. The time window counts as set by StartTime alone.
+			' Min = Max means the range is off. The time window counts as set while either time is.
 			Me.MenuAdvancedMinMax.Checked = Not (Me.MinValue = Me.MaxValue)
 			Me.MenuAdvancedInterval.Checked = (Me.IntervalTrigger <> TimeSpan.Zero)
-			Me.MenuAdvancedTimeRegion.Checked = Not (Me.StartTime = Date.MinValue)
+			Me.MenuAdvancedTimeRegion.Checked = Not (Me.StartTime = Date.MinValue AndAlso Me.EndTime = Date.MinValue)
 		End Sub
 
 		Private Sub MenuAdvancedAlert_Click(ByVal sender As Object, ByVal e As EventArgs) Handles MenuAdvancedAlert.Click
@@ -1157,9 +1161,8 @@ Namespace DMM.UI
 			' them are included. The menu item is disabled without a selection, so index 0 exists.
 			DS = App.Data.GetRegionData(Me.lvLog.SelectedIndices(0), Me.lvLog.SelectedIndices(Me.lvLog.SelectedIndices.Count - 1))
 			Using SFD As New SaveFileDialog()
-				SFD.Filter = App.L.Item("MainForm.File.SaveFilter")
-				' This dialog uses the untrimmed translated filter string, so its FilterIndex
-				' numbering differs from SaveFilter().
+				SFD.Filter = [SaveFilter]()
+				' The same file types as File > Save; this dialog starts on CSV.
 				SFD.FilterIndex = 2
 				If SFD.ShowDialog = DialogResult.OK Then
 					Select Case SFD.FilterIndex
@@ -1185,7 +1188,7 @@ Namespace DMM.UI
 				(Not Me.StartTrigger Is Nothing) OrElse _
 				(Not (Me.MinValue = Me.MaxValue)) OrElse _
 				(Not (Me.IntervalTrigger = TimeSpan.Zero)) OrElse _
-				Not (Me.StartTime = Date.MinValue)) Then
+				Not (Me.StartTime = Date.MinValue AndAlso Me.EndTime = Date.MinValue)) Then
 				Helper.ShowExclaimation(App.L.Item("MainForm.Warning.ServerWithTrigger"))
 			End If
 		End Sub
@@ -1208,6 +1211,8 @@ Namespace DMM.UI
 				If String.IsNullOrEmpty(ConnectionString) Then
 					If (App.Device.Connection And ConnectionType.UsbHid) <> 0 Then
 						App.Connection = New UsbHid(Me)
+					Else
+						Throw New DeviceNotFoundException(False)
 					End If
 				ElseIf ConnectionString.StartsWith("UDP") Then
 					App.Connection = New UdpNet(Me)
@@ -1504,7 +1509,7 @@ Namespace DMM.UI
 					Throw New Exception("Unknown warning state!")
 			End Select
 			If (Me.MinValue <> Me.MaxValue) Then
-				If (App.LastFrame.Primary.UnitValue > Me.MaxValue) AndAlso (App.LastFrame.Primary.UnitValue < Me.MinValue) Then
+				If (Not App.LastFrame Is Nothing) AndAlso (App.LastFrame.Primary.UnitValue > Me.MaxValue) AndAlso (App.LastFrame.Primary.UnitValue < Me.MinValue) Then
 					Show = True
 				End If
 			End If

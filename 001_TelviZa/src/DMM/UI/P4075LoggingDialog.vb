@@ -28,7 +28,7 @@ Namespace DMM.UI
             With lblStorage
                 .AutoSize = True
                 .Text = App.L.Item("Devices.TelviZa4075.Logging.Storage")
-                .Location = New Point(Helper.OPadX, Helper.OPadX + 2)
+                .Location = New Point(Helper.OPadX, Helper.OPadY + 2)
             End With
 
             cboStorage.Bounds = New Rectangle(CInt(140 * Helper.MulX), Helper.OPadY,
@@ -72,10 +72,10 @@ Namespace DMM.UI
                                               nudSamples.Width, cboStorage.Height)
             nudInterval.TextAlign = HorizontalAlignment.Right
             tbInterval.Minimum = 1
-            tbInterval.Maximum = 65535
+            tbInterval.Maximum = 31424
             tbInterval.TickStyle = TickStyle.None
             nudInterval.Minimum = Decimal.One
-            nudInterval.Maximum = 65535
+            nudInterval.Maximum = 31424
 
             lblResult.AutoSize = True
             ' Matches the minimum values of 1 sample x 1 s until UpdateInfo first runs.

@@ -47,7 +47,7 @@ Namespace DMM.UI
             With lblManufacturer
                 .AutoSize = True
                 .Text = App.L.Item("Devices.TelviZa4075.Settings.Manufacturer")
-                .Location = New Point(Helper.OPadX, Helper.OPadX + 2)
+                .Location = New Point(Helper.OPadX, Helper.OPadY + 2)
             End With
             With txtManufacturer
                 .Bounds = New Rectangle(CInt(140 * Helper.MulX), Helper.OPadY, CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))

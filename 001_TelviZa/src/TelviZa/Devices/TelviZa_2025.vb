@@ -37,9 +37,8 @@ Public NotInheritable Class TelviZa_2025
             Me.PacketSize = 14
         End If
 
-        ' IntPtr.Size is 4 in a 32-bit process, so the installer follows the bitness of the
-        ' process, not of the OS.
-        If IntPtr.Size = 4 Then
+        ' The installer follows the bitness of Windows, not of this process.
+        If Not Environment.Is64BitOperatingSystem Then
             Me.Driver = Path.Combine(Path.Combine("Driver", "TelviZa_2025"), "CP210xVCPInstaller_x86.exe")
         Else
             Me.Driver = Path.Combine(Path.Combine("Driver", "TelviZa_2025"), "CP210xVCPInstaller_x64.exe")

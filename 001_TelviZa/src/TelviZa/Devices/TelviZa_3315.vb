@@ -400,10 +400,10 @@ Public NotInheritable Class TelviZa_3315
                     If Not Me.DoubledFrame Then
                         'we found our packet
                         tmpData = New Byte((Me.PacketSize - 1)) {}
-                        Buffer.CopyTo(0, tmpData, 0, tmpData.Length)
+                        Buffer.CopyTo(I + 1 - tmpData.Length, tmpData, 0, tmpData.Length)
 
                         'remove data from the buffer
-                        Buffer.RemoveRange(0, tmpData.Length)
+                        Buffer.RemoveRange(0, I + 1)
 
                         Return tmpData
                     Else

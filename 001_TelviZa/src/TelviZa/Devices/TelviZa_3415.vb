@@ -133,9 +133,10 @@ Namespace TelviZa.Devices
         Public Overrides Function PreProcessData(ByVal Data() As Byte) As Byte()
             Buffer.AddRange(Data)
 
-            ' The scan runs from the newest byte backwards, so the last start byte (upper nibble
-            ' 0x10) is used and any bytes in front of it are dropped.
-            For i As Integer = Buffer.Count - 1 To 0 Step -1
+            ' The scan runs backwards from the newest byte that a whole packet can start at, so the
+            ' last start byte (upper nibble 0x10) with a whole packet behind it is used and any
+            ' bytes in front of it are dropped.
+            For i As Integer = Buffer.Count - PacketSize To 0 Step -1
                 If (Buffer(i) And 240) = 16 Then ' 0x10
                     'First byte detected
 

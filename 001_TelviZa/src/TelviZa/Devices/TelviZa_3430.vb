@@ -26,9 +26,8 @@ Namespace TelviZa.Devices
             PacketSize = 14
             ComSettings = "19230,8,N,1"
 
-            ' IntPtr.Size reports the bitness of the running process, not of the operating system.
-            ' A 32-bit process therefore gets the x86 installer even on 64-bit Windows.
-            If IntPtr.Size = 8 Then
+            ' The installer follows the bitness of Windows, not of this process.
+            If Environment.Is64BitOperatingSystem Then
                 Driver = Path.Combine("Driver", "TelviZa_3430", "CP210xVCPInstaller_x64.exe")
             Else
                 Driver = Path.Combine("Driver", "TelviZa_3430", "CP210xVCPInstaller_x86.exe")
@@ -391,8 +390,8 @@ Namespace TelviZa.Devices
                         'Byte 13 = LF
 
                         Dim buf(PacketSize - 1) As Byte
-                        Buffer.CopyTo(0, buf, 0, buf.Length)
-                        Buffer.RemoveRange(0, buf.Length)
+                        Buffer.CopyTo(i + 1 - buf.Length, buf, 0, buf.Length)
+                        Buffer.RemoveRange(0, i + 1)
 
                         ' Any bytes after the copied packet are discarded, including the start of
                         ' the next packet, so each call returns at most one packet.

@@ -59,9 +59,8 @@ Namespace TelviZa.Devices
             ' PacketSize 0 means frames are cut by PreProcessData, not by a fixed length.
             PacketSize = 0
             ComSettings = "19230,8,N,1"
-            ' IntPtr.Size is 8 in a 64-bit process, so the driver installer matches the process
-            ' bitness.
-            If IntPtr.Size = 8 Then
+            ' The installer follows the bitness of Windows, not of this process.
+            If Environment.Is64BitOperatingSystem Then
                 Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_3440_BT3"), "CP210xVCPInstaller_x64.exe")
             Else
                 Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_3440_BT3"), "CP210xVCPInstaller_x86.exe")
@@ -295,7 +294,7 @@ Namespace TelviZa.Devices
                     Case 0.000001 To 0.001
                         Data.Value *= 1000 ^ 2
                         Data.Range = "µ"
-                    Case 0.001 To 0.0
+                    Case 0.001 To 1
                         Data.Value *= 1000
                         Data.Range = "m"
                     Case 0.0 To 1000

@@ -35,9 +35,8 @@ Public NotInheritable Class TelviZa_4000
         ' Baud rate, data bits, parity (even) and stop bits.
         ComSettings = "2400,8,E,1"
 
-        ' IntPtr.Size reflects the bitness of the running process, not of Windows. A 32-bit
-        ' process on 64-bit Windows therefore gets the x86 setup.
-        If IntPtr.Size = 8 Then
+        ' The installer follows the bitness of Windows, not of this process.
+        If Environment.Is64BitOperatingSystem Then
             Driver = System.IO.Path.Combine(System.IO.Path.Combine("Driver", "TelviZa_4000"), "SETUP_x64.exe")
         Else
             Driver = System.IO.Path.Combine(System.IO.Path.Combine("Driver", "TelviZa_4000"), "SETUP_x86.exe")
@@ -105,9 +104,9 @@ Public NotInheritable Class TelviZa_4000
 
             Try
                 ' Bytes 4 to 8 are the five primary digits, most significant first, so 0,1,2,3,4
-                ' gives 1234. The products use UShort arithmetic, and any exception here, overflow
-                ' included, becomes an UnknownDataException.
-                Primary.RawValue = RawData(4) * 10000US
+                ' gives 1234. The leading digit is multiplied as a Long, since up to 10 × 10000
+                ' does not fit a UShort. Any exception here becomes an UnknownDataException.
+                Primary.RawValue = RawData(4) * 10000L
                 Primary.RawValue += RawData(5) * 1000US
                 Primary.RawValue += RawData(6) * 100US
                 Primary.RawValue += RawData(7) * 10US

@@ -943,9 +943,9 @@ Namespace TelviZa.Devices
             Set(ByVal value As DateTime)
                 ' The setter separates every field with dashes, unlike the space and colon format
                 ' the getter reads back. Seconds are not sent.
-                App.Connection.Write(Enc.GetBytes("TIME:SET " & value.ToString("yyyy-MM-dd-HH-mm") & ControlChars.CrLf))
                 CurrentCommand = CommandType.Time
                 CommandLock.Reset()
+                App.Connection.Write(Enc.GetBytes("TIME:SET " & value.ToString("yyyy-MM-dd-HH-mm") & ControlChars.CrLf))
                 ' The wait result is ignored, so a timeout here is not reported.
                 CommandLock.WaitOne(Timeout, True)
                 CurrentCommand = CommandType.Read
@@ -964,8 +964,8 @@ Namespace TelviZa.Devices
                     Select Case CommandResult
                         Case "Voltage V DC" : Return ConfigType.VoltDC
                         Case "Voltage V AC" : Return ConfigType.VoltAC
-                        Case "Voltage mV DC" : Return ConfigType.VoltDC
-                        Case "Voltage mV AC" : Return ConfigType.VoltAC
+                        Case "Voltage mV DC" : Return ConfigType.MVoltDC
+                        Case "Voltage mV AC" : Return ConfigType.MVoltAC
                         Case "Current A DC" : Return ConfigType.CurrentDC
                         Case "Current A AC" : Return ConfigType.CurrentAC
                         Case "Resistance OHM" : Return ConfigType.Resistance

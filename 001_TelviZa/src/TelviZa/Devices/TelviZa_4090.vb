@@ -36,9 +36,8 @@ Namespace TelviZa.Devices
             MyBase.Connection = ConnectionType.Serial
             Me.PacketSize = 14
             Me.ComSettings = "19230,7,O,1" '19230 baud, 7 bits, odd parity, 1 stop bit
-            ' IntPtr.Size is 8 only in a 64-bit process, so a 32-bit build running on 64-bit
-            ' Windows still gets the x86 installer.
-            If IntPtr.Size = 8 Then
+            ' The installer follows the bitness of Windows, not of this process.
+            If Environment.Is64BitOperatingSystem Then
                 Me.Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_4090"), "CP210xVCPInstaller_x64.exe")
             Else
                 Me.Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_4090"), "CP210xVCPInstaller_x86.exe")
@@ -383,11 +382,12 @@ Namespace TelviZa.Devices
                         Buffer.RemoveRange(0, i + 1)
                         Return Nothing
                     Else
-                        ' Otherwise the first PacketSize bytes are returned. ApplyData then
-                        ' rejects them unless bytes 12 and 13 are CR LF.
+                        ' Otherwise the PacketSize bytes that end at this LF are returned, and
+                        ' any bytes in front of them are dropped. ApplyData then rejects them
+                        ' unless bytes 12 and 13 are CR LF.
                         Dim b(Me.PacketSize - 1) As Byte  ' Delete usable packet and return it
-                        Buffer.CopyTo(0, b, 0, b.Length)
-                        Buffer.RemoveRange(0, b.Length)
+                        Buffer.CopyTo(i + 1 - b.Length, b, 0, b.Length)
+                        Buffer.RemoveRange(0, i + 1)
                         Return b
                     End If
                 End If

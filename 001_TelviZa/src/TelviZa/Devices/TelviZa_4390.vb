@@ -35,7 +35,7 @@ Namespace TelviZa.Devices
             MyBase.Connection = ConnectionType.Serial
             Me.PacketSize = 10
             Me.ComSettings = "4800,8,N,1" '4800 baude, 8 Bits, No Parity 1 Stop bit
-            If IntPtr.Size = 8 Then
+            If Environment.Is64BitOperatingSystem Then
                 Me.Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_4390"), "CP210xVCPInstaller_x64.exe")
             Else
                 Me.Driver = IO.Path.Combine(IO.Path.Combine("Driver", "TelviZa_4390"), "CP210xVCPInstaller_x86.exe")

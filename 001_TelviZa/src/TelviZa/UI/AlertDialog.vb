@@ -25,7 +25,7 @@ Friend NotInheritable Class AlertDialog
 
         lblValue.AutoSize = True
         lblValue.Text = L.Item("TriggerDialogs.Value")
-        lblValue.Location = New Point(OPadX, OPadX + 2)
+        lblValue.Location = New Point(OPadX, OPadY + 2)
 
         cbType.Bounds = New Rectangle(CInt(140 * MulX), OPadY, CInt(210 * MulX), CInt(21 * MulY))
         cbType.DropDownStyle = ComboBoxStyle.DropDownList

@@ -83,11 +83,12 @@ Friend NotInheritable Class ConnectServerDialog
 
 
     ''' <summary>
-    ''' The host must resolve through DNS, and IP literals resolve as well. On failure the dialog
-    ''' stays open with the text selected.
+    ''' The host must be given and resolve through DNS, and IP literals resolve as well. On
+    ''' failure the dialog stays open with the text selected.
     ''' </summary>
     Protected Overrides Function OnValidate() As Boolean
         Try
+            If txtHostOrIP.Text = "" Then Throw New ArgumentException(L.Item("ConnectServerDialog.HostError"))
             Dns.GetHostAddresses(txtHostOrIP.Text)
 
         Catch
@@ -144,7 +145,7 @@ Friend NotInheritable Class ConnectServerDialog
         If Port < 1 OrElse Port > UInt16.MaxValue Then Return
 
         ' The key combines name, sender address, port and info. A repeat reply with the same text
-        ' replaces the endpoint.
+        ' replaces the endpoint and keeps its one row.
         Location = Name & " (" & e.Source.Address.ToString & ":" & Port.ToString(ICul) & ") - " & Info
 
         SyncLock ADEndpoints
@@ -161,7 +162,7 @@ Friend NotInheritable Class ConnectServerDialog
 
     Private Delegate Sub AddADEntryDelegate(ByVal Label As String)
     Private Sub AddADEntry(ByVal Label As String)
-        lvAD.Items.Add(Label)
+        If Not lvAD.Items.Cast(Of ListViewItem).Any(Function(I) I.Text = Label) Then lvAD.Items.Add(Label)
     End Sub
 
     Private Sub lvAD_SelectedIndexChanged(ByVal sender As Object, ByVal e As EventArgs) Handles lvAD.SelectedIndexChanged

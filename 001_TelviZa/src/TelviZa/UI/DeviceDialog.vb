@@ -103,10 +103,10 @@ Friend NotInheritable Class DeviceDialog
         ' A missing resource gives no stream, so Bitmap creation fails and the fallback image is
         ' used.
         Try
-            Using S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(ImageId)
-                Bitmap = New Bitmap(S)
-                pbImage.SizeMode = PictureBoxSizeMode.StretchImage
-            End Using
+            ' The stream stays open, since the bitmap reads from it while it is drawn.
+            Dim S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(ImageId)
+            Bitmap = New Bitmap(S)
+            pbImage.SizeMode = PictureBoxSizeMode.StretchImage
 
         Catch
             'Fail silently
@@ -114,9 +114,7 @@ Friend NotInheritable Class DeviceDialog
         End Try
 
         If Bitmap Is Nothing Then
-            Using S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream("DMM.FallbackImage.png")
-                Bitmap = New Bitmap(S)
-            End Using
+            Bitmap = New Bitmap(Assembly.GetExecutingAssembly.GetManifestResourceStream("DMM.FallbackImage.png"))
 
             ' The fallback is centred at its own size rather than stretched.
             pbImage.SizeMode = PictureBoxSizeMode.CenterImage

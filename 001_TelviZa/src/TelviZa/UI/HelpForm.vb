@@ -8,7 +8,7 @@ Partial Friend NotInheritable Class HelpForm
     ''' <summary>
     ''' The ".mht" extension makes the browser control open the file as a web archive.
     ''' </summary>
-    Private TempFile As String = Path.GetTempFileName & ".mht"
+    Private TempFile As String = Path.Combine(Path.GetTempPath, Path.GetRandomFileName & ".mht")
 
     Friend Sub New()
         Font = Helper.DefaultFont

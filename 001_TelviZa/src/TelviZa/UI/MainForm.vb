@@ -300,7 +300,8 @@ Partial Friend NotInheritable Class MainForm
           Chart.Update()
           UpdateLabels()
           ResetListview()
-        Catch
+        Catch ex As Exception
+          MsgBox(ex.Message, MsgBoxStyle.Critical)
         End Try
       End If
 
@@ -347,12 +348,12 @@ Partial Friend NotInheritable Class MainForm
           Else
             ConnectDevice("")
           End If
-          UpdateWarnRegion(WarnState.NoWarn)
+          If Not App.Connection Is Nothing Then UpdateWarnRegion(WarnState.NoWarn)
         End If
 
         If Not String.IsNullOrEmpty(NetServer) Then
-          ' Expects "host:port". Without a colon, Both(1) raises IndexOutOfRangeException, which
-          ' is caught below.
+          ' Expects "host:port". Without a colon, Both(1) raises IndexOutOfRangeException, and a
+          ' port that is no number InvalidCastException; both are caught below.
           Dim Both() As String = NetServer.Split(":"c)
           App.Server = New TelviZa.Network.Server(Both(0), CInt(Both(1)))
         End If
@@ -367,6 +368,9 @@ Partial Friend NotInheritable Class MainForm
       MsgBox(String.Format(App.ICul, App.L("MainForm.Error.ArgumentError"), ex.Message), vbCritical)
       Return
     Catch ex As IndexOutOfRangeException
+      MsgBox(String.Format(App.ICul, App.L("MainForm.Error.ArgumentError"), ex.Message), vbCritical)
+      Return
+    Catch ex As InvalidCastException
       MsgBox(String.Format(App.ICul, App.L("MainForm.Error.ArgumentError"), ex.Message), vbCritical)
       Return
     End Try
@@ -616,11 +620,11 @@ Partial Friend NotInheritable Class MainForm
         ' plus the interval. Example: interval 10 s and last entry at 12:00:00, so the next frame
         ' at or after 12:00:10 is logged. The first frame of an empty log always passes this step.
         If IntervalTrigger <> TimeSpan.Zero AndAlso App.Data.Count > 0 Then
-          App.LastFrame = e.Data
           UpdateWarnRegion(WarnState.TriggerIntervall)
           If App.Data(App.Data.Count - 1).DateTime.Add(IntervalTrigger) <= DateTime.Now Then
             ShowingTrigger = True
           Else
+            App.LastFrame = e.Data
             Return
           End If
         End If

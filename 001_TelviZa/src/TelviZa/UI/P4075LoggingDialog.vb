@@ -34,7 +34,7 @@ Friend NotInheritable Class P4075LoggingDialog
 
 		lblStorage.AutoSize = True
 		lblStorage.Text = L("Devices.TelviZa4075.Logging.Storage")
-		lblStorage.Location = New Point(Helper.OPadX, Helper.OPadX + 2)
+		lblStorage.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
 
 		cboStorage.Bounds = New Rectangle(CInt(140 * Helper.MulX), Helper.OPadY, CInt(210 * Helper.MulX), CInt(21 * Helper.MulY))
 		cboStorage.DropDownStyle = ComboBoxStyle.DropDownList
@@ -70,10 +70,10 @@ Friend NotInheritable Class P4075LoggingDialog
 		nudInterval.Bounds = New Rectangle(nudSamples.Left, lblInterval.Top, nudSamples.Width, cboStorage.Height)
 		nudInterval.TextAlign = HorizontalAlignment.Right
 		tbInterval.Minimum = 1
-		tbInterval.Maximum = 65535
+		tbInterval.Maximum = 31424
 		tbInterval.TickStyle = TickStyle.None
 		nudInterval.Minimum = 1
-		nudInterval.Maximum = 65535
+		nudInterval.Maximum = 31424
 
 		lblResult.AutoSize = True
 		' Arguments are hours, minutes and seconds, the same as UpdateInfo. 1 sample × 1 s gives

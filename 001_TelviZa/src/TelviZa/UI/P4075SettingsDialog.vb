@@ -27,7 +27,7 @@ Friend NotInheritable Class P4075SettingsDialog
 		
 		Me.lblManufacturer.AutoSize = true
 		Me.lblManufacturer.Text     = App.L("Devices.TelviZa4075.Settings.Manufacturer")
-		Me.lblManufacturer.Location = new Point(Helper.OPadX, Helper.OPadX + 2)
+		Me.lblManufacturer.Location = new Point(Helper.OPadX, Helper.OPadY + 2)
 		Me.txtManufacturer.Bounds   = New Rectangle(CInt(140*Helper.MulX), Helper.OPadY, CInt(210*Helper.MulX), CInt(21*Helper.MulY))
 		Me.txtManufacturer.ReadOnly = True
 		

@@ -66,14 +66,13 @@ Namespace TelviZa.UI
             ' text up to the first space. Index 0 binds to any interface.
             cbInterface.Items.Add("0.0.0.0    " & App.L.Item("StartServerDialog.AnyInterface"))
             For Each _netIf As System.Net.NetworkInformation.NetworkInterface In System.Net.NetworkInformation.NetworkInterface.GetAllNetworkInterfaces
-                ' Loopback, tunnel and down interfaces are skipped. An interface whose first
-                ' unicast address is not IPv4 is skipped entirely, even if it has IPv4 addresses
-                ' later.
+                ' Loopback, tunnel and down interfaces are skipped, and so are those without an
+                ' IPv4 address.
                 If _netIf.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.Loopback OrElse _
                    _netIf.NetworkInterfaceType = Net.NetworkInformation.NetworkInterfaceType.Tunnel OrElse _
                    _netIf.OperationalStatus <> Net.NetworkInformation.OperationalStatus.Up OrElse _
                    _netIf.GetIPProperties.UnicastAddresses.Count <= 0 OrElse _
-                   _netIf.GetIPProperties.UnicastAddresses(0).Address.AddressFamily <> Net.Sockets.AddressFamily.InterNetwork Then Continue For
+                   Not _netIf.GetIPProperties.UnicastAddresses.Cast(Of Net.NetworkInformation.UnicastIPAddressInformation).Any(Function(A) A.Address.AddressFamily = Net.Sockets.AddressFamily.InterNetwork) Then Continue For
                 _ipProps = _netIf.GetIPProperties.UnicastAddresses
                 For Each _ipInfo As Net.NetworkInformation.UnicastIPAddressInformation In _ipProps
                     ' Only IPv4 addresses become entries.

@@ -234,10 +234,11 @@ Namespace TelviZa.UI
 				CInt(CSng(InnerWidth * Helper.MulX)) - Ani.Width, _
 				CInt(CSng(InnerHeight * Helper.MulY)))
 			g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
-			Dim SF As StringFormat = New StringFormat()
-			SF.Alignment = StringAlignment.Center
-			SF.LineAlignment = StringAlignment.Center
-			g.DrawString(Text, DefaultFont, TextBrush, R, SF)
+			Using SF As StringFormat = New StringFormat()
+				SF.Alignment = StringAlignment.Center
+				SF.LineAlignment = StringAlignment.Center
+				g.DrawString(Text, DefaultFont, TextBrush, R, SF)
+			End Using
 		End Sub
 
 		Private Sub RecreateBackground()

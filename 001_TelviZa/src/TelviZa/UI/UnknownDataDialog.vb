@@ -36,7 +36,7 @@ Partial Friend NotInheritable Class UnknownDataDialog
 
         lblDetails.AutoSize = True
         lblDetails.Text = App.L("MainForm.Warning.UnknownDataDetails")
-        lblDetails.Location = New Point(Helper.OPadX, Helper.OPadX + 2)
+        lblDetails.Location = New Point(Helper.OPadX, Helper.OPadY + 2)
 
         txtDetails.ReadOnly = True
         txtDetails.Multiline = True

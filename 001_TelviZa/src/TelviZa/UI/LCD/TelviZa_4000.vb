@@ -267,8 +267,8 @@ Namespace TelviZa.UI.LCD
                 End If
             Catch Exp As Exception
                 ' Exceptions are not rethrown. Painting stops where it failed, leaving a partial
-                ' display, and Debugger.Break signals the debugger.
-                Debugger.Break()
+                ' display, and Debugger.Break signals an attached debugger.
+                If Debugger.IsAttached Then Debugger.Break()
             End Try
         End Sub
 

@@ -154,10 +154,11 @@ Namespace TelviZa.UI.LCD
                         ElseIf Double.IsNegativeInfinity(Data.Secondary.Value) Then
                             DrawLCD("  UL  ", PosLcd2, e.Graphics)
                         Else
-                            ' The minus sign is trimmed here and re-added below. Five zeros are
-                            ' prepended so short values fill the field; 50.25 gives "0000050.25",
-                            ' cut to "050.25".
-                            Dim txt = "00000" & Data.Secondary.Value.ToString(App.ICul).TrimStart("-"c)
+                            ' The minus sign is re-added below. The value is rounded to the
+                            ' decimals that fit beside its integer part in five digits, and five
+                            ' zeros are prepended so short values fill the field; 50.25 gives
+                            ' "0000050.25", cut to "050.25", and 12.34567 gives "12.346".
+                            Dim txt = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 4 - CInt(Math.Floor(Math.Log10(Math.Max(Math.Abs(Data.Secondary.Value), 1)))))).ToString("0.####", App.ICul)
                             txt = txt.Substring(txt.Length - If(txt.Contains("."), 6, 5)) ' Max. 6 Chars
                             txt = If(Data.Secondary.Value < 0, "-" & txt, " " & txt)
                             DrawSmallLCD(txt, PosLcd2, e.Graphics)
@@ -166,8 +167,8 @@ Namespace TelviZa.UI.LCD
                 End If
             Catch ex As Exception
                 ' Any exception ends this paint, and indicators and readings not drawn yet stay
-                ' blank.
-                Debugger.Break()
+                ' blank. An attached debugger is signalled.
+                If Debugger.IsAttached Then Debugger.Break()
             End Try
         End Sub
     End Class
@@ -189,7 +190,7 @@ Namespace TelviZa.UI.LCD
         Private Shared ReadOnly PosMax As New Point(14 * 9, PosYLine1)
         Private Shared ReadOnly PosMin As New Point(14 * 10, PosYLine1)
         Private Shared ReadOnly PosPMax As New Point(14 * 11, PosYLine1)
-        Private Shared ReadOnly PosPMin As New Point(14 * 11, PosYLine1)
+        Private Shared ReadOnly PosPMin As New Point(14 * 12, PosYLine1)
         Private Shared ReadOnly PosDiode As New Point(14 * 2, PosYLine1)
         Private Shared ReadOnly PosCont As New Point(14 * 3, PosYLine1)
 

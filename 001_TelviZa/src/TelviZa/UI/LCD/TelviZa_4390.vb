@@ -196,7 +196,7 @@ Friend NotInheritable Class TelviZa_4390
 
 		' Either infinity reads as overload.
 		If Double.IsInfinity(Data.Primary.Value) Then
-			DrawBigLCD("  OL ", PosBigLcd, e.Graphics)
+			DrawVeryBigLCD("  OL ", PosBigLcd, e.Graphics)
 		Else
 			' The raw value is padded to at least four digits, and the point is inserted that many
 			' characters from the left. RawValue 123 with DecimalPos 2 gives "0123" and then
