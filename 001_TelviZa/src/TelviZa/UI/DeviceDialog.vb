@@ -103,10 +103,10 @@ Friend NotInheritable Class DeviceDialog
         ' A missing resource gives no stream, so Bitmap creation fails and the fallback image is
         ' used.
         Try
-            ' The stream stays open, since the bitmap reads from it while it is drawn.
-            Dim S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(ImageId)
-            Bitmap = New Bitmap(S)
-            pbImage.SizeMode = PictureBoxSizeMode.StretchImage
+            Using S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(ImageId)
+                Bitmap = New Bitmap(Drawing.Image.FromStream(S))
+                pbImage.SizeMode = PictureBoxSizeMode.StretchImage
+            End Using
 
         Catch
             'Fail silently
@@ -114,7 +114,9 @@ Friend NotInheritable Class DeviceDialog
         End Try
 
         If Bitmap Is Nothing Then
-            Bitmap = New Bitmap(Assembly.GetExecutingAssembly.GetManifestResourceStream("DMM.FallbackImage.png"))
+            Using S As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream("DMM.FallbackImage.png")
+                Bitmap = New Bitmap(Drawing.Image.FromStream(S))
+            End Using
 
             ' The fallback is centred at its own size rather than stretched.
             pbImage.SizeMode = PictureBoxSizeMode.CenterImage

@@ -141,7 +141,7 @@ Namespace TelviZa.UI
 			'Load image
 			Using Stream As Stream = Assembly.GetExecutingAssembly.GetManifestResourceStream(App.NS & "." & Name)
 				If Stream Is Nothing Then Throw New Exception("Dafuq?! Can't locate my own contents 0.o")
-				Return New Bitmap(Stream)
+				Return New Bitmap(Image.FromStream(Stream))
 			End Using
 		End Function
 
