@@ -221,12 +221,14 @@ Namespace TelviZa.UI.LCD
 				If Dlg.ShowDialog() <> DialogResult.OK Then Exit Sub
 				' FilterIndex is 1-based and must follow the order of formats in the localized
 				' filter string.
-				Select Case Dlg.FilterIndex
-					Case 1 : CreateImage().Save(Dlg.FileName, Imaging.ImageFormat.Png)
-					Case 2 : CreateImage().Save(Dlg.FileName, Imaging.ImageFormat.Bmp)
-					Case 3 : CreateImage().Save(Dlg.FileName, Imaging.ImageFormat.Jpeg)
-					Case Else : Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
-				End Select
+				Using Bmp As Bitmap = CreateImage()
+					Select Case Dlg.FilterIndex
+						Case 1 : Bmp.Save(Dlg.FileName, Imaging.ImageFormat.Png)
+						Case 2 : Bmp.Save(Dlg.FileName, Imaging.ImageFormat.Bmp)
+						Case 3 : Bmp.Save(Dlg.FileName, Imaging.ImageFormat.Jpeg)
+						Case Else : Throw New App.DeveloperOutOfCoffeeException("Whoops! Unsupported file type selected!")
+					End Select
+				End Using
 			End Using
 		End Sub
 	End Class
