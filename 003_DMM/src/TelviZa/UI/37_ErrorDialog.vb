@@ -179,7 +179,7 @@ Friend NotInheritable Class PrivacyForm
     ''' <summary>
     ''' The .mht extension makes the browser render the file as an MHTML archive.
     ''' </summary>
-    Private TempFile As String = IO.Path.GetTempFileName() & ".mht"
+    Private TempFile As String = IO.Path.Combine(IO.Path.GetTempPath, IO.Path.GetRandomFileName & ".mht")
 
     Friend Sub New()
         Font = Helper.DefaultFont
@@ -237,7 +237,6 @@ Friend NotInheritable Class PrivacyForm
         Try
             ' Deletion is best effort; any error is ignored.
             IO.File.Delete(TempFile)
-            IO.File.Delete(IO.Path.ChangeExtension(TempFile, Nothing))
         Catch
         End Try
     End Sub

@@ -158,7 +158,8 @@ Namespace TelviZa.UI.LCD
                             ' decimals that fit beside its integer part in five digits, and five
                             ' zeros are prepended so short values fill the field; 50.25 gives
                             ' "0000050.25", cut to "050.25", and 12.34567 gives "12.346".
-                            Dim txt = "00000" & Math.Round(Math.Abs(Data.Secondary.Value), Math.Max(0, 4 - CInt(Math.Floor(Math.Log10(Math.Max(Math.Abs(Data.Secondary.Value), 1)))))).ToString("0.####", App.ICul)
+                            Dim absSecondary = Math.Abs(Data.Secondary.Value)
+                            Dim txt = "00000" & Math.Round(absSecondary, Math.Max(0, 4 - CInt(Math.Floor(Math.Log10(Math.Max(absSecondary, 1)))))).ToString("0.####", App.ICul)
                             txt = txt.Substring(txt.Length - If(txt.Contains("."), 6, 5)) ' Max. 6 Chars
                             txt = If(Data.Secondary.Value < 0, "-" & txt, " " & txt)
                             DrawSmallLCD(txt, PosLcd2, e.Graphics)
