@@ -28,7 +28,6 @@ Namespace UI
             Me.MaximizeBox = False
             Me.MinimizeBox = False
             Me.StartPosition = Windows.Forms.FormStartPosition.CenterScreen
-            Me.FormBorderStyle = Windows.Forms.FormBorderStyle.FixedDialog
             Me.Text = App.Name
 
             pbHeader.Bounds = New Rectangle(0, 0, Header.Width, Header.Height)
