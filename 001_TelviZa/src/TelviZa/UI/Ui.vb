@@ -15,7 +15,7 @@ Namespace TelviZa.UI
 
 		Friend Sub New()
 			BackColor = SystemColors.Control
-			Dim S As Size = New Size(CInt(CSng(236 * Helper.MulX)), CInt(CSng(59 * Helper.MulY)))
+			Dim S As Size = New Size(CInt(236 * Helper.MulX), CInt(59 * Helper.MulY))
 			Size = S
 			MyBase.MinimumSize = S
 			MyBase.MaximumSize = S
@@ -46,7 +46,7 @@ Namespace TelviZa.UI
 		''' 10, so frame n starts at y = AniSize * n. At 64 px, frame 3 starts at 192.
 		''' </summary>
 		Private Shared Animation As Bitmap = Helper.GetImage("wheelwork_ani_128.png")
-		Private Shared ReadOnly AniSize As Integer = CInt(CSng(64 * Helper.MulX))
+		Private Shared ReadOnly AniSize As Integer = CInt(64 * Helper.MulX)
 		Private Shared AniCache As Bitmap
 		Private WithEvents RefreshTimer As Timer = New Timer()
 		Private AniStep As Integer
@@ -222,17 +222,17 @@ Namespace TelviZa.UI
 			g.CompositingQuality = CompositingQuality.HighQuality
 			'
 			' Draw Foreground
-			Dim R As Rectangle = New Rectangle((Width \ 2) - CInt(CSng(InnerWidth * Helper.MulX)) \ 2, _
-				(Height \ 2) - (CInt(CSng(InnerHeight * Helper.MulY)) \ 2), _
-				CInt(CSng(InnerWidth * Helper.MulX)), _
-				CInt(CSng(InnerHeight * Helper.MulY)))
+			Dim R As Rectangle = New Rectangle((Width \ 2) - CInt(InnerWidth * Helper.MulX) \ 2, _
+				(Height \ 2) - (CInt(InnerHeight * Helper.MulY) \ 2), _
+				CInt(InnerWidth * Helper.MulX), _
+				CInt(InnerHeight * Helper.MulY))
 			If ForeImage IsNot Nothing Then g.DrawImageUnscaled(ForeImage, R.Location)
 			'
 			' Draw Text
 			R = New Rectangle(Ani.Right, _
-				(Height \ 2) - (CInt(CSng(InnerHeight * Helper.MulY)) \ 2), _
-				CInt(CSng(InnerWidth * Helper.MulX)) - Ani.Width, _
-				CInt(CSng(InnerHeight * Helper.MulY)))
+				(Height \ 2) - (CInt(InnerHeight * Helper.MulY) \ 2), _
+				CInt(InnerWidth * Helper.MulX) - Ani.Width, _
+				CInt(InnerHeight * Helper.MulY))
 			g.TextRenderingHint = TextRenderingHint.ClearTypeGridFit
 			Using SF As StringFormat = New StringFormat()
 				SF.Alignment = StringAlignment.Center
@@ -266,8 +266,8 @@ Namespace TelviZa.UI
 			End Using
 			'
 			' Position Animation
-			Dim LocX As Integer = (Width \ 2) - CInt(CSng(InnerWidth * Helper.MulX)) \ 2 + (CInt(CSng(6 * Helper.MulX)))
-			Dim LocY As Integer = (Height \ 2) - (CInt(CSng(InnerHeight * Helper.MulY)) \ 2) + (CInt(CSng(3 * Helper.MulX)))
+			Dim LocX As Integer = (Width \ 2) - CInt(InnerWidth * Helper.MulX) \ 2 + (CInt(6 * Helper.MulX))
+			Dim LocY As Integer = (Height \ 2) - (CInt(InnerHeight * Helper.MulY) \ 2) + (CInt(3 * Helper.MulX))
 			Ani.Location = New Point(LocX, LocY)
 			Ani.Visible = True
 		End Sub
@@ -275,10 +275,10 @@ Namespace TelviZa.UI
 		Private Sub RecreateForeground()
 			If ForeImage IsNot Nothing Then ForeImage.Dispose() : ForeImage = Nothing
 			If Parent Is Nothing OrElse Width <= 0 OrElse Height <= 0 Then Exit Sub
-			Dim R As Rectangle = New Rectangle((Width \ 2) - CInt(CSng(InnerWidth * Helper.MulX)) \ 2, _
-				(Height \ 2) - (CInt(CSng(InnerHeight * Helper.MulY)) \ 2), _
-				CInt(CSng(InnerWidth * Helper.MulX)), _
-				CInt(CSng(InnerHeight * Helper.MulY)))
+			Dim R As Rectangle = New Rectangle((Width \ 2) - CInt(InnerWidth * Helper.MulX) \ 2, _
+				(Height \ 2) - (CInt(InnerHeight * Helper.MulY) \ 2), _
+				CInt(InnerWidth * Helper.MulX), _
+				CInt(InnerHeight * Helper.MulY))
 			'
 			' Draw Background
 			Using gp As GraphicsPath = New GraphicsPath()

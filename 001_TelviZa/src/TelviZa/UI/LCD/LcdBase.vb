@@ -27,10 +27,10 @@ Namespace TelviZa.UI.LCD
 		''' <summary>
 		''' 26 x 16 at 96 DPI, scaled by the horizontal DPI on both axes.
 		''' </summary>
-		Private Shared ReadOnly SymbolSize As Size = New Size(CInt(CSng(26 * Helper.DpiX / 96)), CInt(CSng(16 * Helper.DpiX / 96)))
-		Private Shared ReadOnly symBatt As Icon = CType(Helper.GetIcon("battery.ico"), Global.System.Drawing.Icon)
-		Private Shared ReadOnly symCont As Icon = CType(Helper.GetIcon("continuity.ico", SymbolSize), Global.System.Drawing.Icon)
-		Private Shared ReadOnly symDiode As Icon = CType(Helper.GetIcon("diode.ico"), Global.System.Drawing.Icon)
+		Private Shared ReadOnly SymbolSize As Size = New Size(CInt(26 * Helper.DpiX / 96), CInt(16 * Helper.DpiX / 96))
+		Private Shared ReadOnly symBatt As Icon = Helper.GetIcon("battery.ico")
+		Private Shared ReadOnly symCont As Icon = Helper.GetIcon("continuity.ico", SymbolSize)
+		Private Shared ReadOnly symDiode As Icon = Helper.GetIcon("diode.ico")
 		Private Shared ReadOnly Fallback As Boolean = (Helper.Monitor.Name = "Microsoft Sans Serif")
 
 		Friend Sub New()
@@ -42,8 +42,8 @@ Namespace TelviZa.UI.LCD
 				True)
 			' Fixed at 236 x 153 at 96 DPI. Minimum and maximum are the same so layout cannot
 			' resize the control. At 144 DPI the size is 354 x 230.
-			Dim S As Size = New Size(CInt(CSng(236 * Helper.DpiX / 96)), _
-				CInt(CSng(153 * Helper.DpiX / 96)))
+			Dim S As Size = New Size(CInt(236 * Helper.DpiX / 96), _
+				CInt(153 * Helper.DpiX / 96))
 			Size = S
 			MyBase.MinimumSize = S
 			MyBase.MaximumSize = S
@@ -144,7 +144,7 @@ Namespace TelviZa.UI.LCD
 
 		Friend Shared Sub DrawSymbol(ByVal Symbol As LcdSymbol, ByVal Position As Point, ByVal g As Graphics)
 			' Position is given in 96 DPI units. At 144 DPI, 48 becomes 72.
-			Dim P As Point = New Point(CInt(CDbl(Position.X) / 96 * Helper.DpiX), CInt(CDbl(Position.Y) / 96 * Helper.DpiY))
+			Dim P As Point = New Point(CInt(Position.X / 96 * Helper.DpiX), CInt(Position.Y / 96 * Helper.DpiY))
 			Select Case Symbol
 				Case LcdSymbol.Battery
 					g.DrawIcon(symBatt, New Rectangle(P, SymbolSize))
