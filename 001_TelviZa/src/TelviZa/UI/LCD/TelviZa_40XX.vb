@@ -346,8 +346,7 @@ Namespace TelviZa.UI.LCD
                 ElseIf Double.IsNegativeInfinity(Data.Primary.Value) Then
                     DrawLCD("  UL  ", PosLcd, e.Graphics)
                 Else
-                    Dim ican = App.ICul
-                    Dim txt = Data.Primary.RawValue.ToString("00000", ican)
+                    Dim txt = Data.Primary.RawValue.ToString("00000", App.ICul)
                     ' With DecimalPos 0 no point is inserted and no zeros are stripped, so
                     ' whole-number readings keep their leading zeros, e.g. "00056".
                     If Data.Primary.DecimalPos > 0 Then
