@@ -186,7 +186,7 @@ Namespace TelviZa.UI.LCD
 			Next i
 			' The overload block sits 2 px past the last tick. It shows above the maximum, or at
 			' the maximum when MaxIsOL is set.
-			If v > Maximum OrElse (v = Maximum AndAlso MaxIsOL <> False) Then
+			If v > Maximum OrElse (v = Maximum AndAlso MaxIsOL) Then
 				Dim pX As Single = Position.X + 10 + (Maximum * Mul)
 				g.FillRectangle(ForeBrush, pX, Position.Y + 3, 3, 7.4F)
 			End If
