@@ -285,10 +285,10 @@ Namespace TelviZa.UI
 				' Four 90 degree arcs starting at 180, 270, 0 and 90 form a rounded rectangle.
 				' Radius is the arc bounding box, so the corner diameter is 20. The -1 keeps the
 				' right and bottom edges inside the bitmap.
-				gp.AddArc(0, 0, Radius, Radius, &HB4, &H5A)
-				gp.AddArc(R.Width - Radius - 1, 0, Radius, Radius, &H10E, &H5A)
-				gp.AddArc(R.Width - Radius - 1, R.Height - Radius - 1, Radius, Radius, 0, &H5A)
-				gp.AddArc(0, R.Height - Radius - 1, Radius, Radius, &H5A, &H5A)
+				gp.AddArc(0, 0, Radius, Radius, 180, 90)
+				gp.AddArc(R.Width - Radius - 1, 0, Radius, Radius, 270, 90)
+				gp.AddArc(R.Width - Radius - 1, R.Height - Radius - 1, Radius, Radius, 0, 90)
+				gp.AddArc(0, R.Height - Radius - 1, Radius, Radius, 90, 90)
 				gp.CloseFigure()
 				' Premultiplied alpha keeps the area outside the rounded path transparent when
 				' drawn with SourceOver.
