@@ -313,15 +313,15 @@ Public NotInheritable Class TelviZa_2025
                     Primary.DecimalPos = 0
                 Case &H31
                     'x.000
-                    Primary.Value = Primary.RawValue / CDbl(1000)
+                    Primary.Value = Primary.RawValue / 1000
                     Primary.DecimalPos = 1
                 Case &H32
                     'x0.00
-                    Primary.Value = Primary.RawValue / CDbl(100)
+                    Primary.Value = Primary.RawValue / 100
                     Primary.DecimalPos = 2
                 Case &H33, &H34
                     'x00.0
-                    Primary.Value = Primary.RawValue / CDbl(10)
+                    Primary.Value = Primary.RawValue / 10
                     Primary.DecimalPos = 3
                 Case Else
                     Throw New UnknownDataException("Decimal byte unknown!", RawData)

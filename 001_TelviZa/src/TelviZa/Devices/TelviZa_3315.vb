@@ -80,7 +80,7 @@ Public NotInheritable Class TelviZa_3315
                     'Diode
                     Primary.Unit = "V"
                     Primary.Range = ""
-                    Primary.Value = Primary.RawValue / CDbl(1000)
+                    Primary.Value = Primary.RawValue / 1000
                     Primary.DecimalPos = 1
                     Me.Diode = True
                 Case &H2
@@ -93,23 +93,23 @@ Public NotInheritable Class TelviZa_3315
                         Select Case (RawData(0) And &HF)
                             Case &H0
                                 Primary.Range = ""
-                                Primary.Value = Primary.RawValue / CDbl(100)
+                                Primary.Value = Primary.RawValue / 100
                                 Primary.DecimalPos = 2
                             Case &H1
                                 Primary.Range = ""
-                                Primary.Value = Primary.RawValue / CDbl(10)
+                                Primary.Value = Primary.RawValue / 10
                                 Primary.DecimalPos = 3
                             Case &H2
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(1000)
+                                Primary.Value = Primary.RawValue / 1000
                                 Primary.DecimalPos = 1
                             Case &H3
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(100)
+                                Primary.Value = Primary.RawValue / 100
                                 Primary.DecimalPos = 2
                             Case &H4
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(10)
+                                Primary.Value = Primary.RawValue / 10
                                 Primary.DecimalPos = 3
                             Case &H5
                                 Primary.Range = "k"
@@ -123,27 +123,27 @@ Public NotInheritable Class TelviZa_3315
                         Select Case (RawData(0) And &HF)
                             Case &H0
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(1000)
+                                Primary.Value = Primary.RawValue / 1000
                                 Primary.DecimalPos = 1
                             Case &H1
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(100)
+                                Primary.Value = Primary.RawValue / 100
                                 Primary.DecimalPos = 2
                             Case &H2
                                 Primary.Range = "k"
-                                Primary.Value = Primary.RawValue / CDbl(10)
+                                Primary.Value = Primary.RawValue / 10
                                 Primary.DecimalPos = 3
                             Case &H3
                                 Primary.Range = "M"
-                                Primary.Value = Primary.RawValue / CDbl(1000)
+                                Primary.Value = Primary.RawValue / 1000
                                 Primary.DecimalPos = 1
                             Case &H4
                                 Primary.Range = "M"
-                                Primary.Value = Primary.RawValue / CDbl(100)
+                                Primary.Value = Primary.RawValue / 100
                                 Primary.DecimalPos = 2
                             Case &H5
                                 Primary.Range = "M"
-                                Primary.Value = Primary.RawValue / CDbl(10)
+                                Primary.Value = Primary.RawValue / 10
                                 Primary.DecimalPos = 3
                             Case Else
                                 Throw New UnknownDataException("Unknown range!", RawData)
@@ -155,27 +155,27 @@ Public NotInheritable Class TelviZa_3315
                     Select Case (RawData(0) And &HF)
                         Case &H0
                             Primary.Range = ""
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H1
                             Primary.Range = "k"
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H2
                             Primary.Range = "k"
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case &H3
                             Primary.Range = "k"
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H4
                             Primary.Range = "M"
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H5
                             Primary.Range = "M"
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case Else
                             Throw New UnknownDataException("Unknown range!", RawData)
@@ -193,7 +193,7 @@ Public NotInheritable Class TelviZa_3315
                 Case &H5 'Continuity
                     Primary.Unit = ChrW(&H3A9)
                     Primary.Range = ""
-                    Primary.Value = Primary.RawValue / CDbl(10)
+                    Primary.Value = Primary.RawValue / 10
                     Primary.DecimalPos = 3
                     Me.Beep = True
                 Case &H6 'Cap
@@ -201,35 +201,35 @@ Public NotInheritable Class TelviZa_3315
                     Select Case (RawData(0) And &HF)
                         Case &H0
                             Primary.Range = "n"
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H1
                             Primary.Range = "n"
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case &H2
                             Primary.Range = "n"
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H3
                             Primary.Range = "µ"
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H4
                             Primary.Range = "µ"
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case &H5
                             Primary.Range = "µ"
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H6
                             Primary.Range = "m"
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H7
                             Primary.Range = "m"
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case Else
                             Throw New UnknownDataException("Unknown range!", RawData)
@@ -239,10 +239,10 @@ Public NotInheritable Class TelviZa_3315
                     Primary.Range = "m"
                     Select Case (RawData(0) And &HF)
                         Case &H0
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case &H1
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case Else
                             Throw New UnknownDataException("Unknown range!", RawData)
@@ -255,16 +255,16 @@ Public NotInheritable Class TelviZa_3315
                     Select Case (RawData(0) And &HF)
                         Case &H0
                             Primary.Range = "m"
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H1
-                            Primary.Value = Primary.RawValue / CDbl(1000)
+                            Primary.Value = Primary.RawValue / 1000
                             Primary.DecimalPos = 1
                         Case &H2
-                            Primary.Value = Primary.RawValue / CDbl(100)
+                            Primary.Value = Primary.RawValue / 100
                             Primary.DecimalPos = 2
                         Case &H3
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H4
                             Primary.Value = Primary.RawValue
@@ -277,7 +277,7 @@ Public NotInheritable Class TelviZa_3315
                     Primary.Range = "µ"
                     Select Case (RawData(0) And &HF)
                         Case &H0
-                            Primary.Value = Primary.RawValue / CDbl(10)
+                            Primary.Value = Primary.RawValue / 10
                             Primary.DecimalPos = 3
                         Case &H1
                             Primary.Value = Primary.RawValue
@@ -288,7 +288,7 @@ Public NotInheritable Class TelviZa_3315
                 Case &HF
                     Primary.Unit = "A"
                     Primary.Range = ""
-                    Primary.Value = Primary.RawValue / CDbl(100)
+                    Primary.Value = Primary.RawValue / 100
                     Primary.DecimalPos = 2
                 Case Else
                     Throw New UnknownDataException("Unknown unit!", RawData)
@@ -318,17 +318,17 @@ Public NotInheritable Class TelviZa_3315
                 ' UnitValue depends only on Range, so any other prefix throws. Example: 1.234 with
                 ' "M" gives 1234000.
                 Case "n"
-                    Primary.UnitValue = Primary.Value / CDbl(1000000000)
+                    Primary.UnitValue = Primary.Value / 1000000000
                 Case "µ"
-                    Primary.UnitValue = Primary.Value / CDbl(1000000)
+                    Primary.UnitValue = Primary.Value / 1000000
                 Case "m"
-                    Primary.UnitValue = Primary.Value / CDbl(1000)
+                    Primary.UnitValue = Primary.Value / 1000
                 Case ""
                     Primary.UnitValue = Primary.Value
                 Case "k"
-                    Primary.UnitValue = Primary.Value * CDbl(1000)
+                    Primary.UnitValue = Primary.Value * 1000
                 Case "M"
-                    Primary.UnitValue = Primary.Value * CDbl(1000000)
+                    Primary.UnitValue = Primary.Value * 1000000
                 Case Else
                     Throw New UnknownDataException("Unknown range detected: " & Primary.Range)
             End Select
