@@ -301,7 +301,7 @@ Public NotInheritable Class TelviZa_2025
 
             'Create primary value
             If RawData(1) <> &H3F Then _
-                Primary.RawValue = CLng((((RawData(1) - &H30) * 1000) + ((RawData(2) - &H30) * 100) + ((RawData(3) - &H30) * 10) + ((RawData(4) - &H30) * 1)))
+                Primary.RawValue = ((RawData(1) - &H30) * 1000) + ((RawData(2) - &H30) * 100) + ((RawData(3) - &H30) * 10) + ((RawData(4) - &H30) * 1)
 
             ' On overload RawValue is not recalculated, so the scaling below works on the previous
             ' packet's value until the OL step replaces Value with an infinity. Example: digits
@@ -359,7 +359,7 @@ Public NotInheritable Class TelviZa_2025
             Primary.Range = String.Empty
             ' The range and unit masks match those in ApplyData_USB and must be kept in step with
             ' them.
-            Select Case CLng((Expo And &H2F000))
+            Select Case (Expo And &H2F000)
                 Case &H0 'none
                     Primary.Range = String.Empty
                     Primary.UnitValue = Primary.Value
@@ -383,7 +383,7 @@ Public NotInheritable Class TelviZa_2025
             End Select
 
             'Unit
-            Select Case CLng((Expo And &H2FF))
+            Select Case (Expo And &H2FF)
                 Case &H200
                     Primary.Unit = "%"
                 Case &H80

@@ -151,7 +151,7 @@ Public NotInheritable Class TelviZa_3315
                     End If
                 Case &H3
                     'Ohm
-                    Primary.Unit = "" & ChrW(&H3A9)
+                    Primary.Unit = ChrW(&H3A9)
                     Select Case (RawData(0) And &HF)
                         Case &H0
                             Primary.Range = ""
@@ -354,7 +354,7 @@ Public NotInheritable Class TelviZa_3315
                 Bargraph = CType(Primary.RawValue \ 100, Integer)
             End If
 
-            Me.BargraphVisible = (Primary.Unit = "V" AndAlso Not Me.Diode) OrElse Primary.Unit = "" & ChrW(&H3A9) OrElse Primary.Unit = "A"
+            Me.BargraphVisible = (Primary.Unit = "V" AndAlso Not Me.Diode) OrElse Primary.Unit = ChrW(&H3A9) OrElse Primary.Unit = "A"
         Catch ex As Exception
             Throw
         End Try

@@ -369,7 +369,7 @@ Namespace TelviZa.Devices
         ''' not rejected.
         ''' </summary>
         Private Function Bcd2Dec(Value As Byte) As Byte
-            Return CByte(CByte(Value >> 4) * 10) + (Value And &HF)
+            Return CByte((Value >> 4) * 10) + (Value And &HF)
         End Function
 
         ''' <summary>

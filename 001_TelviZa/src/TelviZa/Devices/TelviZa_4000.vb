@@ -252,7 +252,7 @@ Public NotInheritable Class TelviZa_4000
                             Primary.Range = "µ"
                         Case 5
                             Primary.DecimalPos = 5
-                            Primary.Value = Primary.RawValue / 1
+                            Primary.Value = Primary.RawValue
                             Primary.Range = "µ"
                         Case Else
                             Throw New UnknownDataException("Unknown option 1 byte or option 1 & 2 combination.", RawData)

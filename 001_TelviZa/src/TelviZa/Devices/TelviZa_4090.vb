@@ -58,7 +58,7 @@ Namespace TelviZa.Devices
                     ' bytes 1 to 5 are the digits (most significant first), byte 6 is the function
                     ' and bytes 7 to 11 are flags.
                     If (RawData(i) And &HF0) <> &H30 Then _
-                        Throw New UnknownDataException("Byte " & CStr(i) & " upper nibble must be 0x30!", RawData)
+                        Throw New UnknownDataException("Byte " & i & " upper nibble must be 0x30!", RawData)
                 Next
                 ' The five digits are combined into one integer with no decimal point. For
                 ' example, digit bytes 0x31 0x32 0x33 0x34 0x35 give RawValue 12345.
