@@ -383,8 +383,7 @@ Namespace TelviZa.Devices
             Dim Hour As Byte = Bcd2Dec(RawData(Index + 3))
             Dim Minute As Byte = Bcd2Dec(RawData(Index + 4))
             Dim Second As Byte = Bcd2Dec(RawData(Index + 5))
-            Dim Ret As New DateTime(Year + 2000, Month, Day, Hour, Minute, Second)
-            Return Ret
+            Return New DateTime(Year + 2000, Month, Day, Hour, Minute, Second)
         End Function
 
         Private Sub ProcessRangeUnit(FUnit As FrameUnit, Content As FrameContent)

@@ -585,12 +585,7 @@ SkipSecondary:
                 ' one is discarded. If no byte qualifies, nothing is dropped.
                 If (Buffer(i) And &HF0) = &HA0 Then
 
-                    Dim index As Integer = i
-
-
-                    If index = 0 Then Exit For
-
-                    If index > 0 Then Buffer.RemoveRange(0, index)
+                    If i > 0 Then Buffer.RemoveRange(0, i)
 
                     Exit For
                 End If

@@ -612,9 +612,6 @@ Namespace TelviZa.Devices
                             Dim Mdvf As String = Line.Substring(11)
                             If Mdvf.Contains(ControlChars.Tab) Then Mdvf = Mdvf.Substring(0, Mdvf.IndexOf(ControlChars.Tab))
 
-                            ' Parse the extionsion value data field
-                            Dim Edvf As String = If(Line.Length >= 12 + Mdvf.Length, Line.Substring(12 + Mdvf.Length), "")
-
                             ' Each branch strips the unit suffix by a fixed length: 3 for
                             ' temperature, resistance and continuity, 2 for frequency, and 1 for
                             ' voltage, diode and current. The timestamp is StartTime plus (Index −
