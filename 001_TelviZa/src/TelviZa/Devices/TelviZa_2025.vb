@@ -58,7 +58,7 @@ Public NotInheritable Class TelviZa_2025
     ''' the rest stays buffered.
     ''' </summary>
     Public Overrides Function PreProcessData(ByVal Data() As Byte) As Byte()
-        Dim tmpData() As Byte
+        Dim Packet() As Byte
 
         ' Each HID report is passed through as one packet.
         If TypeOf App.Connection Is TelviZa.Connection.UsbHid Then
@@ -78,13 +78,13 @@ Public NotInheritable Class TelviZa_2025
                     Return Nothing
                 Else
                     'we found our packet
-                    tmpData = New Byte((Me.PacketSize - 1)) {}
-                    Buffer.CopyTo(0, tmpData, 0, tmpData.Length)
+                    Packet = New Byte((Me.PacketSize - 1)) {}
+                    Buffer.CopyTo(0, Packet, 0, Packet.Length)
 
                     'remove data from the buffer
-                    Buffer.RemoveRange(0, tmpData.Length)
+                    Buffer.RemoveRange(0, Packet.Length)
 
-                    Return tmpData
+                    Return Packet
                 End If
             End If
         Next

@@ -364,7 +364,7 @@ Public NotInheritable Class TelviZa_3315
     ''' Collects bytes until an LF ends a frame. Returns one frame per call, or Nothing.
     ''' </summary>
     Public Overrides Function PreProcessData(ByVal Data() As Byte) As Byte()
-        Dim tmpData() As Byte
+        Dim Packet() As Byte
 
         'Add data to the buffer
         If (TypeOf App.Connection Is TelviZa.Connection.UsbHid) Then
@@ -399,13 +399,13 @@ Public NotInheritable Class TelviZa_3315
                     ' its LF and ends the scan, since the buffer has shrunk under the loop.
                     If Not Me.DoubledFrame Then
                         'we found our packet
-                        tmpData = New Byte((Me.PacketSize - 1)) {}
-                        Buffer.CopyTo(I + 1 - tmpData.Length, tmpData, 0, tmpData.Length)
+                        Packet = New Byte((Me.PacketSize - 1)) {}
+                        Buffer.CopyTo(I + 1 - Packet.Length, Packet, 0, Packet.Length)
 
                         'remove data from the buffer
                         Buffer.RemoveRange(0, I + 1)
 
-                        Return tmpData
+                        Return Packet
                     Else
                         'do not use that packet, but remove frame from buffer
                         Buffer.RemoveRange(0, I + 1)

@@ -149,35 +149,35 @@ Namespace TelviZa.Devices
                         Exit For
                     End If
 
-                    Dim buf(PacketSize - 1) As Byte
-                    Buffer.CopyTo(0, buf, 0, buf.Length)
+                    Dim Packet(PacketSize - 1) As Byte
+                    Buffer.CopyTo(0, Packet, 0, Packet.Length)
                     ' The packet is removed before it is validated, so a rejected packet is gone
                     ' for good.
-                    Buffer.RemoveRange(0, buf.Length)
+                    Buffer.RemoveRange(0, Packet.Length)
 
-                    For j As Integer = 0 To buf.Length - 1
+                    For j As Integer = 0 To Packet.Length - 1
                         ' Byte j must carry (j + 1) in its upper nibble. Byte 0 needs 0x10 and
                         ' byte 14 needs 0xF0.
-                        If (buf(j) And 240) <> ((j + 1) << 4) Then
+                        If (Packet(j) And 240) <> ((j + 1) << 4) Then
                             Return Nothing
                         End If
                     Next
 
                     ' A packet with none of the unit bits (%, Ω, F, Hz, V, A, °C, °F) is dropped
                     ' here. Without this check, ApplyData would throw "Unit not set" for it.
-                    If ((buf(10) And 2) = 0) AndAlso _
-                        ((buf(11) And 2) = 0) AndAlso _
-                        ((buf(11) And 1) = 0) AndAlso _
-                        ((buf(12) And 4) = 0) AndAlso _
-                        ((buf(12) And 2) = 0) AndAlso _
-                        ((buf(12) And 1) = 0) AndAlso _
-                        ((buf(13) And 2) = 0) AndAlso _
-                        ((buf(13) And 1) = 0) Then
+                    If ((Packet(10) And 2) = 0) AndAlso _
+                        ((Packet(11) And 2) = 0) AndAlso _
+                        ((Packet(11) And 1) = 0) AndAlso _
+                        ((Packet(12) And 4) = 0) AndAlso _
+                        ((Packet(12) And 2) = 0) AndAlso _
+                        ((Packet(12) And 1) = 0) AndAlso _
+                        ((Packet(13) And 2) = 0) AndAlso _
+                        ((Packet(13) And 1) = 0) Then
 
                         Return Nothing
                     End If
 
-                    Return buf
+                    Return Packet
                 End If
             Next
 

@@ -389,14 +389,14 @@ Namespace TelviZa.Devices
                         'Enough data
                         'Byte 13 = LF
 
-                        Dim buf(PacketSize - 1) As Byte
-                        Buffer.CopyTo(i + 1 - buf.Length, buf, 0, buf.Length)
+                        Dim Packet(PacketSize - 1) As Byte
+                        Buffer.CopyTo(i + 1 - Packet.Length, Packet, 0, Packet.Length)
                         Buffer.RemoveRange(0, i + 1)
 
                         ' Any bytes after the copied packet are discarded, including the start of
                         ' the next packet, so each call returns at most one packet.
                         If Buffer.Count > 0 Then Buffer.Clear()
-                        Return buf
+                        Return Packet
                     End If
                 End If
             Next

@@ -385,10 +385,10 @@ Namespace TelviZa.Devices
                         ' Otherwise the PacketSize bytes that end at this LF are returned, and
                         ' any bytes in front of them are dropped. ApplyData then rejects them
                         ' unless bytes 12 and 13 are CR LF.
-                        Dim b(Me.PacketSize - 1) As Byte  ' Delete usable packet and return it
-                        Buffer.CopyTo(i + 1 - b.Length, b, 0, b.Length)
+                        Dim Packet(Me.PacketSize - 1) As Byte  ' Delete usable packet and return it
+                        Buffer.CopyTo(i + 1 - Packet.Length, Packet, 0, Packet.Length)
                         Buffer.RemoveRange(0, i + 1)
-                        Return b
+                        Return Packet
                     End If
                 End If
             Next

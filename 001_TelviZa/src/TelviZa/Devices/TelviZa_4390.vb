@@ -156,10 +156,10 @@ Namespace TelviZa.Devices
                     If Buffer.Count > 1 Then
                         If Buffer(1) = &HA5 Then
                             If Buffer.Count >= PacketSize Then
-                                Dim b(Me.PacketSize - 1) As Byte
-                                Buffer.CopyTo(0, b, 0, PacketSize)
+                                Dim Packet(Me.PacketSize - 1) As Byte
+                                Buffer.CopyTo(0, Packet, 0, PacketSize)
                                 Buffer.RemoveRange(0, PacketSize)
-                                Return b
+                                Return Packet
                             Else
                                 Exit While '==> Not enough data
                             End If
