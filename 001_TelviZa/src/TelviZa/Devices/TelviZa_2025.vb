@@ -98,7 +98,7 @@ Public NotInheritable Class TelviZa_2025
     ''' </summary>
     Private Sub ApplyData_USB()
         'Read values from RawData
-        Dim Expo As UInteger
+        Dim Status As UInteger
         Try
             'Packet length
             If RawData.Length <> Me.PacketSize Then Throw New RankException("RawData packet length must be " & Me.PacketSize & " bytes!")
@@ -160,18 +160,18 @@ Public NotInheritable Class TelviZa_2025
             End Select
 
             'Status bits
-            Expo = 0
+            Status = 0
             ' Bytes 4-7 are packed big-endian: byte 4 becomes bits 24-31 and byte 7 bits 0-7. So
             ' &H20 in byte 4 is the Auto bit &H20000000.
-            Expo += CUInt(RawData(4)) << 24
-            Expo += CUInt(RawData(5)) << 16
-            Expo += CUInt(RawData(6)) << 8
-            Expo += RawData(7)
+            Status += CUInt(RawData(4)) << 24
+            Status += CUInt(RawData(5)) << 16
+            Status += CUInt(RawData(6)) << 8
+            Status += RawData(7)
 
             Primary.Range = String.Empty
             ' The mask holds only the prefix bits (12-15 and 17), and at most one of them may be
             ' set. UnitValue is the reading in base units, e.g. 12.34 with "k" gives 12340.
-            Select Case (Expo And &H2F000)
+            Select Case (Status And &H2F000)
                 Case &H0 'none
                     Primary.Range = String.Empty
                     Primary.UnitValue = Primary.Value
@@ -196,7 +196,7 @@ Public NotInheritable Class TelviZa_2025
 
             ' The mask leaves out the Diode (&H400) and Beep (&H800) bits so they can be set
             ' alongside a unit. Exactly one unit bit must be set.
-            Select Case (Expo And &H2FF)
+            Select Case (Status And &H2FF)
                 Case &H200
                     Primary.Unit = "%"
                 Case &H80
@@ -219,17 +219,17 @@ Public NotInheritable Class TelviZa_2025
                     Throw New UnknownDataException("Unknown unit!", RawData)
             End Select
 
-            Me.Auto = CBool(Expo And &H20000000)
-            Me.DC = CBool(Expo And &H10000000)
-            Me.AC = CBool(Expo And &H8000000)
-            Me.REL = CBool(Expo And &H4000000)
-            Me.Hold = CBool(Expo And &H2000000)
-            Me.BPN = CBool(Expo And &H1000000)
-            Me.Max = CBool(Expo And &H200000)
-            Me.Min = CBool(Expo And &H100000)
-            Me.Batt = CBool(Expo And &H40000)
-            Me.Beep = CBool(Expo And &H800)
-            Me.Diode = CBool(Expo And &H400)
+            Me.Auto = CBool(Status And &H20000000)
+            Me.DC = CBool(Status And &H10000000)
+            Me.AC = CBool(Status And &H8000000)
+            Me.REL = CBool(Status And &H4000000)
+            Me.Hold = CBool(Status And &H2000000)
+            Me.BPN = CBool(Status And &H1000000)
+            Me.Max = CBool(Status And &H200000)
+            Me.Min = CBool(Status And &H100000)
+            Me.Batt = CBool(Status And &H40000)
+            Me.Beep = CBool(Status And &H800)
+            Me.Diode = CBool(Status And &H400)
             ' No status bit maps to TRMS, so it is always False for this model.
             Me.TRMS = False
 
@@ -260,7 +260,7 @@ Public NotInheritable Class TelviZa_2025
     ''' must hold at least 14 bytes.
     ''' </summary>
     Private Sub ApplyData_COM()
-        Dim Expo As UInteger
+        Dim Status As UInteger
 
         'Default unit
         Primary.Unit = "V"
@@ -346,20 +346,20 @@ Public NotInheritable Class TelviZa_2025
                 End If
             End If
 
-            'Get expo
-            Expo = 0
+            'Get status
+            Status = 0
             ' This is the same status word as in the HID packet, taken from bytes 7-10 here. The
             ' status byte check above requires its top two bits (30 and 31) to be zero.
-            Expo += CUInt(RawData(7)) << 24
-            Expo += CUInt(RawData(8)) << 16
-            Expo += CUInt(RawData(9)) << 8
-            Expo += RawData(10)
+            Status += CUInt(RawData(7)) << 24
+            Status += CUInt(RawData(8)) << 16
+            Status += CUInt(RawData(9)) << 8
+            Status += RawData(10)
 
             'Range
             Primary.Range = String.Empty
             ' The range and unit masks match those in ApplyData_USB and must be kept in step with
             ' them.
-            Select Case (Expo And &H2F000)
+            Select Case (Status And &H2F000)
                 Case &H0 'none
                     Primary.Range = String.Empty
                     Primary.UnitValue = Primary.Value
@@ -383,7 +383,7 @@ Public NotInheritable Class TelviZa_2025
             End Select
 
             'Unit
-            Select Case (Expo And &H2FF)
+            Select Case (Status And &H2FF)
                 Case &H200
                     Primary.Unit = "%"
                 Case &H80
@@ -406,17 +406,17 @@ Public NotInheritable Class TelviZa_2025
                     Throw New UnknownDataException("Unknown unit!", RawData)
             End Select
 
-            Me.Auto = CBool(Expo And &H20000000)
-            Me.DC = CBool(Expo And &H10000000)
-            Me.AC = CBool(Expo And &H8000000)
-            Me.REL = CBool(Expo And &H4000000)
-            Me.Hold = CBool(Expo And &H2000000)
-            Me.BPN = CBool(Expo And &H1000000)
-            Me.Max = CBool(Expo And &H200000)
-            Me.Min = CBool(Expo And &H100000)
-            Me.Batt = CBool(Expo And &H40000)
-            Me.Beep = CBool(Expo And &H800)
-            Me.Diode = CBool(Expo And &H400)
+            Me.Auto = CBool(Status And &H20000000)
+            Me.DC = CBool(Status And &H10000000)
+            Me.AC = CBool(Status And &H8000000)
+            Me.REL = CBool(Status And &H4000000)
+            Me.Hold = CBool(Status And &H2000000)
+            Me.BPN = CBool(Status And &H1000000)
+            Me.Max = CBool(Status And &H200000)
+            Me.Min = CBool(Status And &H100000)
+            Me.Batt = CBool(Status And &H40000)
+            Me.Beep = CBool(Status And &H800)
+            Me.Diode = CBool(Status And &H400)
             Me.TRMS = False
 
             'Bargraph value
