@@ -321,8 +321,8 @@ Namespace TelviZa.Devices
             If RawString Like "* V *" OrElse RawString Like "* mV *" Then
                 ' A block with two lines holds a primary and a secondary reading.
                 ' RemoveEmptyEntries keeps the CR LF pair from producing an empty line.
-                Dim Tessy As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                If Tessy.Length = 1 Then
+                Dim Lines As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                If Lines.Length = 1 Then
 
                     ' Only a single measure value
                     Primary.UnitValue = Convert.ToDouble(Parts(0), App.ICul)
@@ -341,8 +341,8 @@ Namespace TelviZa.Devices
                 Else
 
                     ' Primary and secondary measure value
-                    Dim PrimaryParts As String() = Tessy(0).Split(" "c)
-                    Dim SecondaryParts As String() = Tessy(1).Split(" "c)
+                    Dim PrimaryParts As String() = Lines(0).Split(" "c)
+                    Dim SecondaryParts As String() = Lines(1).Split(" "c)
                     Primary.UnitValue = Convert.ToDouble(PrimaryParts(1), App.ICul)
                     Primary.Unit = PrimaryParts(2)
                     ' mV readings are stored with unit V, and only an exact ±MaxmV marks overload.
@@ -376,8 +376,8 @@ Namespace TelviZa.Devices
                 ' Example for mA AC: "   1.245 A DC 00\r\n  0.000 mA AC 00"
                 ' Example for uA AC: "   1.245 A DC 00\r\n  0.000 uA AC 00"
             ElseIf RawString Like "* A *" Then
-                Dim Tessy As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                If Tessy.Length = 1 Then
+                Dim Lines As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                If Lines.Length = 1 Then
 
                     ' Only a single measure value
                     Primary.UnitValue = Convert.ToDouble(Parts(0), App.ICul)
@@ -390,8 +390,8 @@ Namespace TelviZa.Devices
                     End Select
                 Else
                     ' Primary and secondary measure value
-                    Dim PrimaryParts As String() = Tessy(0).Split(" "c)
-                    Dim SecondaryParts As String() = Tessy(1).Split(" "c)
+                    Dim PrimaryParts As String() = Lines(0).Split(" "c)
+                    Dim SecondaryParts As String() = Lines(1).Split(" "c)
                     Primary.UnitValue = Convert.ToDouble(PrimaryParts(1), App.ICul)
                     Primary.Unit = PrimaryParts(2) ' should always be A
                     ProcessRange()
@@ -444,8 +444,8 @@ Namespace TelviZa.Devices
 
                 ' Example for Frequency: "   12 Hz FREQ      0.0 %"
             ElseIf RawString Like "* Hz FREQ*" Then
-                Dim Tessy As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
-                If Tessy.Length = 1 Then
+                Dim Lines As String() = RawString.Split(ControlChars.CrLf.ToCharArray, StringSplitOptions.RemoveEmptyEntries)
+                If Lines.Length = 1 Then
 
                     ' Only a single measure value
                     Primary.UnitValue = Convert.ToDouble(Parts(0), App.ICul)
@@ -454,8 +454,8 @@ Namespace TelviZa.Devices
                 Else
 
                     ' Primary and secondary measure value
-                    Dim PrimaryParts As String() = Tessy(0).Split(" "c)
-                    Dim SecondaryParts As String() = Tessy(1).Split(" "c)
+                    Dim PrimaryParts As String() = Lines(0).Split(" "c)
+                    Dim SecondaryParts As String() = Lines(1).Split(" "c)
                     Primary.UnitValue = Convert.ToDouble(PrimaryParts(1), App.ICul)
                     Primary.Unit = PrimaryParts(2) ' Hz, kHz, MHz
                     ProcessRange() ' For some reasons, the device ignores the range
