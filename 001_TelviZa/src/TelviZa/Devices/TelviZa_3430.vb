@@ -59,10 +59,10 @@ Namespace TelviZa.Devices
                 ' Each byte must have an odd number of ones across all 8 bits. The parity bit is
                 ' then cleared in place, so later checks see 7-bit values. Running this check
                 ' again on the same array fails for any byte whose parity bit was set.
-                Dim paritycheckFailed As Boolean = CalculateParityO7(RawData(i))
+                Dim ParityBitNeeded As Boolean = CalculateParityO7(RawData(i))
 
-                If (paritycheckFailed AndAlso ((RawData(i) And &H80) = 0)) OrElse
-                   (Not paritycheckFailed AndAlso ((RawData(i) And &H80) <> 0)) Then
+                If (ParityBitNeeded AndAlso ((RawData(i) And &H80) = 0)) OrElse
+                   (Not ParityBitNeeded AndAlso ((RawData(i) And &H80) <> 0)) Then
 
                     Throw New UnknownDataException("Wrong parity bit in byte " & i & "!", RawData)
                 End If
