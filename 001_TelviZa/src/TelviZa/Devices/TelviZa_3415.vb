@@ -189,17 +189,17 @@ Namespace TelviZa.Devices
         ''' 2 + 2*Index. Example: "1" lights B and C, 2 + 4 = &amp;H6. Any other pattern throws.
         ''' </summary>
         Private Function DecodeDigit(ByVal Index As Integer) As Byte
-            Dim ret As Byte = 0
+            Dim Segments As Byte = 0
 
-            If (RawData(1 + Index * 2 + 0) And 8) = 8 Then ret += 1 '0x01 - A
-            If (RawData(1 + Index * 2 + 0) And 4) = 4 Then ret += 32 '0x20 - F
-            If (RawData(1 + Index * 2 + 0) And 2) = 2 Then ret += 16 '0x10 - E
-            If (RawData(1 + Index * 2 + 1) And 8) = 8 Then ret += 2 '0x02 - B
-            If (RawData(1 + Index * 2 + 1) And 4) = 4 Then ret += 64 '0x40 - G
-            If (RawData(1 + Index * 2 + 1) And 2) = 2 Then ret += 4 '0x04 - C
-            If (RawData(1 + Index * 2 + 1) And 1) = 1 Then ret += 8 '0x08 - D
+            If (RawData(1 + Index * 2 + 0) And 8) = 8 Then Segments += 1 '0x01 - A
+            If (RawData(1 + Index * 2 + 0) And 4) = 4 Then Segments += 32 '0x20 - F
+            If (RawData(1 + Index * 2 + 0) And 2) = 2 Then Segments += 16 '0x10 - E
+            If (RawData(1 + Index * 2 + 1) And 8) = 8 Then Segments += 2 '0x02 - B
+            If (RawData(1 + Index * 2 + 1) And 4) = 4 Then Segments += 64 '0x40 - G
+            If (RawData(1 + Index * 2 + 1) And 2) = 2 Then Segments += 4 '0x04 - C
+            If (RawData(1 + Index * 2 + 1) And 1) = 1 Then Segments += 8 '0x08 - D
 
-            Select Case ret
+            Select Case Segments
                 Case &H3F
                     Return 0
                 Case &H6
