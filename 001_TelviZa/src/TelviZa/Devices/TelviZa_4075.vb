@@ -755,14 +755,14 @@ Namespace TelviZa.Devices
             End Select
         End Sub
         Private Function FixData(ByVal Data() As Byte) As Byte()
-            Dim Buffer As New List(Of Byte)(Data.Length)
+            Dim Kept As New List(Of Byte)(Data.Length)
             For i As Integer = 0 To Data.Length - 1
                 ' Drops every 0x00 and 0xFF byte; all other bytes pass through in order.
                 If Data(i) > 0 AndAlso Data(i) < 255 Then
-                    Buffer.Add(Data(i))
+                    Kept.Add(Data(i))
                 End If
             Next
-            Return Buffer.ToArray
+            Return Kept.ToArray
         End Function
 
 #End Region
