@@ -511,13 +511,13 @@ Namespace TelviZa.Devices
             ' Get the next complete data block
             Dim CompleteBlock As String
             Do
-                Dim tmp As String = Buffer.ToString
+                Dim Buffered As String = Buffer.ToString
                 ' The cut is at the last CR LF, so every complete line received so far goes into
                 ' one block. That is how a reading with a secondary line reaches ApplyData as two
                 ' lines. Text after the last CR LF stays buffered for the next call.
-                Dim i As Integer = tmp.LastIndexOf(ControlChars.CrLf)
+                Dim i As Integer = Buffered.LastIndexOf(ControlChars.CrLf)
                 If i = -1 Then Return Nothing
-                CompleteBlock = tmp.Substring(0, i)
+                CompleteBlock = Buffered.Substring(0, i)
                 ' The CR LF is removed together with the block. An empty block, from two CR LFs in
                 ' a row, is discarded and the search repeats.
                 Buffer.Remove(0, i + 2)
