@@ -20,7 +20,7 @@ Namespace TelviZa
 #End Region
 
 #Region "Variables"
-    Friend ReadOnly CrLf As String = CStr(Convert.ToChar(13)) & Convert.ToChar(10)
+    Friend ReadOnly CrLf As String = ControlChars.CrLf
     Friend ReadOnly ICul As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
     Friend ReadOnly SCul As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
     Friend ReadOnly L As New LocalizationFile
