@@ -121,11 +121,11 @@ Namespace TelviZa
         Using FS As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.NS & ".LZMAdec.dll.df")
           If FS Is Nothing Then Throw New DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
           Using GS As New IO.Compression.DeflateStream(FS, IO.Compression.CompressionMode.Decompress)
-            Dim b(32767) As Byte
+            Dim Buffer(32767) As Byte
             Do
-              Dim r As Integer = GS.Read(b, 0, b.Length)
-              If r <= 0 Then Exit Do
-              MS.Write(b, 0, r)
+              Dim Count As Integer = GS.Read(Buffer, 0, Buffer.Length)
+              If Count <= 0 Then Exit Do
+              MS.Write(Buffer, 0, Count)
             Loop
           End Using
         End Using
@@ -138,9 +138,9 @@ Namespace TelviZa
         Next
         Using FS As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.NS & ".HidSharp.dll")
           If FS Is Nothing Then Throw New DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
-          Dim b(CInt(FS.Length) - 1) As Byte
-          FS.Read(b, 0, b.Length)
-          Return Reflection.Assembly.Load(b)
+          Dim Buffer(CInt(FS.Length) - 1) As Byte
+          FS.Read(Buffer, 0, Buffer.Length)
+          Return Reflection.Assembly.Load(Buffer)
         End Using
       End If
       Return Nothing
