@@ -9,7 +9,7 @@ Namespace TelviZa.Connection
 		Inherits Connection
 
 		Private IP As IPAddress = IPAddress.Parse("192.168.1.25")
-		Private Port As Integer = 1200
+		Private MeterPort As Integer = 1200
 		Private Client As UdpClient
 		Private FrameType As Type
 		Private FrameConstructor As ConstructorInfo
@@ -34,12 +34,12 @@ Namespace TelviZa.Connection
 			Dim left = ConnectionString.IndexOf(":", StringComparison.Ordinal)
 			Dim right = ConnectionString.LastIndexOf(":", StringComparison.Ordinal)
 			IP = IPAddress.Parse(ConnectionString.Substring(left + 3, right - left - 3))
-			Port = CType(ConnectionString.Substring(right + 1), Integer)
+			MeterPort = CType(ConnectionString.Substring(right + 1), Integer)
 
 			FrameType = App.Device.GetType
 			FrameConstructor = FrameType.GetConstructor(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, CallingConventions.HasThis, New Type() {GetType(Byte())}, Nothing)
 			' The same port is bound locally and used as the remote port in Write.
-			Client = New UdpClient(Port, AddressFamily.InterNetwork)
+			Client = New UdpClient(MeterPort, AddressFamily.InterNetwork)
 
 			Client.BeginReceive(OnReceiveCallback, Client)
 
@@ -56,7 +56,7 @@ Namespace TelviZa.Connection
 		End Sub
 
 		Friend Overrides Sub Write(Data As Byte())
-			Client.Send(Data, Data.Length, New IPEndPoint(IP, Port))
+			Client.Send(Data, Data.Length, New IPEndPoint(IP, MeterPort))
 		End Sub
 
 		''' <summary>
@@ -68,7 +68,7 @@ Namespace TelviZa.Connection
 
 			Dim RawData As Byte() = Nothing
 			Try
-				RawData = receivingClient.EndReceive(ar, New IPEndPoint(IP, Port))
+				RawData = receivingClient.EndReceive(ar, New IPEndPoint(IP, MeterPort))
 				RawData = App.Device.PreProcessData(RawData)
 				If RawData IsNot Nothing Then
 					' Frames reject unrecognised bytes with UnknownDataException, which Invoke
