@@ -11,8 +11,6 @@ Namespace TelviZa.Connection
 		Private IP As IPAddress = IPAddress.Parse("192.168.1.25")
 		Private MeterPort As Integer = 1200
 		Private Client As UdpClient
-		Private FrameType As Type
-		Private FrameConstructor As ConstructorInfo
 
 		Private OnReceiveCallback As New AsyncCallback(AddressOf OnReceive)
 
@@ -36,8 +34,6 @@ Namespace TelviZa.Connection
 			IP = IPAddress.Parse(ConnectionString.Substring(left + 3, right - left - 3))
 			MeterPort = CType(ConnectionString.Substring(right + 1), Integer)
 
-			FrameType = App.Device.GetType
-			FrameConstructor = FrameType.GetConstructor(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, CallingConventions.HasThis, New Type() {GetType(Byte())}, Nothing)
 			' The same port is bound locally and used as the remote port in Write.
 			Client = New UdpClient(MeterPort, AddressFamily.InterNetwork)
 

@@ -8,8 +8,6 @@ Namespace TelviZa.Connection
 		Inherits Connection
 
 		Private WithEvents UsbPort As HidManager
-		Private FrameType As Type
-		Private FrameConstructor As ConstructorInfo
 
 		Friend Sub New(Form As Form)
 			MyBase.New(Form)
@@ -39,7 +37,6 @@ Namespace TelviZa.Connection
 			ErrShown = False
 			ErrData = String.Empty
 
-			FrameConstructor = App.Device.GetType.GetConstructor(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public, Nothing, CallingConventions.HasThis, New Type() {GetType(Byte())}, Nothing)
 			_DeviceName = App.Device.Model
 			UsbPort = New HidManager(App.Device.VendorID, App.Device.ProductID)
 			' Only the explicit Connect below opens the device, and only after the presence check.
