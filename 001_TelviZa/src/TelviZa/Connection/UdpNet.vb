@@ -96,8 +96,6 @@ Namespace TelviZa.Connection
 			Catch ex As SocketException When ex.SocketErrorCode = SocketError.Interrupted
 				' Mono ends the pending receive of a closed client this way.
 				Exit Sub
-			Catch
-				Throw
 			End Try
 
 			Try

@@ -99,8 +99,6 @@ Namespace TelviZa.Connection
 				End If
 			Catch ex As NullReferenceException
 				Exit Sub
-			Catch
-				Throw
 			End Try
 		End Sub
 
