@@ -194,28 +194,28 @@ Friend NotInheritable Class PrivacyForm
         wbHelp.Dock = DockStyle.Fill
         Controls.Add(wbHelp)
 
-        Dim res As String
+        Dim ResourceName As String
         Select Case L.Language
             ' German gets its own page; every other language gets English.
             Case "de"
-                res = App.NS & ".Privacy_DE.mht"
+                ResourceName = App.NS & ".Privacy_DE.mht"
             Case Else
-                res = App.NS & ".Privacy_EN.mht"
+                ResourceName = App.NS & ".Privacy_EN.mht"
         End Select
 
-        Using cont As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(res & ".lzma")
-            If cont Is Nothing Then Throw New App.DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
-            Using ds As New IO.FileStream(TempFile, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 32768)
+        Using Compressed As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly().GetManifestResourceStream(ResourceName & ".lzma")
+            If Compressed Is Nothing Then Throw New App.DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
+            Using Page As New IO.FileStream(TempFile, IO.FileMode.Create, IO.FileAccess.Write, IO.FileShare.None, 32768)
                 ' .lzma layout: 5 property bytes, then the 8-byte little-endian uncompressed size,
                 ' then the compressed data.
                 Dim Properties(4) As Byte
-                If cont.Read(Properties, 0, 5) <> 5 Then Throw New App.DeveloperOutOfCoffeeException("input .lzma is too short")
+                If Compressed.Read(Properties, 0, 5) <> 5 Then Throw New App.DeveloperOutOfCoffeeException("input .lzma is too short")
                 Dim Decoder As New SevenZip.Compression.LZMA.Decoder()
                 Decoder.SetDecoderProperties(Properties)
 
                 Dim FileSize As Long = 0
                 For i As Integer = 0 To 7
-                    Dim v As Integer = cont.ReadByte()
+                    Dim v As Integer = Compressed.ReadByte()
                     If v < 0 Then Throw New Exception("Can't Read 1")
                     ' For example, bytes 00 10 00… give 0x10 << 8 = 4096. CLng comes before the
                     ' shift so shifts of 32 and above stay in 64 bits.
@@ -223,9 +223,9 @@ Friend NotInheritable Class PrivacyForm
                 Next
 
                 ' Whatever follows the 13 header bytes is passed as compressed input.
-                Dim compressedSize As Long = cont.Length - cont.Position
+                Dim compressedSize As Long = Compressed.Length - Compressed.Position
 
-                Decoder.Code(cont, ds, compressedSize, FileSize, Nothing)
+                Decoder.Code(Compressed, Page, compressedSize, FileSize, Nothing)
             End Using
         End Using
 
@@ -233,7 +233,7 @@ Friend NotInheritable Class PrivacyForm
         wbHelp.Navigate("file://" & TempFile.Replace("\"c, "/"c))
     End Sub
 
-    Private Sub HelpForm_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+    Private Sub PrivacyForm_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
         Try
             ' Deletion is best effort; any error is ignored.
             IO.File.Delete(TempFile)
