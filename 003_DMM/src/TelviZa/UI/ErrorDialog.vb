@@ -219,7 +219,7 @@ Friend NotInheritable Class PrivacyForm
                     If v < 0 Then Throw New Exception("Can't Read 1")
                     ' For example, bytes 00 10 00… give 0x10 << 8 = 4096. CLng comes before the
                     ' shift so shifts of 32 and above stay in 64 bits.
-                    FileSize = FileSize Or CLng(CByte(v)) << (8 * i)
+                    FileSize = FileSize Or CLng(v) << (8 * i)
                 Next
 
                 ' Whatever follows the 13 header bytes is passed as compressed input.
