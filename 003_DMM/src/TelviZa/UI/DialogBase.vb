@@ -80,15 +80,15 @@ Friend MustInherit Class DialogBase
             lblHelp.Location = New Point(pbImage.Right + IPadX, lblHeader.Bottom + IPadY)
         End If
 
-        ' b and r start at 0, so an empty panel comes out OPadX wide and OPadY tall.
-        Dim b, r As Integer
+        ' Both start at 0, so an empty panel comes out OPadX wide and OPadY tall.
+        Dim MaxBottom, MaxRight As Integer
         For Each ctl As Control In pnlContent.Controls
-            If ctl.Right > r Then r = ctl.Right
-            If ctl.Bottom > b Then b = ctl.Bottom
+            If ctl.Right > MaxRight Then MaxRight = ctl.Right
+            If ctl.Bottom > MaxBottom Then MaxBottom = ctl.Bottom
         Next
 
         ' The panel starts below whichever is lower, the help label or the image.
-        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, r + OPadX, b + OPadY)
+        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, MaxRight + OPadX, MaxBottom + OPadY)
 
         ' The height set here is temporary; it is replaced once the buttons are placed.
         ClientSize = New Size(Math.Max(lblHeader.Right + OPadX, Math.Max(lblHelp.Right + OPadX, pnlContent.Width)), ClientSize.Height)
@@ -117,8 +117,8 @@ Friend MustInherit Class DialogBase
             ClientSize = New Size(ClientSize.Width, btnCancel.Bottom + OPadY)
         End If
 
-        Dim b1 As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
-        Using g As Graphics = Graphics.FromImage(b1)
+        Dim Background As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
+        Using g As Graphics = Graphics.FromImage(Background)
             g.Clear(pnlContent.BackColor)
             g.DrawLine(Pens.Gray, 0, 0, pnlContent.Width, 0)
             g.DrawLine(Pens.Gray, 0, pnlContent.Height - 1, pnlContent.Width, pnlContent.Height - 1)
@@ -126,7 +126,7 @@ Friend MustInherit Class DialogBase
         ' ApplyLayout can run more than once, so the previous border bitmap is disposed before it
         ' is replaced.
         If pnlContent.BackgroundImage IsNot Nothing Then pnlContent.BackgroundImage.Dispose()
-        pnlContent.BackgroundImage = b1
+        pnlContent.BackgroundImage = Background
     End Sub
 
     Protected Overridable Function OnValidate() As Boolean
