@@ -35,7 +35,7 @@ Friend Class UninstallDialog
 
     End Sub
 
-    Private Sub InstallFinishedDialog_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
+    Private Sub UninstallDialog_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' Only a confirmed Yes removes anything. No closes without changes.
         If DialogResult <> Windows.Forms.DialogResult.OK Then Exit Sub

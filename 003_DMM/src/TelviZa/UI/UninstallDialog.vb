@@ -31,7 +31,7 @@ Namespace TelviZa.UI
 			ApplyLayout()
 		End Sub
 
-		Private Sub InstallFinishedDialog_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
+		Private Sub UninstallDialog_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
 			' Closing with No leaves everything in place.
 			If DialogResult <> Windows.Forms.DialogResult.OK Then Exit Sub
 
