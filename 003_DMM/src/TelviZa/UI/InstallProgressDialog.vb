@@ -188,18 +188,18 @@ Namespace TelviZa.UI
 		''' key name must match the one RemoveUninstallData deletes.
 		''' </summary>
 		Private Sub WriteUninstallInfo()
-			Dim Reg1 As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
-			Dim Reg2 As Microsoft.Win32.RegistryKey = Reg1.CreateSubKey("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
-			Reg2.SetValue("DisplayName", "TelviZa DMM Tool")
-			Reg2.SetValue("DisplayIcon", IO.Path.Combine(_InstallLocation, "DMM Tool.exe"))
-			Reg2.SetValue("InstallLocation", _InstallLocation)
+			Dim UninstallRoot As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+			Dim UninstallKey As Microsoft.Win32.RegistryKey = UninstallRoot.CreateSubKey("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
+			UninstallKey.SetValue("DisplayName", "TelviZa DMM Tool")
+			UninstallKey.SetValue("DisplayIcon", IO.Path.Combine(_InstallLocation, "DMM Tool.exe"))
+			UninstallKey.SetValue("InstallLocation", _InstallLocation)
 			' /U makes Setup.exe start the uninstall.
-			Reg2.SetValue("UninstallString", IO.Path.Combine(_InstallLocation, "Setup.exe") & " /U")
-			Reg2.SetValue("DisplayVersion", Application.ProductVersion)
-			Reg2.SetValue("Publisher", "TelviZa")
-			Reg2.SetValue("URLInfoAbout", "http://telviza.example")
-			Reg2.Close()
-			Reg1.Close()
+			UninstallKey.SetValue("UninstallString", IO.Path.Combine(_InstallLocation, "Setup.exe") & " /U")
+			UninstallKey.SetValue("DisplayVersion", Application.ProductVersion)
+			UninstallKey.SetValue("Publisher", "TelviZa")
+			UninstallKey.SetValue("URLInfoAbout", "http://telviza.example")
+			UninstallKey.Close()
+			UninstallRoot.Close()
 		End Sub
 		''' <summary>
 		''' Looks for ngen.exe, preferring Framework64 over Framework and v4.0.30319 over

@@ -64,25 +64,25 @@ Namespace TelviZa.UI
 		End Sub
 
 		Friend Shared Sub RemoveRegistryEntry(Prop As String)
-			Dim Reg1 As Microsoft.Win32.RegistryKey = CurrentUser.OpenSubKey("Software", True)
+			Dim SoftwareKey As Microsoft.Win32.RegistryKey = CurrentUser.OpenSubKey("Software", True)
 			' A missing key means there is nothing to remove.
-			If Reg1 Is Nothing Then Exit Sub
-			Dim Reg2 As Microsoft.Win32.RegistryKey = Reg1.OpenSubKey("DMM Tool", True)
-			If Reg2 Is Nothing Then Reg1.Close() : Exit Sub
+			If SoftwareKey Is Nothing Then Exit Sub
+			Dim SettingsKey As Microsoft.Win32.RegistryKey = SoftwareKey.OpenSubKey("DMM Tool", True)
+			If SettingsKey Is Nothing Then SoftwareKey.Close() : Exit Sub
 
 			Try
-				Reg2.DeleteValue(Prop)
+				SettingsKey.DeleteValue(Prop)
 			Catch
 				'Already gone
 			End Try
 
-			Reg2.Close()
-			Reg1.Close()
+			SettingsKey.Close()
+			SoftwareKey.Close()
 		End Sub
 		Friend Shared Sub RemoveUninstallData()
-			Using Reg1 As Microsoft.Win32.RegistryKey = LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
+			Using UninstallRoot As Microsoft.Win32.RegistryKey = LocalMachine.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Uninstall", True)
 				' Same key name that WriteUninstallInfo creates.
-				Reg1.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
+				UninstallRoot.DeleteSubKeyTree("{E694F57A-E47B-4d09-B2F0-958C3B12B4DB}")
 			End Using
 		End Sub
 		''' <summary>
