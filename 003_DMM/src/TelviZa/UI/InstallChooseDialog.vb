@@ -43,24 +43,24 @@ Namespace TelviZa.UI
             ' Baum befüllen
             tvContent.BeginUpdate()
 
-            Dim nParent As System.Windows.Forms.TreeNode
+            Dim ProgramNode As System.Windows.Forms.TreeNode
             ' This node must be added first, because BeforeCheck protects the node at index 0.
-            nParent = tvContent.Nodes.Add("DMM Tool")
+            ProgramNode = tvContent.Nodes.Add("DMM Tool")
             ' Node names, not display texts, form the paths returned by SelectedItems.
-            nParent.Name = "Software"
-            nParent.Checked = True
+            ProgramNode.Name = "Software"
+            ProgramNode.Checked = True
 
             ' Treiber der Messgeräte
             '
             If Directory.Exists(Path.Combine(Root, "Driver")) Then
                 ' The drivers category is only offered when a Driver folder sits next to the setup
                 ' executable; its entries start unchecked.
-                Dim dTemp As System.Windows.Forms.TreeNode = tvContent.Nodes.Add(App.L("InstallChoose.Driver"))
-                dTemp.Name = "Driver"
+                Dim DriverNode As System.Windows.Forms.TreeNode = tvContent.Nodes.Add(App.L("InstallChoose.Driver"))
+                DriverNode.Name = "Driver"
                 For Each el As String In Directory.GetDirectories(Path.Combine(Root, "Driver"))
                     ' Underscores are shown as spaces, while Name keeps the real folder name, e.g.
                     ' "Foo_Bar" appears as "Foo Bar".
-                    Dim n As System.Windows.Forms.TreeNode = dTemp.Nodes.Add(System.IO.Path.GetFileName(el).Replace("_"c, " "c))
+                    Dim n As System.Windows.Forms.TreeNode = DriverNode.Nodes.Add(System.IO.Path.GetFileName(el).Replace("_"c, " "c))
                     n.Name = System.IO.Path.GetFileName(el)
                 Next
             End If
@@ -68,13 +68,13 @@ Namespace TelviZa.UI
             ' Anleitungen
             '
             If Directory.Exists(Path.Combine(Root, "Manual")) Then
-                Dim mTemp As System.Windows.Forms.TreeNode = tvContent.Nodes.Add(App.L("InstallChoose.Manual"))
-                mTemp.Name = "Manual"
+                Dim ManualNode As System.Windows.Forms.TreeNode = tvContent.Nodes.Add(App.L("InstallChoose.Manual"))
+                ManualNode.Name = "Manual"
                 For Each el As String In Directory.GetFiles(Path.Combine(Root, "Manual"))
                     ' Only PDF files are listed; the extension is compared case-insensitively.
                     If Not Path.GetExtension(el).ToLowerInvariant = ".pdf" Then Continue For
 
-                    Dim n As System.Windows.Forms.TreeNode = mTemp.Nodes.Add(System.IO.Path.GetFileNameWithoutExtension(el).Replace("_"c, " "c))
+                    Dim n As System.Windows.Forms.TreeNode = ManualNode.Nodes.Add(System.IO.Path.GetFileNameWithoutExtension(el).Replace("_"c, " "c))
                     n.Name = System.IO.Path.GetFileName(el)
                 Next
             End If
@@ -122,13 +122,13 @@ Namespace TelviZa.UI
                 Next
             Else
                 ' Untergeordneter Knoten geändert, prüfen ob einer gesetzt ist
-                Dim cnt As Boolean = False
+                Dim AnyChecked As Boolean = False
                 For Each Node As System.Windows.Forms.TreeNode In e.Node.Parent.Nodes
-                    If Node.Checked Then cnt = True
+                    If Node.Checked Then AnyChecked = True
                 Next
                 ' The category stays checked while at least one entry is checked, so clearing the
                 ' last entry clears the category.
-                If e.Node.Parent.Checked <> cnt Then e.Node.Parent.Checked = cnt
+                If e.Node.Parent.Checked <> AnyChecked Then e.Node.Parent.Checked = AnyChecked
             End If
             InsideAfterCheck = False
         End Sub
@@ -205,11 +205,11 @@ Namespace TelviZa.UI
         ''' Joins node names with backslashes, e.g. "Manual\Guide.pdf".
         ''' </summary>
         Private Function GetNodePath(ByVal Node As TreeNode) As String
-            Dim tmp As String = ""
-            If Node.Parent IsNot Nothing Then tmp = GetNodePath(Node.Parent)
-            tmp &= "\" & Node.Name
+            Dim NodePath As String = ""
+            If Node.Parent IsNot Nothing Then NodePath = GetNodePath(Node.Parent)
+            NodePath &= "\" & Node.Name
             ' Removes the separator left in front of the top-level name.
-            Return tmp.TrimStart("\"c)
+            Return NodePath.TrimStart("\"c)
         End Function
 
         Private Shared Sub DeleteFilesAndFoldersRecursively(ByVal Dir As String)
