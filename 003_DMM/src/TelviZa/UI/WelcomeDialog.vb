@@ -25,13 +25,13 @@ Namespace TelviZa.UI
 			cboLanguage.Location = New Point(110 * Helper.MulX, lblLanguage.Top)
 			cboLanguage.Width = 210 * Helper.MulX
 			cboLanguage.DropDownStyle = ComboBoxStyle.DropDownList
-			For Each L As String In App.L.Languages
+			For Each Language As String In App.L.Languages
 				' An empty language entry is shown and matched as "en".
-				If L = "" Then L = "en"
-				Dim CultInfo As String = L & " (" & Globalization.CultureInfo.GetCultureInfo(L).DisplayName & ")"
-				cboLanguage.Items.Add(CultInfo)
+				If Language = "" Then Language = "en"
+				Dim ItemText As String = Language & " (" & Globalization.CultureInfo.GetCultureInfo(Language).DisplayName & ")"
+				cboLanguage.Items.Add(ItemText)
 				' Preselects the current language. If nothing matches, the first entry is used.
-				If App.L.Language = L Then cboLanguage.SelectedIndex = cboLanguage.Items.Count - 1
+				If App.L.Language = Language Then cboLanguage.SelectedIndex = cboLanguage.Items.Count - 1
 			Next
 			If cboLanguage.SelectedIndex = -1 Then cboLanguage.SelectedIndex = 0
 
