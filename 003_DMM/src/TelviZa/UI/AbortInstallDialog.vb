@@ -67,12 +67,12 @@ Namespace TelviZa.UI
             End Try
 
             ' Verknüpfungen löschen
-            Dim l As String
-            l = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.StartMenu), "DMM Tool.lnk")
+            Dim LinkPath As String
+            LinkPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.StartMenu), "DMM Tool.lnk")
             ' The names must match the shortcuts created by InstallFinishedDialog.
-            If File.Exists(l) Then File.Delete(l)
-            l = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory), "DMM Tool.lnk")
-            If File.Exists(l) Then File.Delete(l)
+            If File.Exists(LinkPath) Then File.Delete(LinkPath)
+            LinkPath = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory), "DMM Tool.lnk")
+            If File.Exists(LinkPath) Then File.Delete(LinkPath)
 
             ' Programmverzeichnis löschen
             If Directory.Exists(_InstallLocation) Then
