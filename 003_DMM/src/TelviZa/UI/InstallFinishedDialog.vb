@@ -91,16 +91,16 @@ Namespace TelviZa.UI
 
         Private Shared Sub CreateShortcut(Executable As String, Description As String, Target As String)
             Dim link As IShellLink
-            Dim file As IPersistFile
+            Dim PersistFile As IPersistFile
 
             '
             ' Shell-Link-Objekt über die CLSID erzeugen
             '
-            Dim shllnk As New System.Guid("00021401-0000-0000-C000-000000000046")
+            Dim ShellLinkCLSID As New System.Guid("00021401-0000-0000-C000-000000000046")
             ' Creates the shell's ShellLink COM object by its CLSID, since .NET has no managed
             ' shortcut API.
-            Dim tyShellLink As Type = System.Type.GetTypeFromCLSID(shllnk)
-            link = CType(System.Activator.CreateInstance(tyShellLink), IShellLink)
+            Dim ShellLinkType As Type = System.Type.GetTypeFromCLSID(ShellLinkCLSID)
+            link = CType(System.Activator.CreateInstance(ShellLinkType), IShellLink)
             '
             link.SetDescription("TelviZa DMM Tool")
             ' Uses the first icon inside the executable.
@@ -110,9 +110,9 @@ Namespace TelviZa.UI
             ' location.
             link.SetWorkingDirectory(Path.GetDirectoryName(Executable))
             '
-            file = CType(link, IPersistFile)
+            PersistFile = CType(link, IPersistFile)
             '
-            file.Save(Target, True)
+            PersistFile.Save(Target, True)
         End Sub
 
 #End Region
