@@ -219,10 +219,10 @@ Namespace TelviZa.UI
             If Environment.OSVersion.Platform <> PlatformID.Win32NT OrElse Environment.OSVersion.Version.Major < 6 OrElse Environment.OSVersion.Version.Minor < 1 Then Return
             ' The taskbar entry belongs to the containing form's window, so nothing happens until
             ' the bar is placed on a form.
-            Dim m_frm As System.Windows.Forms.Form = Me.FindForm
-            If m_frm Is Nothing Then Return
+            Dim HostForm As System.Windows.Forms.Form = Me.FindForm
+            If HostForm Is Nothing Then Return
 
-            TaskbarList.SetProgressState(m_frm.Handle, state)
+            TaskbarList.SetProgressState(HostForm.Handle, state)
             ' Assigning Value to itself resends the current position after the state switch;
             ' marquee has no position to send.
             If _State <> vState.Marquee Then Value = Value
@@ -239,10 +239,10 @@ Namespace TelviZa.UI
             ' Marquee shows no position, and sending one would replace the indeterminate display
             ' on the taskbar.
             If _State = vState.Marquee Then Return
-            Dim m_frm As System.Windows.Forms.Form = Me.FindForm
-            If m_frm Is Nothing Then Return
+            Dim HostForm As System.Windows.Forms.Form = Me.FindForm
+            If HostForm Is Nothing Then Return
 
-            TaskbarList.SetProgressValue(m_frm.Handle, current, maximum)
+            TaskbarList.SetProgressValue(HostForm.Handle, current, maximum)
         End Sub
 
     End Class
