@@ -1,4 +1,4 @@
-Imports LzmaAlone.Compression.LZMA
+Imports SevenZip.Compression.LZMA
 
 Imports TelviZa.UI
 Imports TelviZa.Core
