@@ -77,15 +77,15 @@ Friend MustInherit Class DialogBase
             lblHelp.Location = New Point(pbImage.Right + IPadX, lblHeader.Bottom + IPadY)
         End If
 
-        ' b and r start at 0, so an empty panel comes out OPadX wide and OPadY tall.
-        Dim b, r As Integer
+        ' Both start at 0, so an empty panel comes out OPadX wide and OPadY tall.
+        Dim ContentBottom, ContentRight As Integer
         For Each ctl As Control In pnlContent.Controls
-            If ctl.Right > r Then r = ctl.Right
-            If ctl.Bottom > b Then b = ctl.Bottom
+            If ctl.Right > ContentRight Then ContentRight = ctl.Right
+            If ctl.Bottom > ContentBottom Then ContentBottom = ctl.Bottom
         Next
 
         ' The panel starts below whichever is lower, the help label or the image.
-        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, r + OPadX, b + OPadY)
+        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, ContentRight + OPadX, ContentBottom + OPadY)
 
         ' The height set here is temporary; it is replaced once the buttons are placed.
         ClientSize = New Size(Math.Max(lblHeader.Right + OPadX, Math.Max(lblHelp.Right + OPadX, pnlContent.Width)), ClientSize.Height)
@@ -114,8 +114,8 @@ Friend MustInherit Class DialogBase
             ClientSize = New Size(ClientSize.Width, btnCancel.Bottom + OPadY)
         End If
 
-        Dim b1 As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
-        Using g As Graphics = Graphics.FromImage(b1)
+        Dim Border As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
+        Using g As Graphics = Graphics.FromImage(Border)
             g.Clear(pnlContent.BackColor)
             g.DrawLine(Pens.Gray, 0, 0, pnlContent.Width, 0)
             g.DrawLine(Pens.Gray, 0, pnlContent.Height - 1, pnlContent.Width, pnlContent.Height - 1)
@@ -123,7 +123,7 @@ Friend MustInherit Class DialogBase
         ' ApplyLayout can run more than once, so the previous border bitmap is disposed before it
         ' is replaced.
         If pnlContent.BackgroundImage IsNot Nothing Then pnlContent.BackgroundImage.Dispose()
-        pnlContent.BackgroundImage = b1
+        pnlContent.BackgroundImage = Border
     End Sub
 
     ''' <summary>
