@@ -114,21 +114,21 @@ Partial Friend NotInheritable Class MainForm
 
     Controls.AddRange(New Control() {lblActualText, lblActual, lblMinText, lblMin, lblMaxText, lblMax, lblAvgText, lblAvg, lblAvg1minText, lblAvg1min})
 
-    Dim I, H As Integer
+    Dim ExtraHeight, LineHeight As Integer
     ' Measured off-screen with a sample string to get the height of one line in the fixed font.
     lblMin.Left = -1000
     lblMin.AutoSize = True
     lblMin.Font = Helper.FixedFont
     lblMin.Text = "13µTest"
-    H = lblMin.Height
+    LineHeight = lblMin.Height
     lblMin.AutoSize = False
 
     lblActualText.AutoSize = True
-    I = H - lblActualText.Height
+    ExtraHeight = LineHeight - lblActualText.Height
     lblActualText.AutoSize = True
     lblActualText.Location = New Point(Helper.OPadX, Lcd.Bottom + Helper.IPadY + 2)
 
-    lblActual.Bounds = Rectangle.FromLTRB(lblActualText.Right, lblActualText.Top - 2, Lcd.Right, lblActualText.Bottom + I)
+    lblActual.Bounds = Rectangle.FromLTRB(lblActualText.Right, lblActualText.Top - 2, Lcd.Right, lblActualText.Bottom + ExtraHeight)
     lblActual.Font = Helper.FixedFont
     lblActual.Text = "-.---"
     lblActual.TextAlign = ContentAlignment.MiddleRight
@@ -136,7 +136,7 @@ Partial Friend NotInheritable Class MainForm
     lblMinText.AutoSize = True
     lblMinText.Location = New Point(Helper.OPadX, lblActual.Bottom + Helper.IPadY)
 
-    lblMin.Bounds = Rectangle.FromLTRB(lblMinText.Right, lblMinText.Top - 2, Lcd.Right, lblMinText.Bottom + I)
+    lblMin.Bounds = Rectangle.FromLTRB(lblMinText.Right, lblMinText.Top - 2, Lcd.Right, lblMinText.Bottom + ExtraHeight)
     lblMin.Font = Helper.FixedFont
     lblMin.Text = "-.---"
     lblMin.TextAlign = ContentAlignment.MiddleRight
@@ -144,7 +144,7 @@ Partial Friend NotInheritable Class MainForm
     lblMaxText.AutoSize = True
     lblMaxText.Location = New Point(Helper.OPadX, lblMin.Bottom + Helper.IPadY)
 
-    lblMax.Bounds = Rectangle.FromLTRB(lblMaxText.Right, lblMaxText.Top - 2, Lcd.Right, lblMaxText.Bottom + I)
+    lblMax.Bounds = Rectangle.FromLTRB(lblMaxText.Right, lblMaxText.Top - 2, Lcd.Right, lblMaxText.Bottom + ExtraHeight)
     lblMax.Font = Helper.FixedFont
     lblMax.Text = "-.---"
     lblMax.TextAlign = ContentAlignment.MiddleRight
@@ -152,7 +152,7 @@ Partial Friend NotInheritable Class MainForm
     lblAvgText.AutoSize = True
     lblAvgText.Location = New Point(Helper.OPadX, lblMax.Bottom + Helper.IPadY)
 
-    lblAvg.Bounds = Rectangle.FromLTRB(lblAvgText.Right, lblAvgText.Top - 2, Lcd.Right, lblAvgText.Bottom + I)
+    lblAvg.Bounds = Rectangle.FromLTRB(lblAvgText.Right, lblAvgText.Top - 2, Lcd.Right, lblAvgText.Bottom + ExtraHeight)
     lblAvg.Font = Helper.FixedFont
     lblAvg.Text = "-.---"
     lblAvg.TextAlign = ContentAlignment.MiddleRight
@@ -160,7 +160,7 @@ Partial Friend NotInheritable Class MainForm
     lblAvg1minText.AutoSize = True
     lblAvg1minText.Location = New Point(Helper.OPadX, lblAvg.Bottom + Helper.IPadY)
 
-    lblAvg1min.Bounds = Rectangle.FromLTRB(lblAvg1minText.Right, lblAvg1minText.Top - 2, Lcd.Right, lblAvg1minText.Bottom + I)
+    lblAvg1min.Bounds = Rectangle.FromLTRB(lblAvg1minText.Right, lblAvg1minText.Top - 2, Lcd.Right, lblAvg1minText.Bottom + ExtraHeight)
     lblAvg1min.Font = Helper.FixedFont
     lblAvg1min.Text = "-.---"
     lblAvg1min.TextAlign = ContentAlignment.MiddleRight
@@ -325,18 +325,18 @@ Partial Friend NotInheritable Class MainForm
           ' already replaced by underscores. Example: "TelviZa 2025" becomes "TelviZa_2025". The
           ' class must have a public instance constructor taking Byte(), or the type is reported
           ' as unknown.
-          Dim DeviceObj As Type = [Assembly].GetExecutingAssembly().GetType(App.NS & ".Devices." & DeviceType), Cons As System.Reflection.ConstructorInfo
-          If DeviceObj Is Nothing Then
+          Dim DeviceClass As Type = [Assembly].GetExecutingAssembly().GetType(App.NS & ".Devices." & DeviceType), Constructor As System.Reflection.ConstructorInfo
+          If DeviceClass Is Nothing Then
             Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), DeviceType))
           Else
-            Cons = DeviceObj.GetConstructor(Reflection.BindingFlags.CreateInstance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance, Nothing, CallingConventions.Any, New Type() {GetType(Byte())}, Nothing)
-            If Cons Is Nothing Then
+            Constructor = DeviceClass.GetConstructor(Reflection.BindingFlags.CreateInstance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance, Nothing, CallingConventions.Any, New Type() {GetType(Byte())}, Nothing)
+            If Constructor Is Nothing Then
               Throw New InvalidOperationException(String.Format(App.ICul, App.L("MainForm.Error.UnknownDevice"), DeviceType))
             Else
-              App.Device = DirectCast(Cons.Invoke(New Object() {New Byte() {}}), Devices.Device)
+              App.Device = DirectCast(Constructor.Invoke(New Object() {New Byte() {}}), Devices.Device)
             End If
           End If
-          CheckLCD(DeviceObj.FullName)
+          CheckLCD(DeviceClass.FullName)
         End If
         ' /COMPORT wins over /NETCONNECT. With neither, the empty string selects USB or the
         ' simulator.
@@ -352,10 +352,10 @@ Partial Friend NotInheritable Class MainForm
         End If
 
         If Not String.IsNullOrEmpty(NetServer) Then
-          ' Expects "host:port". Without a colon, Both(1) raises IndexOutOfRangeException, and a
-          ' port that is no number InvalidCastException; both are caught below.
-          Dim Both() As String = NetServer.Split(":"c)
-          App.Server = New TelviZa.Network.Server(Both(0), CInt(Both(1)))
+          ' Expects "host:port". Without a colon, HostAndPort(1) raises IndexOutOfRangeException,
+          ' and a port that is no number InvalidCastException; both are caught below.
+          Dim HostAndPort() As String = NetServer.Split(":"c)
+          App.Server = New TelviZa.Network.Server(HostAndPort(0), CInt(HostAndPort(1)))
         End If
       Else
         ' A /NETCLIENT address overrides all other options. No device is created and the form
@@ -742,11 +742,11 @@ Partial Friend NotInheritable Class MainForm
   ''' percent changes.
   ''' </summary>
   Private Sub Connection_ProgressChanged(ByVal Sender As Object, ByVal e As Network.ProgressEventArgs)
-    Static ProgressChanged As Integer
-    Dim NewProgr As Integer = CInt(e.Percent)
-    If ProgressChanged <> NewProgr Then
-      UpdateWarnRegion(WarnState.Connecting, NewProgr)
-      ProgressChanged = NewProgr
+    Static LastPercent As Integer
+    Dim Percent As Integer = CInt(e.Percent)
+    If LastPercent <> Percent Then
+      UpdateWarnRegion(WarnState.Connecting, Percent)
+      LastPercent = Percent
       If Wait.Visible Then Wait.Update()
     End If
   End Sub
@@ -869,7 +869,7 @@ Partial Friend NotInheritable Class MainForm
   End Sub
 
   Private Sub MenuFileLanguage_Popup(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuFileLanguage.Popup
-    Dim Tmp As MenuItem
+    Dim LanguageItem As MenuItem
 
     ' Old items are unhooked and disposed before rebuilding, so repeated popups do not stack
     ' handlers. Dispose takes an item out of MenuItems, so the loop runs over a copy.
@@ -883,11 +883,11 @@ Partial Friend NotInheritable Class MainForm
     For Each Item As String In App.L.Languages
       ' An empty entry in the language list is shown and selected as "en".
       If Item = "" Then Item = "en"
-      Tmp = New MenuItem
-      Tmp.Text = Item & " (" & System.Globalization.CultureInfo.GetCultureInfo(Item).DisplayName & ")"
-      If App.L.Language = Item Then Tmp.Checked = True
-      AddHandler Tmp.Click, AddressOf MenuFileLanguageItem_Click
-      MenuFileLanguage.MenuItems.Add(Tmp)
+      LanguageItem = New MenuItem
+      LanguageItem.Text = Item & " (" & System.Globalization.CultureInfo.GetCultureInfo(Item).DisplayName & ")"
+      If App.L.Language = Item Then LanguageItem.Checked = True
+      AddHandler LanguageItem.Click, AddressOf MenuFileLanguageItem_Click
+      MenuFileLanguage.MenuItems.Add(LanguageItem)
     Next
   End Sub
 
@@ -901,8 +901,8 @@ Partial Friend NotInheritable Class MainForm
   End Sub
 
   Private Sub MenuFileSettings_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuFileSettings.Click
-    Using Stupid As New AppSettingsDialog
-      Stupid.ShowDialog()
+    Using Diag As New AppSettingsDialog
+      Diag.ShowDialog()
     End Using
   End Sub
 
@@ -1019,9 +1019,9 @@ Partial Friend NotInheritable Class MainForm
   End Sub
 
   Private Sub MenuConnectionDisConnect_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MenuConnectionDisConnect.Click
-    Dim Con As Boolean = Not App.Connection Is Nothing
+    Dim Connected As Boolean = Not App.Connection Is Nothing
 
-    If Con Then
+    If Connected Then
       DisconnectDevice()
       MenuRemoteControl.Visible = False
     Else
@@ -1276,8 +1276,8 @@ Partial Friend NotInheritable Class MainForm
   ''' Reads the port list once in the background. The result itself is not used.
   ''' </summary>
   Private Sub PreloadComPorts()
-    Dim Pls As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = Connection.Serial.ComPorts
-    Pls = Nothing
+    Dim Ports As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = Connection.Serial.ComPorts
+    Ports = Nothing
   End Sub
 
   Private Sub CheckServerWithTrigger()
@@ -1294,7 +1294,7 @@ Partial Friend NotInheritable Class MainForm
   End Sub
 
   Private Sub ConnectDevice(ByVal ConnectionString As String)
-    Dim Tmp As MenuItem
+    Dim Item As MenuItem
     Try
       If String.IsNullOrEmpty(ConnectionString) Then
         If (App.Device.Connection And Devices.ConnectionType.UsbHid) <> 0 Then
@@ -1306,8 +1306,8 @@ Partial Friend NotInheritable Class MainForm
         App.Connection = New TelviZa.Connection.UdpNet(Me)
       ElseIf (App.Device.Connection And Devices.ConnectionType.BLE) = Devices.ConnectionType.BLE Then
         App.Connection = New TelviZa.Connection.BLE(Me)
-        For Each Tmp In MainMenu.MenuItems
-          Tmp.Enabled = False
+        For Each Item In MainMenu.MenuItems
+          Item.Enabled = False
         Next
         ' The menus stay disabled until the first data frame or a disconnect hides Wait again.
         Wait.Show()
@@ -1555,11 +1555,11 @@ Partial Friend NotInheritable Class MainForm
   ''' </summary>
   Private Sub UpdateWarnRegion(ByVal State As WarnState, Optional ByVal Progress As Integer = 0)
     Dim WarnVisible As Boolean = True
-    Dim StartStop As Boolean = False
+    Dim TriggerVisible As Boolean = False
 
     Select Case State
       Case WarnState.NoWarn
-        StartStop = ManualTrigger
+        TriggerVisible = ManualTrigger
         WarnVisible = False
 
       Case WarnState.NotConnected
@@ -1619,7 +1619,7 @@ Partial Friend NotInheritable Class MainForm
       If Not App.LastFrame Is Nothing AndAlso App.LastFrame.Primary.UnitValue > MaxValue AndAlso App.LastFrame.Primary.UnitValue < MinValue Then WarnVisible = True
     End If
 
-    btnTrigger.Visible = StartStop
+    btnTrigger.Visible = TriggerVisible
     lblWarning1.Visible = WarnVisible
     lblWarning2.Visible = WarnVisible
     ' Lets the labels repaint during long loops such as ResetListview.
@@ -1693,14 +1693,14 @@ Partial Friend NotInheritable Class MainForm
 
   ''' <summary>
   ''' Joins split parts back into pairs, so the string needs an even number of non-empty parts. An
-  ''' odd count fails at Tmp(I + 1). Example: "A|*.a|B|*.b" gives "A|*.a" and "B|*.b".
+  ''' odd count fails at Parts(I + 1). Example: "A|*.a|B|*.b" gives "A|*.a" and "B|*.b".
   ''' </summary>
   Private Shared Function SplitFilter(ByVal Data As String) As List(Of String)
     Dim Result As New List(Of String)
-    Dim Tmp As New List(Of String)
-    Tmp.AddRange(Data.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries))
-    For I As Integer = 0 To Tmp.Count - 1 Step 2
-      Result.Add(Tmp(I) & "|" & Tmp(I + 1))
+    Dim Parts As New List(Of String)
+    Parts.AddRange(Data.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries))
+    For I As Integer = 0 To Parts.Count - 1 Step 2
+      Result.Add(Parts(I) & "|" & Parts(I + 1))
     Next
     Return Result
   End Function
@@ -1730,37 +1730,37 @@ Partial Friend NotInheritable Class MainForm
 
   Private Sub CopyToClipboard(ByVal SelectedOnly As Boolean)
     If lvLog.Items.Count > 0 Then
-      Dim Temp As New System.Text.StringBuilder
+      Dim ClipText As New System.Text.StringBuilder
       If MenuFileCopyWithHeader.Checked Then
         ' Only columns from index 1 with a width above 0 are copied, so hidden secondary columns
         ' are left out. The trailing tab of each line is removed.
         For I As Integer = 1 To lvLog.Columns.Count - 1
-          If lvLog.Columns(I).Width > 0 Then Temp.Append(lvLog.Columns(I).Text & vbTab)
+          If lvLog.Columns(I).Width > 0 Then ClipText.Append(lvLog.Columns(I).Text & vbTab)
         Next
-        Temp = Temp.Remove(Temp.Length - vbTab.Length, vbTab.Length)
-        Temp.AppendLine()
+        ClipText = ClipText.Remove(ClipText.Length - vbTab.Length, vbTab.Length)
+        ClipText.AppendLine()
       End If
 
       If SelectedOnly Then
         For Row As Integer = 0 To lvLog.SelectedItems.Count - 1
           For I As Integer = 1 To lvLog.Columns.Count - 1
-            If lvLog.Columns(I).Width > 0 Then Temp.Append(lvLog.SelectedItems(Row).SubItems(I).Text & vbTab)
+            If lvLog.Columns(I).Width > 0 Then ClipText.Append(lvLog.SelectedItems(Row).SubItems(I).Text & vbTab)
           Next
-          Temp = Temp.Remove(Temp.Length - vbTab.Length, vbTab.Length)
-          Temp.AppendLine()
+          ClipText = ClipText.Remove(ClipText.Length - vbTab.Length, vbTab.Length)
+          ClipText.AppendLine()
         Next
       Else
         For Row As Integer = 0 To lvLog.Items.Count - 1
           For I As Integer = 1 To lvLog.Columns.Count - 1
-            If lvLog.Columns(I).Width > 0 Then Temp.Append(lvLog.Items(Row).SubItems(I).Text & vbTab)
+            If lvLog.Columns(I).Width > 0 Then ClipText.Append(lvLog.Items(Row).SubItems(I).Text & vbTab)
           Next
-          Temp = Temp.Remove(Temp.Length - vbTab.Length, vbTab.Length)
-          Temp.AppendLine()
+          ClipText = ClipText.Remove(ClipText.Length - vbTab.Length, vbTab.Length)
+          ClipText.AppendLine()
         Next
       End If
 
       ' Only reached with at least one row in the log.
-      Clipboard.SetText(Temp.ToString)
+      Clipboard.SetText(ClipText.ToString)
     End If
   End Sub
 
