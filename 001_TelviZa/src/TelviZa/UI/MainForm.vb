@@ -1277,7 +1277,6 @@ Partial Friend NotInheritable Class MainForm
   ''' </summary>
   Private Sub PreloadComPorts()
     Dim Ports As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = Connection.Serial.ComPorts
-    Ports = Nothing
   End Sub
 
   Private Sub CheckServerWithTrigger()
