@@ -56,11 +56,11 @@ Friend NotInheritable Class DeviceDialog
         For Each T As Type In Assembly.GetExecutingAssembly.GetTypes
             If Not T.IsSubclassOf(GetType(Devices.Device)) Then Continue For
 
-            Dim DataC As ConstructorInfo = T.GetConstructor(BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance, _
+            Dim Constructor As ConstructorInfo = T.GetConstructor(BindingFlags.CreateInstance Or BindingFlags.Public Or BindingFlags.Instance, _
                                                             Nothing, CallingConventions.Any, New Type() {GetType(Byte())}, Nothing)
-            Dim Data As Devices.Device = DataC.Invoke(New Object() {New Byte() {}})
+            Dim Frame As Devices.Device = Constructor.Invoke(New Object() {New Byte() {}})
 
-            Select Case Data.Type
+            Select Case Frame.Type
                 Case Devices.DeviceType.Unknown
                     ' Unknown devices get no group.
                     lvSelector.Items.Add(T.Name.Replace("_"c, " "c))
@@ -69,8 +69,8 @@ Friend NotInheritable Class DeviceDialog
                     Dim Item As ListViewItem = lvSelector.Items.Add(T.Name.Replace("_"c, " "c))
                     ' The group key is the enum name, so device types must be named "HandDMM" or
                     ' "TableDMM" to match the groups added above.
-                    Item.Group = lvSelector.Groups(Data.Type.ToString)
-                    Item.ToolTipText = String.Format(ICul, L.Item("DeviceDialog.DeviceInfo"), Data.Chipset, GetLocalizedConnection(Data.Connection))
+                    Item.Group = lvSelector.Groups(Frame.Type.ToString)
+                    Item.ToolTipText = String.Format(ICul, L.Item("DeviceDialog.DeviceInfo"), Frame.Chipset, GetLocalizedConnection(Frame.Connection))
 
             End Select
         Next
