@@ -29,7 +29,7 @@ Friend NotInheritable Class P4075LoggingDialog
 		Me.Text = L("Devices.TelviZa4075.Logging.Title")
 		Me.Help = L("Devices.TelviZa4075.Logging.Message")
 
-		Dim h As Int32
+		Dim ButtonWidth As Int32
 		Me.Controls.AddRange(New Control() {lblStorage, cboStorage, lblSamples, tbSamples, nudSamples, lblInterval, tbInterval, nudInterval, lblResult, btnApply, btnStart, btnStop})
 
 		lblStorage.AutoSize = True
@@ -89,18 +89,18 @@ Friend NotInheritable Class P4075LoggingDialog
 		nudSamples.BringToFront()
 
 		' Integer division. For example, a 350-pixel span gives three 116-pixel buttons.
-		h = (cboStorage.Right - lblStorage.Left) \ 3
-		btnApply.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, h, btnApply.Height)
+		ButtonWidth = (cboStorage.Right - lblStorage.Left) \ 3
+		btnApply.Bounds = New Rectangle(lblStorage.Left, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 		btnApply.Text = L("Devices.TelviZa4075.Logging.Apply")
 		btnApply.BackColor = SystemColors.Control
 		btnApply.UseVisualStyleBackColor = True
 
-		btnStart.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, h, btnApply.Height)
+		btnStart.Bounds = New Rectangle(btnApply.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 		btnStart.Text = L("Devices.TelviZa4075.Logging.Start")
 		btnStart.BackColor = SystemColors.Control
 		btnStart.UseVisualStyleBackColor = True
 
-		btnStop.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, h, btnApply.Height)
+		btnStop.Bounds = New Rectangle(btnStart.Right + Helper.IPadX, lblResult.Bottom + Helper.IPadY, ButtonWidth, btnApply.Height)
 		btnStop.Text = L("Devices.TelviZa4075.Logging.Stop")
 		btnStop.BackColor = SystemColors.Control
 		btnStop.UseVisualStyleBackColor = True
