@@ -81,18 +81,18 @@ Friend NotInheritable Class P4075SettingsDialog
 	End Sub
 	Private Sub P4075SettingsDialog_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 		' DirectCast throws unless App.Device is a TelviZa_4075.
-		Dim deviceSettings As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
+		Dim meter As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
 		
-		Dim id As TelviZa_4075.IdInfo = deviceSettings.ID
+		Dim id As TelviZa_4075.IdInfo = meter.ID
 		txtManufacturer.Text = id.Manufacturer
 		txtModel.Text        = id.Model
 		txtSerial.Text       = id.Serial
 		txtVersion.Text      = id.Version
-		txtIP.Text           = deviceSettings.IpAddress.ToString()
-		txtMAC.Text          = deviceSettings.MacAddress
-		txtClock.Text        = deviceSettings.Time.ToString( App.L("DateTimeFormat"), App.SCul )
+		txtIP.Text           = meter.IpAddress.ToString()
+		txtMAC.Text          = meter.MacAddress
+		txtClock.Text        = meter.Time.ToString( App.L("DateTimeFormat"), App.SCul )
 		' Any other unit leaves no selection (index -1).
-		Select Case deviceSettings.TemperatureUnit
+		Select Case meter.TemperatureUnit
 			Case "°C"
 				cboDegree.SelectedIndex = 0
 			Case "°F"
@@ -106,7 +106,7 @@ Friend NotInheritable Class P4075SettingsDialog
 	End Sub
 	
 	Private Sub btnClock_Click(sender As Object, e As EventArgs) Handles btnClock.Click
-		Dim deviceSettings As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
+		Dim meter As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
 		
 		If MsgBox(App.L("Devices.TelviZa4075.Settings.AccurateSetTime"), MsgBoxStyle.Question Or MsgBoxStyle.YesNo) = MsgBoxResult.Yes Then
 			btnClock.Text = App.L("Devices.TelviZa4075.Settings.SetClockWait")
@@ -119,8 +119,8 @@ Friend NotInheritable Class P4075SettingsDialog
 			btnClock.Text = App.L("Devices.TelviZa4075.Settings.SetClock")
 		End If
 		' If the user answers No, the time is set at once, with the current seconds.
-		deviceSettings.Time = DateTime.Now
-		txtClock.Text = deviceSettings.Time.ToString( App.L("DateTimeFormat"), App.SCul )
+		meter.Time = DateTime.Now
+		txtClock.Text = meter.Time.ToString( App.L("DateTimeFormat"), App.SCul )
 	End Sub
 	
 	''' <summary>
@@ -161,33 +161,33 @@ Friend NotInheritable Class P4075SettingsDialog
 	End Sub
 	
 	Protected Overrides Sub OnOk()
-		Dim deviceSettings As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
+		Dim meter As TelviZa_4075 = DirectCast(App.Device, TelviZa_4075)
 		
 		Dim reconnect As Boolean
-		Dim mac  As String    = deviceSettings.MacAddress
-		Dim ip   As IPAddress = deviceSettings.IpAddress
-		Dim temp As String    = deviceSettings.TemperatureUnit
+		Dim mac  As String    = meter.MacAddress
+		Dim ip   As IPAddress = meter.IpAddress
+		Dim unit As String    = meter.TemperatureUnit
 		
 		If Me.txtMAC.Text <> mac Then
-			deviceSettings.MacAddress = Me.txtMAC.Text
+			meter.MacAddress = Me.txtMAC.Text
 			reconnect = True
 		End If
 		' Compared as text, so a different spelling of the same address also counts as a change
 		' and reconnects.
 		If Me.txtIP.Text <> ip.ToString() Then
-			deviceSettings.IpAddress = IPAddress.Parse(Me.txtIP.Text)
+			meter.IpAddress = IPAddress.Parse(Me.txtIP.Text)
 			reconnect = True
 		End If
 		
 		' The unit is written only when the selection differs from the device. Index -1 leaves it
 		' unchanged.
-		If (Me.cboDegree.SelectedIndex = 0 AndAlso temp <> "°C") _
-			OrElse (Me.cboDegree.SelectedIndex = 1 AndAlso temp <> "°F") Then
+		If (Me.cboDegree.SelectedIndex = 0 AndAlso unit <> "°C") _
+			OrElse (Me.cboDegree.SelectedIndex = 1 AndAlso unit <> "°F") Then
 			Select Case Me.cboDegree.SelectedIndex
 				Case 0
-					deviceSettings.TemperatureUnit = "°C"
+					meter.TemperatureUnit = "°C"
 				Case 1
-					deviceSettings.TemperatureUnit = "°F"
+					meter.TemperatureUnit = "°F"
 			End Select
 		End If
 		
