@@ -117,7 +117,7 @@ Friend NotInheritable Class ConnectServerDialog
     End Property
 
     Private Sub AD_ResponseReceived(ByVal sender As Object, ByVal e As ResponseEventArgs) Handles AD.ResponseReceived
-        Dim Info As String, Location As String, Name As String
+        Dim Info As String, Entry As String, Name As String
         Dim Port As Integer
 
         Try
@@ -146,17 +146,17 @@ Friend NotInheritable Class ConnectServerDialog
 
         ' The key combines name, sender address, port and info. A repeat reply with the same text
         ' replaces the endpoint and keeps its one row.
-        Location = Name & " (" & e.Source.Address.ToString & ":" & Port.ToString(ICul) & ") - " & Info
+        Entry = Name & " (" & e.Source.Address.ToString & ":" & Port.ToString(ICul) & ") - " & Info
 
         SyncLock ADEndpoints
-            ADEndpoints(Location) = New IPEndPoint(e.Source.Address, Port)
+            ADEndpoints(Entry) = New IPEndPoint(e.Source.Address, Port)
         End SyncLock
         ' List items must be added on the UI thread.
         If Me.InvokeRequired = True Then
-            Dim args() As Object = {Location}
+            Dim args() As Object = {Entry}
             Me.Invoke(New AddADEntryDelegate(AddressOf Me.AddADEntry), args)
         Else
-            AddADEntry(Location)
+            AddADEntry(Entry)
         End If
     End Sub
 
