@@ -18,7 +18,7 @@ Friend NotInheritable Class ConnectServerDialog
     ''' <summary>
     ''' The discovery listener is built with the same number as the default port.
     ''' </summary>
-    Private WithEvents AD As New AutoDiscovery(3775)
+    Private WithEvents AD As New AutoDiscovery(AutoDiscovery.DiscoveryPort)
     ''' <summary>
     ''' Maps each list text to its endpoint. It is locked because replies can arrive off the UI
     ''' thread.
