@@ -233,7 +233,7 @@ Public Class FilterTests
 
     <Fact>
     Public Sub IntervalLogsOneReadingPerInterval()
-        RunningProgram.UseDialog(Of TelviZa.UI.IntervalDialog)("MenuAdvancedInterval_Click", Sub(D) D.Trigger = TimeSpan.FromHours(1))
+        RunningProgram.UseDialog(Of TelviZa.UI.IntervalDialog)("MenuAdvancedInterval_Click", Sub(D) D.Interval = TimeSpan.FromHours(1))
         For Each V As Double In {1, 2, 3}
             RunningProgram.Receive(V)
         Next

@@ -1091,9 +1091,9 @@ Namespace DMM.UI
 				Me.IntervalTrigger = TimeSpan.Zero
 			Else
 				Using ID As New IntervalDialog
-					ID.Trigger = Me.IntervalTrigger
+					ID.Interval = Me.IntervalTrigger
 					If ID.ShowDialog = DialogResult.OK Then
-						Me.IntervalTrigger = ID.Trigger
+						Me.IntervalTrigger = ID.Interval
 					End If
 				End Using
 				Me.CheckServerWithTrigger()

@@ -28,7 +28,7 @@ Namespace TelviZa.UI
             ApplyLayout()
         End Sub
 
-        Friend Property Trigger() As TimeSpan
+        Friend Property Interval() As TimeSpan
             Get
                 ' Only hour, minute and second are kept, so the interval is always below one day
                 ' and milliseconds are lost.

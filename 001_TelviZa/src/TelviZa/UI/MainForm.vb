@@ -1149,9 +1149,9 @@ Partial Friend NotInheritable Class MainForm
       IntervalTrigger = TimeSpan.Zero
     Else
       Using Diag As New IntervalDialog
-        Diag.Trigger = IntervalTrigger
+        Diag.Interval = IntervalTrigger
         If Diag.ShowDialog() = DialogResult.OK Then
-          IntervalTrigger = Diag.Trigger
+          IntervalTrigger = Diag.Interval
         End If
       End Using
       CheckServerWithTrigger()
