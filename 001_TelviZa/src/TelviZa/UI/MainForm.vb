@@ -562,7 +562,7 @@ Partial Friend NotInheritable Class MainForm
 
     UnsavedData = True
     Dim StartTS As Date, EndTS As Date, TSNow As Date
-    Dim TScNow As Date
+    Dim TimeOfDayNow As Date
     Dim ShowingTrigger As Boolean = False
     CheckLCD(e.Data.GetType.FullName)
     ' A frame with a unit other than the last one starts a new store and is itself not logged.
@@ -593,7 +593,7 @@ Partial Friend NotInheritable Class MainForm
           TSNow = Date.Now
           ' Only the time of day is kept, on the base date 1/1/1, so StartTime and EndTime are
           ' compared as times of day.
-          TScNow = New DateTime(1, 1, 1, TSNow.Hour, TSNow.Minute, TSNow.Second)
+          TimeOfDayNow = New DateTime(1, 1, 1, TSNow.Hour, TSNow.Minute, TSNow.Second)
           StartTS = StartTime
           EndTS = EndTime
           ' EndTime earlier than StartTime means the window wraps past midnight, and only the half
@@ -602,13 +602,13 @@ Partial Friend NotInheritable Class MainForm
           ' which contains it. At 12:00 the end is widened to 23:59:59.999, and 12:00 is still
           ' before 22:00, so the frame is held back.
           If EndTime < StartTime Then
-            If TScNow > EndTime Then
+            If TimeOfDayNow > EndTime Then
               EndTS = New DateTime(1, 1, 1, 23, 59, 59, 999)
-            ElseIf TScNow < StartTime Then
+            ElseIf TimeOfDayNow < StartTime Then
               StartTS = New DateTime(1, 1, 1, 0, 0, 0, 0)
             End If
           End If
-          If TScNow < StartTS OrElse TScNow > EndTS Then
+          If TimeOfDayNow < StartTS OrElse TimeOfDayNow > EndTS Then
             App.LastFrame = e.Data
             UpdateWarnRegion(WarnState.TriggerTimeRange)
             Return
