@@ -166,9 +166,9 @@ Namespace TelviZa.UI
         ''' Writes the shortcut through the shell's ShellLink COM object, as the installer does.
         ''' </summary>
         Private Shared Sub CreateShortcut(ByVal Executable As String, ByVal Arguments As String, ByVal Target As String)
-            Dim shllnk As New System.Guid("00021401-0000-0000-C000-000000000046")
-            Dim tyShellLink As Type = System.Type.GetTypeFromCLSID(shllnk)
-            Dim link As IShellLink = CType(System.Activator.CreateInstance(tyShellLink), IShellLink)
+            Dim ShellLinkClsid As New System.Guid("00021401-0000-0000-C000-000000000046")
+            Dim ShellLinkType As Type = System.Type.GetTypeFromCLSID(ShellLinkClsid)
+            Dim link As IShellLink = CType(System.Activator.CreateInstance(ShellLinkType), IShellLink)
 
             link.SetDescription("TelviZa DMM Tool")
             link.SetIconLocation(Executable, 0)
