@@ -109,7 +109,7 @@ Namespace TelviZa.UI
             Set(ByVal Value As String)
                 Protocol = Value.Substring(0, Value.IndexOf("://"))
                 txtIP.Text = Value.Substring(Protocol.Length + 3,
-                                             Value.LastIndexOf(CChar(":")) - Protocol.Length - 3)
+                                             Value.LastIndexOf(":"c) - Protocol.Length - 3)
                 nudPort.Value = CDec(Value.Substring(Protocol.Length + txtIP.Text.Length + 4))
             End Set
         End Property

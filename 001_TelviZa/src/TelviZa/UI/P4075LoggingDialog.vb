@@ -199,7 +199,7 @@ Friend NotInheritable Class P4075LoggingDialog
 		' Total seconds = samples × interval. For example, 31424 × 2 = 62848 s, shown as 17 h 27
 		' min 28 s. TotalHours is floored because Hours wraps at 24. The largest product, 65535²,
 		' still fits in a TimeSpan.
-		Dim ts As TimeSpan = TimeSpan.FromSeconds(CDbl(nudSamples.Value * nudInterval.Value))
+		Dim ts As TimeSpan = TimeSpan.FromSeconds(nudSamples.Value * nudInterval.Value)
 		lblResult.Text = String.Format(ICul, L("Devices.TelviZa4075.Logging.Result"), Math.Floor(ts.TotalHours), ts.Minutes, ts.Seconds)
 	End Sub
 End Class

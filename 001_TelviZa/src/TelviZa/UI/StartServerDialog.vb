@@ -90,7 +90,7 @@ Namespace TelviZa.UI
             cbInterface.SelectedIndex = 0
             ' A stored port outside 1..65535 makes this assignment throw
             ' ArgumentOutOfRangeException.
-            nudPort.Value = CDec(App.Connection.Port)
+            nudPort.Value = App.Connection.Port
         End Sub
 
         Private Sub nudPort_GotFocus(ByVal sender As Object, ByVal e As EventArgs) Handles nudPort.GotFocus

@@ -56,7 +56,7 @@ Partial Friend NotInheritable Class TriggerDialog
             Dim tg As New Trigger()
             ' The value is read for every index. For index 0 the object is dropped and Nothing is
             ' returned.
-            tg.UnitValue = CDbl(nudValue.Value)
+            tg.UnitValue = nudValue.Value
 
             Select Case cbType.SelectedIndex
                 Case 0
