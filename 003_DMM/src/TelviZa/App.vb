@@ -30,7 +30,7 @@ Namespace TelviZa
 #End Region
 
 #Region "Variables"
-    Friend ReadOnly CrLf As String = CStr(Convert.ToChar(13)) & Convert.ToChar(10)
+    Friend ReadOnly CrLf As String = ControlChars.CrLf
     Friend ReadOnly Version As New Version(FileVersionInfo.GetVersionInfo(System.Reflection.Assembly.GetExecutingAssembly().Location).FileVersion)
     Friend ReadOnly ICul As Globalization.CultureInfo = Globalization.CultureInfo.InvariantCulture
     Friend ReadOnly SCul As Globalization.CultureInfo = Globalization.CultureInfo.CurrentCulture
@@ -138,10 +138,10 @@ Namespace TelviZa
           End If
       End Select
 
-      Dim a() As String = Environment.GetCommandLineArgs
-      If a.Length = 1 Then
+      Dim Args() As String = Environment.GetCommandLineArgs
+      If Args.Length = 1 Then
         Install()
-      ElseIf a.Length = 2 AndAlso a(1).ToUpperInvariant = "/U" Then
+      ElseIf Args.Length = 2 AndAlso Args(1).ToUpperInvariant = "/U" Then
         Uninstall()
       Else
         MsgBox("Unknown command line arguments!")
@@ -180,11 +180,11 @@ Namespace TelviZa
         Using FS As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream(App.NS & ".LZMAdec.dll.df")
           If FS Is Nothing Then Throw New DeveloperOutOfCoffeeException("Dafuq?! Can't locate my own contents 0.o")
           Using GS As New IO.Compression.DeflateStream(FS, IO.Compression.CompressionMode.Decompress)
-            Dim b(32767) As Byte
+            Dim Buffer(32767) As Byte
             Do
-              Dim r As Integer = GS.Read(b, 0, b.Length)
-              If r <= 0 Then Exit Do
-              MS.Write(b, 0, r)
+              Dim Count As Integer = GS.Read(Buffer, 0, Buffer.Length)
+              If Count <= 0 Then Exit Do
+              MS.Write(Buffer, 0, Count)
             Loop
           End Using
         End Using
@@ -228,8 +228,7 @@ Namespace TelviZa
               Dlg.SelectedItems = Selected
               Dlg.InstallLocation = InstallLocation
 
-              Dim R As DialogResult = Dlg.ShowDialog
-              If R = Windows.Forms.DialogResult.OK Then
+              If Dlg.ShowDialog = Windows.Forms.DialogResult.OK Then
                 MyStep += 1
               Else
                 Using ABD As New AbortInstallDialog
