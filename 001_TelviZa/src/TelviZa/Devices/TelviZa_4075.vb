@@ -649,17 +649,17 @@ Namespace TelviZa.Devices
                                 If dVal = 63045000 Then dVal = Double.PositiveInfinity
                                 ' Add the entry
                                 Dim Prefix As String = ""
-                                Dim lVal As Double = dVal
+                                Dim PrefixedValue As Double = dVal
                                 ' Infinity keeps an empty prefix. Above 1000000 the value is shown
                                 ' in M and above 1000 in k; for example, 4700 gives 4.7 k, and
                                 ' exactly 1000 stays 1000.
-                                If lVal = Double.PositiveInfinity Then
-                                ElseIf lVal > 1000000 Then
-                                    lVal /= 1000000 : Prefix = "M"
-                                ElseIf lVal > 1000 Then
-                                    lVal /= 1000 : Prefix = "k"
+                                If PrefixedValue = Double.PositiveInfinity Then
+                                ElseIf PrefixedValue > 1000000 Then
+                                    PrefixedValue /= 1000000 : Prefix = "M"
+                                ElseIf PrefixedValue > 1000 Then
+                                    PrefixedValue /= 1000 : Prefix = "k"
                                 End If
-                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = lVal, .Range = Prefix, .Unit = "Ω", .UnitValue = dVal})
+                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = PrefixedValue, .Range = Prefix, .Unit = "Ω", .UnitValue = dVal})
 
                             ElseIf CurrentFunction.StartsWith("Cont", StringComparison.InvariantCultureIgnoreCase) Then ' Continuity
                                 Dim dVal As Double = Double.Parse(Mdvf.Substring(0, Mdvf.Length - 3), App.ICul) ' Get the raw value
@@ -677,33 +677,33 @@ Namespace TelviZa.Devices
 
                             ElseIf CurrentFunction.StartsWith("Freq", StringComparison.InvariantCultureIgnoreCase) Then ' Frequency
                                 Dim dVal As Double = Double.Parse(Mdvf.Substring(0, Mdvf.Length - 2), App.ICul) ' Get the raw value
-                                Dim lVal As Double, Prefix As String = ""
+                                Dim PrefixedValue As Double, Prefix As String = ""
                                 ' Values above 60000000 are treated as overload. Scaling then
                                 ' follows the same M and k rule as resistance; for example,
                                 ' 2500000 gives 2.5 M.
                                 If dVal > 60000000 Then dVal = Double.PositiveInfinity
-                                lVal = dVal
-                                If lVal = Double.PositiveInfinity Then
-                                ElseIf lVal > 1000000 Then
-                                    lVal /= 1000000 : Prefix = "M"
-                                ElseIf lVal > 1000 Then
-                                    lVal /= 1000 : Prefix = "k"
+                                PrefixedValue = dVal
+                                If PrefixedValue = Double.PositiveInfinity Then
+                                ElseIf PrefixedValue > 1000000 Then
+                                    PrefixedValue /= 1000000 : Prefix = "M"
+                                ElseIf PrefixedValue > 1000 Then
+                                    PrefixedValue /= 1000 : Prefix = "k"
                                 End If
-                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = lVal, .Range = Prefix, .Unit = "Hz", .UnitValue = dVal})
+                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = PrefixedValue, .Range = Prefix, .Unit = "Hz", .UnitValue = dVal})
 
                             ElseIf CurrentFunction.StartsWith("Current", StringComparison.InvariantCultureIgnoreCase) Then ' Current
                                 Dim dVal As Double = Double.Parse(Mdvf.Substring(0, Mdvf.Length - 1), App.ICul) ' Get the raw value
-                                Dim lVal As Double, Prefix As String = "" ' Currentprocessing
-                                lVal = dVal
+                                Dim PrefixedValue As Double, Prefix As String = "" ' Currentprocessing
+                                PrefixedValue = dVal
                                 ' The prefix is chosen by magnitude: below 0.001 in µ, below 1 in
                                 ' m, otherwise plain A. For example, 0.0005 gives 500 µ, 0.25
                                 ' gives 250 m, and zero gives 0 µ.
                                 Select Case Math.Abs(dVal)
                                     Case Is = Double.PositiveInfinity ' Unchanged
-                                    Case Is < 0.001 : lVal *= 1000000 : Prefix = "µ"
-                                    Case Is < 1 : lVal *= 1000 : Prefix = "m"
+                                    Case Is < 0.001 : PrefixedValue *= 1000000 : Prefix = "µ"
+                                    Case Is < 1 : PrefixedValue *= 1000 : Prefix = "m"
                                 End Select
-                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = lVal, .Range = Prefix, .Unit = "A", .UnitValue = dVal})
+                                Store.AddEntry(New Core.DataStore.DataEntry With {.DateTime = StartTime.AddSeconds((Index - 1) * CurrentInterval), .Value = PrefixedValue, .Range = Prefix, .Unit = "A", .UnitValue = dVal})
 
                             Else
                                 ' An unrecognised function name stops the import at the first data
