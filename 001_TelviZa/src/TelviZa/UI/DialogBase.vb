@@ -114,8 +114,8 @@ Friend MustInherit Class DialogBase
             ClientSize = New Size(ClientSize.Width, btnCancel.Bottom + OPadY)
         End If
 
-        Dim Border As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
-        Using g As Graphics = Graphics.FromImage(Border)
+        Dim Background As New Bitmap(pnlContent.Width, pnlContent.Height, Imaging.PixelFormat.Format24bppRgb)
+        Using g As Graphics = Graphics.FromImage(Background)
             g.Clear(pnlContent.BackColor)
             g.DrawLine(Pens.Gray, 0, 0, pnlContent.Width, 0)
             g.DrawLine(Pens.Gray, 0, pnlContent.Height - 1, pnlContent.Width, pnlContent.Height - 1)
@@ -123,7 +123,7 @@ Friend MustInherit Class DialogBase
         ' ApplyLayout can run more than once, so the previous border bitmap is disposed before it
         ' is replaced.
         If pnlContent.BackgroundImage IsNot Nothing Then pnlContent.BackgroundImage.Dispose()
-        pnlContent.BackgroundImage = Border
+        pnlContent.BackgroundImage = Background
     End Sub
 
     ''' <summary>

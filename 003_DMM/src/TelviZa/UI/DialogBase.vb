@@ -81,14 +81,14 @@ Friend MustInherit Class DialogBase
         End If
 
         ' Both start at 0, so an empty panel comes out OPadX wide and OPadY tall.
-        Dim MaxBottom, MaxRight As Integer
+        Dim ContentBottom, ContentRight As Integer
         For Each ctl As Control In pnlContent.Controls
-            If ctl.Right > MaxRight Then MaxRight = ctl.Right
-            If ctl.Bottom > MaxBottom Then MaxBottom = ctl.Bottom
+            If ctl.Right > ContentRight Then ContentRight = ctl.Right
+            If ctl.Bottom > ContentBottom Then ContentBottom = ctl.Bottom
         Next
 
         ' The panel starts below whichever is lower, the help label or the image.
-        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, MaxRight + OPadX, MaxBottom + OPadY)
+        pnlContent.Bounds = New Rectangle(0, Math.Max(lblHelp.Bottom, If(pbImage.Image Is Nothing, 0, pbImage.Bottom)) + OPadY, ContentRight + OPadX, ContentBottom + OPadY)
 
         ' The height set here is temporary; it is replaced once the buttons are placed.
         ClientSize = New Size(Math.Max(lblHeader.Right + OPadX, Math.Max(lblHelp.Right + OPadX, pnlContent.Width)), ClientSize.Height)

@@ -96,10 +96,10 @@ Namespace TelviZa.UI
             '
             ' Shell-Link-Objekt über die CLSID erzeugen
             '
-            Dim ShellLinkCLSID As New System.Guid("00021401-0000-0000-C000-000000000046")
+            Dim ShellLinkClsid As New System.Guid("00021401-0000-0000-C000-000000000046")
             ' Creates the shell's ShellLink COM object by its CLSID, since .NET has no managed
             ' shortcut API.
-            Dim ShellLinkType As Type = System.Type.GetTypeFromCLSID(ShellLinkCLSID)
+            Dim ShellLinkType As Type = System.Type.GetTypeFromCLSID(ShellLinkClsid)
             link = CType(System.Activator.CreateInstance(ShellLinkType), IShellLink)
             '
             link.SetDescription("TelviZa DMM Tool")
